@@ -1,0 +1,4 @@
+Public Class AdditionalBinaryData
+    Public OwnerPublicKey As Byte()
+    Public AdditionalData As Byte()
+End Class

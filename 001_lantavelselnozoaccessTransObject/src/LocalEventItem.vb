@@ -1,0 +1,8 @@
+''' <summary>
+''' LOCAL Version
+''' </summary>
+<Serializable()> _
+Public Class LocalEventItem
+Inherits EventItem
+
+End Class

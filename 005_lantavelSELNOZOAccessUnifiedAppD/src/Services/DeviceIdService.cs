@@ -1,0 +1,15 @@
+using Android.App;
+using Android.Provider;
+using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+
+namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
+{
+    public class DeviceIdService : IDeviceId
+    {
+        public string Get()
+        {
+            var id = Settings.Secure.GetString(Application.Context.ContentResolver, Settings.Secure.AndroidId);
+            return id;
+        }
+    }
+}

@@ -1,0 +1,30 @@
+using Android.App;
+using Android.Content.PM;
+using Android.OS;
+using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+using System;
+
+namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
+{
+    public class PackageInstallSourceService : IPackageInstallSource
+    {
+        public string GetInstallSource()
+        {
+            try
+            {
+                var packageName = Application.Context.PackageName;
+                if ((int)Build.VERSION.SdkInt < 30)
+                {
+                    return Application.Context.PackageManager.GetInstallerPackageName(packageName);
+                }
+                InstallSourceInfo installSourceInfo = Application.Context.PackageManager.GetInstallSourceInfo(packageName);
+                return installSourceInfo.OriginatingPackageName;
+            }
+            catch (Exception exc)
+            {
+                Android.Util.Log.Error(Constants.APP_TAG, exc.Message);
+            }
+            return null;
+        }
+    }
+}
