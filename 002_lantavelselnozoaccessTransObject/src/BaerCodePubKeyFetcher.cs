@@ -12,9 +12,15 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
     /// </summary>
     internal class BaerCodePubKeyFetcher
     {
+        /// <summary>
+        /// URL of the JSON config that names the bundle and key URLs; settable so that it can
+        /// point at another host.
+        /// </summary>
+        internal static string ConfigURL = "https://scan.baercode.de/config/target_host.json";
+
         internal static Dictionary<string, FetchedPubKeyData> FetchPublicKeys()
         {
-            string configURL = "https://scan.baercode.de/config/target_host.json";
+            string configURL = ConfigURL;
 
             // Process-wide setting that limits every later request to TLS 1.2.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;

@@ -12,6 +12,11 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
     /// </summary>
     internal class CHPubKeyFetcher
     {
+        /// <summary>
+        /// URL of the key list updates; settable so that it can point at another host.
+        /// </summary>
+        internal static string KeysUpdatesURL = "https://www.cc.bit.admin.ch/trust/v1/keys/updates";
+
         internal static Dictionary<string, FetchedPubKeyData> FetchPublicKeys(eGreenPassIssuer issuer)
         {
             switch (issuer)
@@ -20,7 +25,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
                 case eGreenPassIssuer.CHLight:
                     string accessToken = "YOUR_ACCESS_TOKEN";
 
-                    string url = "https://www.cc.bit.admin.ch/trust/v1/keys/updates";
+                    string url = KeysUpdatesURL;
 
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
 

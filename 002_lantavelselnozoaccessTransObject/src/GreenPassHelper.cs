@@ -154,6 +154,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
                 newGreenPass.AdditionalNoOfVaccinations = oldGreenPass.NoOfVaccinations;
                 newGreenPass.AdditionalTotalNoOfVaccinations = oldGreenPass.TotalNoOfVaccinations;
                 newGreenPass.AdditionalNegative = oldGreenPass.Negative;
+                newGreenPass.AdditionalRecoverd = oldGreenPass.Recoverd;
             }
 
             return newGreenPass;

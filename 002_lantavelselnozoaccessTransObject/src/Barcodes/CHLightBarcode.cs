@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 
-using Chaos.NaCl;
-
 using Org.BouncyCastle.Asn1.Iana;
 using Org.BouncyCastle.Asn1.Sec;
 using Org.BouncyCastle.Asn1.X9;
@@ -60,6 +58,11 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
         internal override bool SupportsAPICall()
         {
             return false;
+        }
+
+        internal override void CallAPI(GreenPassData data, int timeout_ms)
+        {
+            throw new NotImplementedException();
         }
 
 
@@ -271,7 +274,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
             return false;
         }
 
-        private AsymmetricKeyParameter GetKeyParameter(PublicKeyData key)
+        internal static AsymmetricKeyParameter GetKeyParameter(PublicKeyData key)
         {
             if ((key.ECCurve != null) && (key.ECCurve.Length != 0))
             {
@@ -359,7 +362,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
             return inStr;
         }
 
-        private byte[] Decompress(byte[] compressed)
+        internal static byte[] Decompress(byte[] compressed)
         {
             // 0x78 is the usual first byte of a zlib header. Data starting with any other byte is
             // passed on as already uncompressed CBOR. An empty array throws
@@ -394,7 +397,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
         /// This maps COSE algorithm IDs to BouncyCastle signer names. An unknown ID yields null,
         /// and every later verification attempt then fails.
         /// </summary>
-        private string GetAlgorithmName(int algoID)
+        internal static string GetAlgorithmName(int algoID)
         {
             switch (algoID)
             {
