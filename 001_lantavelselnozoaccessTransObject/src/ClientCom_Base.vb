@@ -54,9 +54,9 @@ Public MustInherit Class ClientCom_Base
 
         ret.ClientKey = ClientSettings.ClientKey
 
-        ' Name, password and terminal go into the header only for NamePass credentials. Token
+        ' Name, password and terminal go into the header only for UserAndPassword credentials. Token
         ' logins send an AuthToken payload instead.
-        If ClientSettings.UserCredentials.CredentialType = ClientSession.UserCredential.eCredentialType.NamePass Then
+        If ClientSettings.UserCredentials.CredentialType = ClientSession.UserCredential.eCredentialType.UserAndPassword Then
             ret.userName = ClientSettings.UserCredentials.Username
             ret.passWord = Util.eP(ClientSettings.UserCredentials.Password)
             ret.terminalNr = ClientSettings.UserCredentials.TerminalNo

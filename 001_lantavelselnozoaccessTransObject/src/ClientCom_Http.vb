@@ -49,7 +49,7 @@ Public Class ClientCom_HTTP
     ''' <summary>
     ''' Caculates the current server address depending on the transaction type
     ''' </summary>
-    Private Default ReadOnly Property CurrentServerAddress(ByVal tType As TransDef.eTransType) As String
+    Protected Default ReadOnly Property CurrentServerAddress(ByVal tType As TransDef.eTransType) As String
         Get
             If Me.ClientSettings Is Nothing Then
                 Throw New ApplicationException("Cannot determine URI without client settings")

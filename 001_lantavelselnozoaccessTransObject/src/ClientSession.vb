@@ -10,6 +10,7 @@ Partial Public Class ClientSession
     Implements IAccessLogin
     Implements IAccessAdditionalFlags
     Implements HealthCheck.IPublicKeyProvider
+    Implements IPublicKeyProvider
     Implements HealthCheck.ICryptoProvider
 
 #Region "IGroovyVars Implementation"
@@ -1041,7 +1042,7 @@ Partial Public Class ClientSession
         Return tx
     End Function
 
-    Public Function CheckPhoneNumberSignature(personalDataBC As PersonalData) As Boolean Implements HealthCheck.IPublicKeyProvider.CheckPhoneNumberSignature
+    Public Function CheckPhoneNumberSignature(personalDataBC As PersonalData) As Boolean Implements IPublicKeyProvider.CheckPhoneNumberSignature
         Return PersonalizationHelper.CheckPhoneNumberSignature(personalDataBC, _LogonRX.PersonalizationBarcodeEncryptionKey)
     End Function
 
@@ -2115,16 +2116,30 @@ Partial Public Class ClientSession
         End Get
     End Property
 
-    Public ReadOnly Property CurrentAreaChangeID As Integer
+    ''' <summary>
+    ''' Setting an ID the area-change list does not hold leaves the current one in place.
+    ''' </summary>
+    Public Property CurrentAreaChangeID As Integer
         Get
             Return _curAreaChange.AreaChangeID
         End Get
+        Set(value As Integer)
+            For Each ac As AreachangeRX In _AreaChanges
+                If ac.AreaChangeID = value Then
+                    _curAreaChange = ac
+                    Exit For
+                End If
+            Next
+        End Set
     End Property
 
-    Public ReadOnly Property AreasReverted As Boolean
+    Public Property AreasReverted As Boolean
         Get
             Return _AreasCurrentlyReverted
         End Get
+        Set(value As Boolean)
+            _AreasCurrentlyReverted = value
+        End Set
     End Property
 
     Public ReadOnly Property CurSourceAreaName As String
@@ -2742,7 +2757,7 @@ Partial Public Class ClientSession
         Return deSerStr(serializedString)
     End Function
 
-    Friend ReadOnly Property BatteryStatus As BatteryStats
+    Friend ReadOnly Property BatteryStatus As BatteryStats Implements IPiggyBackDataProvider.BatteryStatus
         Get
             If _deviceInfoProvider Is Nothing Then
                 Return Util.GetBatteryStats(_ClientSettings.ClientOSType)
@@ -2752,7 +2767,7 @@ Partial Public Class ClientSession
         End Get
     End Property
 
-    Public ReadOnly Property PrimaryConnectionStatus As ConnectionStats
+    Public ReadOnly Property PrimaryConnectionStatus As ConnectionStats Implements IPiggyBackDataProvider.PrimaryConnectionStatus
         Get
             Return _ConnectionDecider.PrimaryConnStats
         End Get
@@ -2761,7 +2776,7 @@ Partial Public Class ClientSession
     ''' <summary>
     ''' Returns Nothing unless a secondary node is configured.
     ''' </summary>
-    Public ReadOnly Property SecondaryConnectionStatus As ConnectionStats
+    Public ReadOnly Property SecondaryConnectionStatus As ConnectionStats Implements IPiggyBackDataProvider.SecondaryConnectionStatus
         Get
             Dim stats As ConnectionStats = Nothing
             If (_ConnectionDecider.ConnectionState And eConnectionFlags.secondaryNodeConfigured) = eConnectionFlags.secondaryNodeConfigured Then
@@ -2771,7 +2786,7 @@ Partial Public Class ClientSession
         End Get
     End Property
 
-    Friend ReadOnly Property GeoLocation As GeoLocation
+    Friend ReadOnly Property GeoLocation As GeoLocation Implements IPiggyBackDataProvider.GeoLocation
         Get
             If _deviceInfoProvider Is Nothing Then
                 Return Nothing
@@ -2804,7 +2819,7 @@ Partial Public Class ClientSession
     ''' With persisted logon data the key comes from local storage, otherwise from the server. The
     ''' first key found is used, or Nothing when none is found.
     ''' </summary>
-    Public Function GetMatchingPublicKey(issuer As eGreenPassIssuer, keyID As String) As PublicKeyData
+    Public Function GetMatchingPublicKey(issuer As eGreenPassIssuer, keyID As String) As PublicKeyData Implements HealthCheck.IPublicKeyProvider.GetMatchingPublicKey
         If Me.ClientSettings.PersistLogonData Then
             Return ToPKD(_Mediahandler.GetPubKey(issuer, keyID, _ClientSettings.MediaPath))
         Else
@@ -2828,7 +2843,7 @@ Partial Public Class ClientSession
     ''' <summary>
     ''' Returns an empty list rather than Nothing when nothing is stored.
     ''' </summary>
-    Public Function GetAllPublicKeys(issuer As eGreenPassIssuer) As List(Of PublicKeyData)
+    Public Function GetAllPublicKeys(issuer As eGreenPassIssuer) As List(Of PublicKeyData) Implements HealthCheck.IPublicKeyProvider.GetAllPublicKeys
         If Me.ClientSettings.PersistLogonData Then
             Dim storedKeys As List(Of GreenPassPublicKeyRX) = _Mediahandler.GetPubKeys(issuer, _ClientSettings.MediaPath)
             If storedKeys Is Nothing Then

@@ -15,4 +15,11 @@ Public Interface IPiggyBackDataProvider
     ''' return the Target/EntranceAreaID the device is scanning in.
     ''' </summary>
     ReadOnly Property CurrentTargetAreaID As Integer
+    ''' <summary>
+    ''' The device position sent in every request header. Nothing if unknown.
+    ''' </summary>
+    ReadOnly Property GeoLocation As TransDef.GeoLocation
+    ReadOnly Property BatteryStatus As TransDef.BatteryStats
+    ReadOnly Property PrimaryConnectionStatus As TransDef.ConnectionStats
+    ReadOnly Property SecondaryConnectionStatus As TransDef.ConnectionStats
 End Interface

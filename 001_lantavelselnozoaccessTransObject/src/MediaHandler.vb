@@ -353,8 +353,8 @@ Public Class MediaHandler
             Return toRet
         Else
             Dim di As New DirectoryInfo(issuerDir)
-            For Each dir In di.GetDirectories
-                For Each fi In dir.GetFiles("*.pk")
+            For Each subDir In di.GetDirectories
+                For Each fi In subDir.GetFiles("*.pk")
                     Try
                         Using keyFile As New FileStream(fi.FullName, FileMode.Open)
                             Dim dummy = (New StreamReader(keyFile)).ReadToEnd()

@@ -730,7 +730,7 @@ Partial Public Class TransDef
         End Property
 
         Friend Username_RW As String
-        ReadOnly Property UserName As String
+        ReadOnly Property UserName As String Implements ClientSession.IAuthTokenWithEvacInfo.UserName
             Get
                 Return Username_RW
             End Get
@@ -779,7 +779,7 @@ Partial Public Class TransDef
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=202)>
         Private UserName_122() As Byte '202
 
-        Property UserName As String
+        Property UserName As String Implements ClientSession.IAuthTokenWithEvacInfo.UserName
             Get
                 ' A username that was never set reads as an empty string.
                 If UserName_122 Is Nothing OrElse UserName_122.Length = 0 Then

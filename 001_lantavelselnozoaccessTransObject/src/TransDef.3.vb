@@ -17,7 +17,6 @@ Partial Public Class TransDef
     ''' fixed size. Reordering, inserting or resizing any field in these structures changes the
     ''' byte layout both sides must share.
     ''' </summary>
-    <MarshalAs(UnmanagedType.ByValArray, SizeConst:=512)> Private _ClientUpdateURL() As Byte
     ''' <summary>
     ''' The path/complete path and filename of the client update(s) see <see cref="UpdateChecker"/>
     ''' </summary>
@@ -33,7 +32,6 @@ Partial Public Class TransDef
     End Property
 
 
-    <MarshalAs(UnmanagedType.ByValArray, SizeConst:=4096)> Private _PersonalizationBarcodeEncryptionKey() As Byte
     ''' <summary>
     ''' Base64 coded publickey, which must be used as information for personalization key encryption 
     ''' </summary>
@@ -47,7 +45,6 @@ Partial Public Class TransDef
     End Property
 
 
-    <MarshalAs(UnmanagedType.ByValArray, SizeConst:=512)> Private _PersonalizationBarcodeEncryptionKeyID() As Byte
 
     Public Property PersonalizationBarcodeEncryptionKeyID As String
       Get
@@ -58,7 +55,6 @@ Partial Public Class TransDef
       End Set
     End Property
 
-    <MarshalAs(UnmanagedType.ByValArray, SizeConst:=4096)> Private _ServerIdentifierPublicKey() As Byte
     ''' <summary>
     ''' Base64 coded Servers public key to identify the server's origin  
     ''' </summary>

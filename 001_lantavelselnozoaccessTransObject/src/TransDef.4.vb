@@ -427,9 +427,10 @@ Partial Public Class TransDef
                 ' count is added to it, so 2 earlier scans give resRaw(0) = 3.
                 resRaw(0) = 1
                 Dim intervalDiff = Me.IntervalDiffToNow(lastKnownEntryDateUTC)
-                ' If more than 99 intervals have passed, the old history is dropped entirely and
-                ' only the new scan remains.
-                If intervalDiff > 99 Then Return resRaw
+                ' If more than 99 intervals have passed, or the difference is negative (unit N or
+                ' a last entry in the future), the old history is dropped and only the new scan
+                ' remains.
+                If intervalDiff > 99 OrElse intervalDiff < 0 Then Return resRaw
                 ' Index 0 of the result is the current interval, and the old history moves back by
                 ' the number of elapsed intervals. With a last entry 3 units ago, old RawData(0) =
                 ' 2 ends up in resRaw(3) = 2. Buckets shifted past index 99 are dropped.

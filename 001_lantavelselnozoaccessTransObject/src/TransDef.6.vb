@@ -1182,6 +1182,7 @@ Partial Public Class TransDef
         Blocklist_NotPrePersonalizedTickets = 64            '(1 << 6)
         OnSitePersonalizationMandatoryWhenPrePersonalized = 128               '(1 << 7)
         OnSitePersonalizationMandatoryWhenAlreadyPersonalized = 256            '(1 << 8)
+        NominativeEvent = 512               '(1 << 9)
 
         FirstName_Necessary = 4096  '(1 << 12)
         LastName_Necessary = 8192   '(1 << 13)
@@ -1208,12 +1209,6 @@ Partial Public Class TransDef
         OnSiteDataComplete = 4
         OnSiteDataCaptureOverridden = 8
         OnSiteIncompleteDataOverridden = 16
-    End Enum
-
-    Public Enum eScanlistAction
-        none = 0
-        Blocklist_by_barcode = 1
-        Reset_Blocklisted_by_barcode = 2
     End Enum
 
     Public Enum eEntryStatsVisibility

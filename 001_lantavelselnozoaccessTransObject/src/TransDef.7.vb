@@ -274,7 +274,7 @@ Partial Public Class TransDef
         UserRoleList = 1701
         UserRoleInsUpd = 1702
         UserRoleDelete = 1703
-        UserRoleGetByID = 1703
+        UserRoleGetByID = 1704
 
         MediaList = 1801
         MediaInsUpd = 1802
@@ -324,6 +324,9 @@ Partial Public Class TransDef
         analyticsDomainData = 10602
 
         AddGetTogetherUser = 10700
+
+        reprint = 10801
+        reprintSpecialTicket = 10802
     End Enum
 
     <System.Runtime.InteropServices.StructLayoutAttribute(System.Runtime.InteropServices.LayoutKind.Sequential)> _
@@ -351,7 +354,7 @@ Partial Public Class TransDef
     End Enum
 
     ''' <summary>
-    ''' One bit per member, up to 524288 (bit 19). Client ticket, rule and server flags share one
+    ''' One bit per member, up to 16777216 (bit 24). Client ticket, rule and server flags share one
     ''' value, so a new flag needs an unused bit.
     ''' </summary>
     Enum eTicketFlags
@@ -394,6 +397,13 @@ Partial Public Class TransDef
         Blocklisted = 262144
 
         CountingModeTicket = 524288
+
+        'local store only
+        UpgradeTicketToBeRemoved = 1048576
+        EventDeleted = 2097152
+        UploadedFromClient = 4194304
+        ListWasCreatedThroughBarcode = 8388608
+        MultipleSEIDs = 16777216
     End Enum
 
     Public Enum eSymbology

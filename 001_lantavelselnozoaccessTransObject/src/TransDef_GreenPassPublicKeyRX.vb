@@ -1,18 +1,5 @@
 Partial Public Class TransDef
     Partial Public Structure GreenPassPublicKeyRX
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=64)>
-        Private _SymKey() As Byte
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=4096)>
-        Private _RSAPublicKey() As Byte
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=256)>
-        Private _ECDSA_X() As Byte
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=256)>
-        Private _ECDSA_Y() As Byte
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=52)>
-        Private _ECCurve() As Byte
-
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=4)>
-        Private _Country_ISO2() As Byte
 
         Public Property RestrictedToTypeOfProof As HealthCheck.eGreenPassTypeOfProof
             Get

@@ -3,6 +3,7 @@ Imports Microsoft.Data.Sqlite
 Partial Public Class EntryStatsCache
     Private _EntryStatsCache As New Dictionary(Of Integer, EntryStatsCacheElement)
     Private ReadOnly _MainLock As New Object
+    Private _db As LocalDB_Base
 
     Public Sub New(db As LocalDB_Base)
         _db = db

@@ -230,7 +230,7 @@ Public Class LocalDB_SQLite
     Protected Overrides Sub WriteEventListToDB(eventList As List(Of ClientSyncDLEventRX), domainID As Integer, Optional eventListHash As String = "")
         ' The hash is cleared first and set again only after all events are written and the
         ' delete has run. If anything throws in between, the stored hash stays empty.
-        StoredEventListHash = ""
+        StoredEventListHash(domainID) = ""
 
 
         ' The list starts with "-1" so the NOT IN clause stays valid SQL even when eventList
@@ -252,6 +252,7 @@ Public Class LocalDB_SQLite
                     If sdr.Read AndAlso Not sdr.IsDBNull(0) Then
                         LocalEvID = sdr.GetInt32(0)
                         _EventUpdateCmd.Parameters("@ServerEventID").Value = el.ServerEventID
+                        _EventUpdateCmd.Parameters("@LocalEventID").Value = LocalEvID
                         ' Keeps the larger of incoming and stored MinSyncElementID. For
                         ' example, stored 800 and incoming 500 give 800, while stored 0 and
                         ' incoming 500 give 500.
@@ -338,7 +339,7 @@ Public Class LocalDB_SQLite
             delcmd.ExecuteNonQuery()
         End Using
 
-        StoredEventListHash = eventListHash
+        StoredEventListHash(domainID) = eventListHash
     End Sub
 
     '--------------------------------------------------------------------------------------------------

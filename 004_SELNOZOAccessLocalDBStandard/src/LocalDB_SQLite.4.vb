@@ -178,9 +178,9 @@ Partial Public Class LocalDB_SQLite
         If tiCnt > 1 Then
             'mark in gui flags that we had a multiple ticket search
             For Each ti As LocalTicketInfo In tis
-                ti.Flags = ti.Flags Or LocalTicketInfo.eFlags.ListWasCreatedThroughBarcode
+                ti.Flags = ti.Flags Or TransDef.eTicketFlags.ListWasCreatedThroughBarcode
                 If serverEvCnt > 1 Then
-                    ti.Flags = ti.Flags Or LocalTicketInfo.eFlags.MultipleSEIDs
+                    ti.Flags = ti.Flags Or TransDef.eTicketFlags.MultipleSEIDs
                 End If
             Next
         End If
@@ -192,7 +192,7 @@ Partial Public Class LocalDB_SQLite
     ''' matching row, the ticket's area fields stay as they were.
     ''' </summary>
     Private Sub Internal_AddAdvancedRuleInfo(ByVal ti As LocalTicketInfo)
-        If (ti.Flags And LocalTicketInfo.eFlags.AdvancedRule) <> 0 Then
+        If (ti.Flags And TransDef.eTicketFlags.Client_ContainsAdvancedRules) <> 0 Then
             _AdvRuleSelectCmd.Transaction = Me.GetCurTrans
             _AdvRuleSelectCmd.Parameters("@LocalTicketID").Value = ti.LocalTicketID
             Using adRulersds As Microsoft.Data.Sqlite.SqliteDataReader = _AdvRuleSelectCmd.ExecuteReader
@@ -239,7 +239,7 @@ Partial Public Class LocalDB_SQLite
     ''' is loaded from _mediaPath; zero clears AdditionalData.
     ''' </summary>
     Private Sub Internal_AddAdditionalData(ByVal ti As LocalTicketInfo)
-        If (ti.Flags And LocalTicketInfo.eFlags.HasAdditionalData) <> 0 Then
+        If (ti.Flags And TransDef.eTicketFlags.ContainsAdditionalData) <> 0 Then
             Dim tmpLenArea1 As Integer = 0
             Dim tmpLenArea2 As Integer = 0
             _AdditionalDataByServerTicketID.Transaction = Me.GetCurTrans
@@ -357,11 +357,11 @@ Partial Public Class LocalDB_SQLite
         End If
 
         ' advRuleActive uses the flags as loaded into TicketData, not as they are stored now.
-        Dim advRuleActive As Boolean = (scanData.TicketData.Flags And LocalTicketInfo.eFlags.AdvancedRule) = LocalTicketInfo.eFlags.AdvancedRule
-        ' Only Area1IsTarget and Area2IsTarget are handled. For any other direction, an OK scan
+        Dim advRuleActive As Boolean = (scanData.TicketData.Flags And TransDef.eTicketFlags.Client_ContainsAdvancedRules) = TransDef.eTicketFlags.Client_ContainsAdvancedRules
+        ' Only Area1 and Area2 are handled. For any other direction, an OK scan
         ' writes no area, entry time or LastScanInfo update.
         Select Case scanData.ScanDirection
-            Case LocalScanData.eScanDirection.Area1IsTarget
+            Case LocalScanData.eScanDirection.Area1
                 _UpdateTicketWithOKScanToArea1Cmd.Transaction = Me.GetCurTrans
                 _UpdateTicketWithOKScanToArea1Cmd.Parameters("@LastEntryArea1UTC").Value = scanDateUTC.Ticks
                 _UpdateTicketWithOKScanToArea1Cmd.Parameters("@LocalTicketID").Value = scanData.TicketData.LocalTicketID
@@ -387,7 +387,7 @@ Partial Public Class LocalDB_SQLite
                     _UpdateAdvancedRuleArea1Cmd.ExecuteNonQuery()
                 End If
 
-            Case LocalScanData.eScanDirection.Area2IsTarget
+            Case LocalScanData.eScanDirection.Area2
                 _UpdateTicketWithOKScanToArea2Cmd.Transaction = Me.GetCurTrans
                 _UpdateTicketWithOKScanToArea2Cmd.Parameters("@LastEntryArea2UTC").Value = scanDateUTC.Ticks
                 _UpdateTicketWithOKScanToArea2Cmd.Parameters("@LocalTicketID").Value = scanData.TicketData.LocalTicketID
@@ -441,6 +441,7 @@ Partial Public Class LocalDB_SQLite
 
         Dim ls As New LocalScanData
         ls.TicketData = ti
+        ls.AreaChange = currentAC
         ls.ScanResult = rx.result
         ls.TerminalNo = terminalNo
         ls.WantedSourceAreaID = tx.sourceAreaID

@@ -261,7 +261,7 @@ Partial Public Class LocalDB_SQLite
                                 ' check below, which relies on this flag alone to tell whether
                                 ' the incoming element carries rule data. The flag is only
                                 ' ever added here, never cleared.
-                                sElem.Flags = DirectCast((sElem.Flags Or eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED), lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags)
+                                sElem.Flags = DirectCast((sElem.Flags Or eTicketFlags.Client_ContainsAdvancedRules), lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags)
                             End If
 
                             'Update/Create the EventStatistics-Cache if needed
@@ -340,9 +340,9 @@ Partial Public Class LocalDB_SQLite
                                 _TicketUpdateCmd.Parameters("@GreenPassDetails").Value = If(sElem.GreenPassDetails Is Nothing, DBNull.Value, CType(sElem.GreenPassDetails.ToBlob, Object))
 
                                 'Update cache concerning "NEW"-state based on SyncInfos
-                                If Me.EnableEntryStatsCache AndAlso ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL OrElse (haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) Then
+                                If Me.EnableEntryStatsCache AndAlso ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket OrElse (haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then
                                     'Ticket got visible/undeleted through SYNC download
-                                    If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) Then 'ENTRY STATS: selnozo app sync, new ticket 
+                                    If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then 'ENTRY STATS: selnozo app sync, new ticket 
                                         'AREA2?
                                         cache.AddNewSyncTicket(CType(localEventID, Int32), sElem.CurAreaID)
                                     End If
@@ -351,9 +351,9 @@ Partial Public Class LocalDB_SQLite
                                 ' The removal uses haveAreaID, the area the ticket was counted
                                 ' under before this update, and happens only when the stored
                                 ' ticket was still visible.
-                                If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL OrElse (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) Then
+                                If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket OrElse (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then
                                     'Ticket got invisible/deleted/.. through SYNC download 
-                                    If ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) AndAlso ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) AndAlso Me.EnableEntryStatsCache Then
+                                    If ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) AndAlso ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) AndAlso Me.EnableEntryStatsCache Then
                                         'AREA2?
                                         cache.RemoveSyncTicket(CType(localEventID, Int32), haveAreaID)
                                     End If
@@ -367,7 +367,7 @@ Partial Public Class LocalDB_SQLite
                                 End If
 
                                 'Just big check for definitoin of whether to delete possible advanced rule info from a ticket
-                                If (haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED AndAlso (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED Then
+                                If (haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules AndAlso (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules Then
                                     'Check if there is a need to delete possible advanced rule data - seems yes...
                                     needToDeleteAdvancedRuleInfos = True
                                 End If
@@ -427,7 +427,7 @@ Partial Public Class LocalDB_SQLite
                                 _TicketInsertCmd.Parameters("@GreenPassDetails").Value = If(sElem.GreenPassDetails Is Nothing, DBNull.Value, CType(sElem.GreenPassDetails.ToBlob, Object))
 
                                 'Update cache concerning "NEW"-state based on SyncInfos
-                                If Me.EnableEntryStatsCache AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_EXTERNAL AndAlso (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_DELETED) Then 'ENTRY STATS: selnozo app sync, new ticket 
+                                If Me.EnableEntryStatsCache AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket AndAlso (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then 'ENTRY STATS: selnozo app sync, new ticket 
                                     'AREA2?
                                     cache.AddNewSyncTicket(CType(localEventID, Int32), sElem.CurAreaID)
                                 End If
@@ -453,7 +453,7 @@ Partial Public Class LocalDB_SQLite
                             End If
 
                             'ADVANCED RULES HANDLING
-                            If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.LOC_REC_FLGS_ADVRULEDATA_MOUNTED) Then
+                            If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) Then
                                 ' For an existing ticket, haveDBTICKETS_ID is the ID read
                                 ' above. For a new ticket, it is the identity value read right
                                 ' after the insert.

@@ -15,9 +15,10 @@ Partial Public Class LocalDB_SQLite
     Inherits LocalDB_Base
 
     Private Sub Internal_InsUpdtAdvancedRuleData(sElem As ClientSyncDLTicketRX_164, localTicketID As Integer, localEventID As Integer)
-        ' This runs only when the ticket carries the initial-setup flag for advanced rules.
-        ' Otherwise any existing rule row is left untouched.
-        If ((sElem.Flags And eAccessFlagBits.AdvancedScanRulesInitialSetup) = eAccessFlagBits.AdvancedScanRulesInitialSetup) Then
+        ' This runs only when the ticket carries the advanced-rules flag, which InsertTickets
+        ' sets whenever the element holds rule data. Otherwise any existing rule row is left
+        ' untouched.
+        If ((sElem.Flags And eTicketFlags.Client_ContainsAdvancedRules) = eTicketFlags.Client_ContainsAdvancedRules) Then
             Dim existingRuleRowCount As Integer = 0
             _AdvRuleLookupCmd.Transaction = GetCurTrans()
             _AdvRuleLookupCmd.Parameters("@LocalTicketID").Value = localTicketID
@@ -309,6 +310,8 @@ Partial Public Class LocalDB_SQLite
                                             If guidFound Then
                                                 guidID = New System.Guid(guidBytes)
                                                 _MediaHandler.InsUpdtBinaryFile(guidID, additionalData, _mediaPath)
+                                                _AdditionalDataUpdate.Parameters("@AdditionalDataLength").Value = -additionalData.Length ' Negative!
+                                                _AdditionalDataUpdate.Parameters("@AdditionalData").Value = guidBytes
                                             End If
                                         Else
                                             'Insert

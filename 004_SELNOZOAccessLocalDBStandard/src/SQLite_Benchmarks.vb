@@ -79,6 +79,7 @@ Partial Public Class SQLite_Benchmarks
     Private _InDebugMode As Boolean
 
     Private _session As ClientSession
+    Private _SQLiteConnection As LocalDB_SQLite
 
     Private _BarcodeList As New List(Of BC_AreaChangeID)
 
@@ -96,9 +97,9 @@ Partial Public Class SQLite_Benchmarks
             Dim clientSettings As New ClientSettings With {
                 .DeviceInfo = "MobileLoadTest",
                 .ClientKind = TransDef.eClientKind.Mobile,
-                .ClientOSType = TransDef.eClientOSType.SQLite,
+                .ClientOSType = TransDef.eClientOSType.Other,
                 .ConnectionCheckTimeout_ms = 10000,
-                .EntryStatusVisibility = TransDef.eEntryStatsVisibility.readContStsOff,
+                .EntryStatusVisibility = TransDef.eEntryStatsVisibility.None,
                 .LocalDBPath = dbpath,
                 .MediaPath = mediaPath,
                 .ServerUri = New Uri("http://scanserver.example/accessservice/service.asmx"),

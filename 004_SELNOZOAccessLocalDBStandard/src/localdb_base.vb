@@ -85,7 +85,7 @@ Partial Public MustInherit Class LocalDB_Base
     Private Shared ReadOnly _SharedScanDataToCommit As New Dictionary(Of LocalTicketInfo.TicketTerminal, LocalScanData)
     Private ReadOnly _PrivateScanDataToCommit As Dictionary(Of LocalTicketInfo.TicketTerminal, LocalScanData)
     Public Property SessionID As Integer
-    Public Property ScanCommitTimeout_s As Integer
+    Public Property ScanCommitTimeout_s As Integer Implements ILocalStore.ScanCommitTimeout_s
 
     ''' <summary>
     ''' The check and the add happen under one lock, so two relaying threads cannot both pass
@@ -96,7 +96,7 @@ Partial Public MustInherit Class LocalDB_Base
             If scanData.TicketData.ServerTicketID <> 0 Then
                 SyncLock _TicketLock
                     If _TicketLock.Contains(scanData.TicketData.ServerTicketID) Then
-                        Throw New EVACException(EVACException.eErrorCode.LocalTicketAlreadyPending)
+                        Throw New EVACException(EVACException.eErrorCode.Scan_inbetween_please_repeat)
                     End If
                     _TicketLock.Add(scanData.TicketData.ServerTicketID)
                 End SyncLock
@@ -160,7 +160,7 @@ Partial Public MustInherit Class LocalDB_Base
 
         Dim TIRX As New TicketInfoRX
         Dim permissionsToRemove As New List(Of TicketInfoTicketRX)
-        If (resultScanRX.scanFlags And eScanFlags.Shared_Medium) = eScanFlags.Shared_Medium Then
+        If (resultScanRX.scanFlags And eScanFlags.sharedMedium) = eScanFlags.sharedMedium Then
             For Each sme In sharedMediumElementsRX
                 Dim sr = sme.GetScanRX
                 TIRX.ResultCount += 1
@@ -168,7 +168,7 @@ Partial Public MustInherit Class LocalDB_Base
                 ' Permissions whose event is inactive are held back and appended after the
                 ' others, so active permissions come first in the reply. ResultCount still
                 ' counts all of them.
-                If ticket.ScanWouldResultIn = eScanResult.EventInactive Then
+                If ticket.ScanWouldResultIn = eScanResult.NOKEventNotActivated Then
                     permissionsToRemove.Add(ticket)
                 Else
                     trO.addPayLoad(eTransType.TicketInfoTicket, ticket)
@@ -248,8 +248,8 @@ Partial Public MustInherit Class LocalDB_Base
                            relayDomainID,
                            instanceName,
                            "",
-                           ePersonalizationStatus.nop,
-                           eGreenPassStatus.nop,
+                           ePersonalizationStatus.unset,
+                           eGreenPassStatus.unset,
                            "")
         _curScanData.PermissionList = tickets
         ' The first permission is the default ticket. For multi-event tickets, the first one
@@ -266,16 +266,16 @@ Partial Public MustInherit Class LocalDB_Base
             Next
         End If
 
-        ' For a shared medium, the Scan payload carries only the Shared_Medium flag. The
+        ' For a shared medium, the Scan payload carries only the sharedMedium flag. The
         ' per-person results go out as SharedMediumElementRX payloads, and nothing is
         ' registered or locked here.
         If _curScanData.IsSharedMedium Then
             'Shared Medium Scan. Pass ScanRX with SharedMedium bit set in ScanFlags
             Dim sr As New ScanRX
-            sr.scanFlags = eScanFlags.Shared_Medium
+            sr.scanFlags = eScanFlags.sharedMedium
             trO.changePayLoad(eTransType.Scan, sr)
             For Each el In prepareSharedMediumScan(_curScanData, checkForSourceArea)
-                trO.addPayLoad(eTransType.SharedMediumElementRX, el)
+                trO.addPayLoad(eTransType.sharedMediumScanElement, el)
             Next
         Else
             'Regular Scan
@@ -284,13 +284,13 @@ Partial Public MustInherit Class LocalDB_Base
                 ' Therefore we have to lock the ticket before every scan.
                 GetTicketLock(_curScanData)
             End If
-            ' GetTicketLock is called before the Try. A LocalTicketAlreadyPending throw
+            ' GetTicketLock is called before the Try. A Scan_inbetween_please_repeat throw
             ' therefore leaves the other thread's lock in place. Once the lock is held, the
             ' Finally releases it on every outcome.
             Try
                 getScanResult(_curScanData, checkForSourceArea, overridePersonalizationRequirements, overrideGreenPassRequirements)
-                If _curScanData.ScanResult = eScanResult.ScanPending Then
-                    ' The local ScanData result can never be ScanPending. ScanPending occurs
+                If _curScanData.ScanResult = eScanResult.OKPleaseCommit Then
+                    ' The local ScanData result can never be OKPleaseCommit. OKPleaseCommit occurs
                     ' if the server has to evaluate the scan because of reasons like: 
                     '  a) Terminal was offline for too long => Anything could be in, the server has to check
                     '  b) The dynamic data in the server ticketdata may be missing, too.
@@ -303,7 +303,7 @@ Partial Public MustInherit Class LocalDB_Base
                     ' other tickets, an open pending scan with the same ServerTicketID under
                     ' any key in the map rejects this scan.
                     If _curScanData.TicketData.IsCountingModeTicket = False AndAlso ScanAlreadyPending(tt) Then
-                        Throw New EVACException(EVACException.eErrorCode.LocalTicketAlreadyPending)
+                        Throw New EVACException(EVACException.eErrorCode.Scan_inbetween_please_repeat)
                     End If
                     If insertScanRecord Then
                         ' A deep copy is stored because _curScanData is renewed on every scan
@@ -317,17 +317,17 @@ Partial Public MustInherit Class LocalDB_Base
                         Log("Added Ticket " & _curScanData.TicketData.ServerTicketID & " to ScanDataToCommit")
                     End If
                 Else
-                    If _curScanData.ScanResult = eScanResult.InvalidPass_ForTimeOrEvent Then
+                    If _curScanData.ScanResult = eScanResult.NOKBarcodeNotFound Then
                         ' A signature-verified barcode that matched no ticket data is reported
-                        ' as InvalidPass_ForTime_Verified.
+                        ' as NOKNotValidForEvent.
                         If verifiedBySignature Then
-                            _curScanData.ScanResult = eScanResult.InvalidPass_ForTime_Verified
+                            _curScanData.ScanResult = eScanResult.NOKNotValidForEvent
                         End If
                     End If
                     ' With insertScanRecord False, as from DoLocalTicketInfo, the result is
                     ' only computed and nothing is written.
                     If insertScanRecord Then
-                        RegisterScan(_curScanData, 0, instanceName, "", ePersonalizationStatus.nop, eGreenPassStatus.nop, "")
+                        RegisterScan(_curScanData, 0, instanceName, "", ePersonalizationStatus.unset, eGreenPassStatus.unset, "")
                     End If
                 End If
                 Dim sr As ScanRX = _curScanData.ToScanRX(overridePersonalizationRequirements, overrideGreenPassRequirements)
@@ -369,7 +369,7 @@ Partial Public MustInherit Class LocalDB_Base
 
     Public Sub CommitLocalScan(tt As LocalTicketInfo.TicketTerminal, instanceName As String, personalizationBC As String, personalizationResult As TransDef.ePersonalizationStatus, greenPassResult As eGreenPassStatus, greenPassData As String) Implements ILocalStore.CommitLocalScan
         SyncLock ScanDataToCommit
-            ' An unknown key throws PendingScanNotFound here, while CancelLocalScan ignores
+            ' An unknown key throws Pending_Scan_not_Found here, while CancelLocalScan ignores
             ' unknown keys.
             If ScanDataToCommit.ContainsKey(tt) Then
                 Log("Found Ticket " & tt.ServerTicketID & " in ScanDataToCommit")
@@ -382,7 +382,7 @@ Partial Public MustInherit Class LocalDB_Base
                 ScanDataToCommit.Remove(tt)
             Else
                 Log("Didn't find Ticket " & tt.ServerTicketID & " in ScanDataToCommit")
-                Throw New EVACException(EVACException.eErrorCode.PendingScanNotFound)
+                Throw New EVACException(EVACException.eErrorCode.Pending_Scan_not_Found)
             End If
         End SyncLock
     End Sub
@@ -390,29 +390,29 @@ Partial Public MustInherit Class LocalDB_Base
         SyncLock ScanDataToCommit
             If ScanDataToCommit.ContainsKey(tt) Then
                 Dim sd As LocalScanData = ScanDataToCommit(tt)
-                ' Any reason other than OutOfOrder and WrongAreaChangeID is recorded as
-                ' ScanPendingCancel_SL_NotConnected.
+                ' Any reason other than Manually and UpgradeScanNotOK is recorded as
+                ' NOKNotEnteredClientTimeout.
                 Select Case reason
-                    Case eCancelScanReason.OutOfOrder
-                        sd.ScanResult = eScanResult.ScanPendingCancel_OutOfOrder
-                    Case eCancelScanReason.WrongAreaChangeID
-                        sd.ScanResult = eScanResult.ScanPendingCancel_AreaChangeIdMismatch
+                    Case eCancelScanReason.Manually
+                        sd.ScanResult = eScanResult.NOKNotEnteredCanceled
+                    Case eCancelScanReason.UpgradeScanNotOK
+                        sd.ScanResult = eScanResult.NOKUpgradeScanFailed
                     Case Else
-                        sd.ScanResult = eScanResult.ScanPendingCancel_SL_NotConnected
+                        sd.ScanResult = eScanResult.NOKNotEnteredClientTimeout
                 End Select
                 ' A cancelled scan is still registered, with its cancel result, so the attempt
                 ' appears in the scan records.
-                RegisterScan(sd, 0, instanceName, "", ePersonalizationStatus.nop, eGreenPassStatus.nop, "")
+                RegisterScan(sd, 0, instanceName, "", ePersonalizationStatus.unset, eGreenPassStatus.unset, "")
                 ScanDataToCommit.Remove(tt)
             End If
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' Runs a chain of checks in which each step acts only while the result is still nop. The
+    ''' Runs a chain of checks in which each step acts only while the result is still NotSet. The
     ''' first failing check decides the result and later ones are skipped, so reordering the
-    ''' steps changes which result is reported. StartScan is checked against the area 2 fields
-    ''' and EndScan against the area 1 fields.
+    ''' steps changes which result is reported. Area2 is checked against the area 2 fields
+    ''' and Area1 against the area 1 fields.
     ''' </summary>
     Private Sub getScanResult(scanData As LocalScanData, checkForSourceArea As Boolean, overridePersonalizationRequirements As Boolean, overrideGreenPassRequirements As Boolean)
 
@@ -435,28 +435,28 @@ Partial Public MustInherit Class LocalDB_Base
                     End If
                 Next
             End If
-            ' A ticket found under another area change is reported as InvalidPass_ForEvent. No
-            ' hit at all gives InvalidPass_ForTimeOrEvent, which DoLocalScan may turn into the
+            ' A ticket found under another area change is reported as NOKWrongAreachange. No
+            ' hit at all gives NOKBarcodeNotFound, which DoLocalScan may turn into the
             ' verified variant.
             If ti IsNot Nothing Then
-                scanData.ScanResult = eScanResult.InvalidPass_ForEvent
+                scanData.ScanResult = eScanResult.NOKWrongAreachange
                 scanData.TicketData = ti
             Else
-                scanData.ScanResult = eScanResult.InvalidPass_ForTimeOrEvent
+                scanData.ScanResult = eScanResult.NOKBarcodeNotFound
             End If
         End If
         '
         ' Then, if we are in an upgrade event and the scan is not an upgrade scan, there is no need
         ' to go ahead ... we reject.
         '
-        If scanData.ScanResult = eScanResult.nop Then
-            If scanData.TicketData.IsUpgradeEvent AndAlso (scanData.ScanAction And eScanAction.Upgrade) = 0 Then
-                scanData.ScanResult = eScanResult.InvalidPass_UpgradeOnly
+        If scanData.ScanResult = eScanResult.NotSet Then
+            If scanData.TicketData.IsUpgradeEvent AndAlso (scanData.ScanAction And eScanAction.UpgradeScan) = 0 Then
+                scanData.ScanResult = eScanResult.NOKUpgradeEvent
             End If
         End If
-        If scanData.ScanResult = eScanResult.nop Then
-            If scanData.TicketData.IsUpgradeEvent = False AndAlso (scanData.ScanAction And eScanAction.Upgrade) > 0 Then
-                scanData.ScanResult = eScanResult.InvalidPass_NoUpgradeEvent
+        If scanData.ScanResult = eScanResult.NotSet Then
+            If scanData.TicketData.IsUpgradeEvent = False AndAlso (scanData.ScanAction And eScanAction.UpgradeScan) > 0 Then
+                scanData.ScanResult = eScanResult.NOKNoUpgradeEvent
             End If
         End If
 
@@ -464,15 +464,15 @@ Partial Public MustInherit Class LocalDB_Base
         ' Then, if the ticket is invalid, we report that. This happens if the ticket data was cancelled,
         ' removed from the DB or tampered with.
         '
-        If scanData.ScanResult = eScanResult.nop AndAlso (scanData.TicketData.Flags And eTicketFlags.TicketDataValid) = eTicketFlags.TicketDataValid Then
+        If scanData.ScanResult = eScanResult.NotSet AndAlso (scanData.TicketData.Flags And eTicketFlags.Cancelled) = eTicketFlags.Cancelled Then
             If (scanData.TicketData.Flags And eTicketFlags.UpgradeTicketToBeRemoved) = eTicketFlags.UpgradeTicketToBeRemoved Then
-                scanData.ScanResult = eScanResult.InvalidPass_UpgradedTicket
+                scanData.ScanResult = eScanResult.NOKCancelled
             ElseIf (scanData.TicketData.Flags And eTicketFlags.EventDeleted) = eTicketFlags.EventDeleted Then
-                scanData.ScanResult = eScanResult.CancelledPass
+                scanData.ScanResult = eScanResult.NOKCancelled
             ElseIf (scanData.TicketData.Flags And eTicketFlags.Cancelled) = eTicketFlags.Cancelled Then
-                scanData.ScanResult = eScanResult.InvalidPass_Cancelled
+                scanData.ScanResult = eScanResult.NOKCancelled
             Else
-                scanData.ScanResult = eScanResult.InvalidPass
+                scanData.ScanResult = eScanResult.NOKCancelled
             End If
         End If
         '
@@ -480,9 +480,9 @@ Partial Public MustInherit Class LocalDB_Base
         ' EventIsActive already checks the Schedule but we need to distinguish between active and inactive
         ' here to be able to give out a meaningful result.
         '
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             If scanData.TicketData.EventIsActive = False Then
-                scanData.ScanResult = eScanResult.EventInactive
+                scanData.ScanResult = eScanResult.NOKEventNotActivated
                 ' The active window is reported only if both of its bounds are later than
                 ' DEFAULTNULLDATE.
                 If scanData.TicketData.EventActiveFromUTC > DEFAULTNULLDATE AndAlso scanData.TicketData.EventActiveUntilUTC > DEFAULTNULLDATE Then
@@ -496,30 +496,30 @@ Partial Public MustInherit Class LocalDB_Base
         ' This must happen before the other checks because otherwise the terminal direction setting would be
         ' subordinated to everything else.
         '
-        If scanData.ScanResult = eScanResult.nop Then
-            If scanData.CheckRulesFor = LocalScanData.eScanDirection.StartScan AndAlso (scanData.TicketData.Flags And eTicketFlags.EntryDenied) = eTicketFlags.EntryDenied Then
-                scanData.ScanResult = eScanResult.WrongDirection
-            ElseIf scanData.CheckRulesFor = LocalScanData.eScanDirection.EndScan AndAlso (scanData.TicketData.Flags And eTicketFlags.ExitDenied) = eTicketFlags.ExitDenied Then
-                scanData.ScanResult = eScanResult.WrongDirection
+        If scanData.ScanResult = eScanResult.NotSet Then
+            If scanData.CheckRulesFor = LocalScanData.eScanDirection.Area2 AndAlso (scanData.TicketData.Flags And eTicketFlags.RuleBlockedAccessToArea2) = eTicketFlags.RuleBlockedAccessToArea2 Then
+                scanData.ScanResult = eScanResult.NOKWrongEntrance
+            ElseIf scanData.CheckRulesFor = LocalScanData.eScanDirection.Area1 AndAlso (scanData.TicketData.Flags And eTicketFlags.RuleBlockedAccessToArea1) = eTicketFlags.RuleBlockedAccessToArea1 Then
+                scanData.ScanResult = eScanResult.NOKWrongEntrance
             End If
         End If
         '
         '   We then determine the terminal direction
         '
-        If scanData.ScanResult = eScanResult.nop AndAlso (scanData.TicketData.Flags And eTicketFlags.TerminalDirectionDefined) = eTicketFlags.TerminalDirectionDefined Then
-            ' With TerminalDirectionAreaTwoToOne only EndScan passes this step; without it
-            ' only StartScan passes.
-            If (scanData.TicketData.Flags And eTicketFlags.TerminalDirectionAreaTwoToOne) = eTicketFlags.TerminalDirectionAreaTwoToOne Then
+        If scanData.ScanResult = eScanResult.NotSet AndAlso (scanData.TicketData.Flags And eTicketFlags.RuleOnlyPermitsOneWay) = eTicketFlags.RuleOnlyPermitsOneWay Then
+            ' With RuleOnlyHitsWhenAreasReverted only Area1 passes this step; without it
+            ' only Area2 passes.
+            If (scanData.TicketData.Flags And eTicketFlags.RuleOnlyHitsWhenAreasReverted) = eTicketFlags.RuleOnlyHitsWhenAreasReverted Then
                 ' A -> B ; A = area1, B = area2
-                If scanData.CheckRulesFor = LocalScanData.eScanDirection.StartScan Then
+                If scanData.CheckRulesFor = LocalScanData.eScanDirection.Area2 Then
                     ' Checking for area to area2
-                    scanData.ScanResult = eScanResult.WrongScanInDirection
+                    scanData.ScanResult = eScanResult.NOKWrongEntrance
                 End If
             Else
                 ' A <- B ; A = area1, B = area2
-                If scanData.CheckRulesFor = LocalScanData.eScanDirection.EndScan Then
+                If scanData.CheckRulesFor = LocalScanData.eScanDirection.Area1 Then
                     ' Checking for area to area1
-                    scanData.ScanResult = eScanResult.WrongScanInDirection
+                    scanData.ScanResult = eScanResult.NOKWrongEntrance
                 End If
             End If
         End If
@@ -528,16 +528,16 @@ Partial Public MustInherit Class LocalDB_Base
         ' We know that area if a scan has been performed.
         ' Otherwise, we cannot be sure the client has every scan from this ticket.
         '
-        If scanData.ScanResult = eScanResult.nop AndAlso scanData.TicketData.curAreaID = scanData.WantedTargetAreaID Then
+        If scanData.ScanResult = eScanResult.NotSet AndAlso scanData.TicketData.curAreaID = scanData.WantedTargetAreaID Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     If Not (scanData.TicketData.MultipleEntriesArea1) Then
-                        scanData.ScanResult = eScanResult.ReEntryNotPermitted
+                        scanData.ScanResult = eScanResult.NOKAlreadyInTargetArea
                         scanData.ValidFromUTC = scanData.TicketData.LastEntryArea1UTC
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If Not (scanData.TicketData.MultipleEntriesArea2) Then
-                        scanData.ScanResult = eScanResult.ReEntryNotPermitted
+                        scanData.ScanResult = eScanResult.NOKAlreadyInTargetArea
                         scanData.ValidFromUTC = scanData.TicketData.LastEntryArea2UTC
                     End If
             End Select
@@ -545,26 +545,26 @@ Partial Public MustInherit Class LocalDB_Base
         '
         '   If we don't know by the last entry area, then check by the tracking switch
         '
-        If scanData.ScanResult = eScanResult.nop AndAlso checkForSourceArea AndAlso (scanData.TicketData.Flags And eTicketFlags.AreaTrackingOff) = 0 AndAlso scanData.TicketData.curAreaID <> 0 Then
+        If scanData.ScanResult = eScanResult.NotSet AndAlso checkForSourceArea AndAlso (scanData.TicketData.Flags And eTicketFlags.RuleIsFromAnySourceArea) = 0 AndAlso scanData.TicketData.curAreaID <> 0 Then
             ' To pass we need to either be in that source area, or do not know the current area (we will check when we work it off)
             If scanData.TicketData.curAreaID <> scanData.WantedSourceAreaID Then
                 ' We don't know for sure the terminal is in the right area (with absolute certainty). We have to try!
                 ' First of all, there is the special case we are already in the targetArea:
                 If scanData.TicketData.curAreaID = scanData.WantedTargetAreaID Then
                     Select Case scanData.CheckRulesFor
-                        Case LocalScanData.eScanDirection.EndScan
+                        Case LocalScanData.eScanDirection.Area1
                             If Not (scanData.TicketData.MultipleEntriesArea1) Then
-                                scanData.ScanResult = eScanResult.InvalidPass_AreaMismatch
+                                scanData.ScanResult = eScanResult.NOKNotBeenInSourceArea
                             End If
-                        Case LocalScanData.eScanDirection.StartScan
+                        Case LocalScanData.eScanDirection.Area2
                             If Not (scanData.TicketData.MultipleEntriesArea2) Then
-                                scanData.ScanResult = eScanResult.InvalidPass_AreaMismatch
+                                scanData.ScanResult = eScanResult.NOKNotBeenInSourceArea
                             End If
                     End Select
                 Else
                     ' A ticket known to be in an area that is neither the source nor the
                     ' target is rejected.
-                    scanData.ScanResult = eScanResult.InvalidPass_AreaMismatch
+                    scanData.ScanResult = eScanResult.NOKNotBeenInSourceArea
                 End If
             End If
         End If
@@ -574,15 +574,15 @@ Partial Public MustInherit Class LocalDB_Base
         ' (Either because of retries when encountering exceptions or because there is more than one ticket pass to be considered).
         ' So we check for recent scans in this session
         '
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     If scanData.TicketData.ScanHistoryArea1.ScanWouldExceedMaxScansPerInterval(scanData.TicketData.LastEntryArea1UTC) Then
-                        scanData.ScanResult = eScanResult.ReentryOverflow
+                        scanData.ScanResult = eScanResult.NOKTooManyIntervalEntries
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If scanData.TicketData.ScanHistoryArea2.ScanWouldExceedMaxScansPerInterval(scanData.TicketData.LastEntryArea2UTC) Then
-                        scanData.ScanResult = eScanResult.ReentryOverflow
+                        scanData.ScanResult = eScanResult.NOKTooManyIntervalEntries
                     End If
             End Select
         End If
@@ -590,60 +590,60 @@ Partial Public MustInherit Class LocalDB_Base
         '
         ' Then, if the pass is locally known to be empty, we return that.
         '
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     ' A limit of 0 means unlimited. For example, MaxTotalScansArea1 3 with
                     ' EntriesInArea1 3 gives Empty.
                     If scanData.TicketData.MaxTotalScansArea1 > 0 AndAlso scanData.TicketData.EntriesInArea1 >= scanData.TicketData.MaxTotalScansArea1 Then
-                        scanData.ScanResult = eScanResult.Empty
+                        scanData.ScanResult = eScanResult.NOKTooManyTotalEntries
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If scanData.TicketData.MaxTotalScansArea2 > 0 AndAlso scanData.TicketData.EntriesInArea2 >= scanData.TicketData.MaxTotalScansArea2 Then
-                        scanData.ScanResult = eScanResult.Empty
+                        scanData.ScanResult = eScanResult.NOKTooManyTotalEntries
                     End If
             End Select
         End If
         '
         '   Then, if the ticket is already expired, report that.
         '
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     ' Expiry counts from the first entry into the area and needs both a
                     ' positive limit and a set first entry. For example, with a 90-minute
                     ' limit and a first entry at 10:00 UTC, a scan at 11:30 or later is
                     ' Expired with ValidToUTC 11:30.
                     If scanData.TicketData.ValidAfterFirstScanArea1_min > 0 AndAlso scanData.TicketData.FirstEntryArea1UTC > DEFAULTNULLDATE Then
                         If DateTime.UtcNow.Subtract(scanData.TicketData.FirstEntryArea1UTC).TotalMinutes >= scanData.TicketData.ValidAfterFirstScanArea1_min Then
-                            scanData.ScanResult = eScanResult.Expired
+                            scanData.ScanResult = eScanResult.NOKValidityExpired
                             scanData.ValidToUTC = scanData.TicketData.FirstEntryArea1UTC.AddMinutes(scanData.TicketData.ValidAfterFirstScanArea1_min)
                         End If
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If scanData.TicketData.ValidAfterFirstScanArea2_min > 0 AndAlso scanData.TicketData.FirstEntryArea2UTC > DEFAULTNULLDATE Then
                         If DateTime.UtcNow.Subtract(scanData.TicketData.FirstEntryArea2UTC).TotalMinutes >= scanData.TicketData.ValidAfterFirstScanArea2_min Then
-                            scanData.ScanResult = eScanResult.Expired
+                            scanData.ScanResult = eScanResult.NOKValidityExpired
                             scanData.ValidToUTC = scanData.TicketData.FirstEntryArea2UTC.AddMinutes(scanData.TicketData.ValidAfterFirstScanArea2_min)
                         End If
                     End If
             End Select
         End If
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     ' TotalDays is fractional, so a limit of 1 day ends exactly 24 hours after
                     ' the first entry, not at the end of a calendar day.
                     If scanData.TicketData.ValidAfterFirstScanArea1_days > 0 AndAlso scanData.TicketData.FirstEntryArea1UTC > DEFAULTNULLDATE Then
                         If DateTime.UtcNow.Subtract(scanData.TicketData.FirstEntryArea1UTC).TotalDays >= scanData.TicketData.ValidAfterFirstScanArea1_days Then
-                            scanData.ScanResult = eScanResult.Expired
+                            scanData.ScanResult = eScanResult.NOKValidityExpired
                             scanData.ValidToUTC = scanData.TicketData.FirstEntryArea1UTC.AddDays(scanData.TicketData.ValidAfterFirstScanArea1_days)
                         End If
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If scanData.TicketData.ValidAfterFirstScanArea2_days > 0 AndAlso scanData.TicketData.FirstEntryArea2UTC > DEFAULTNULLDATE Then
                         If DateTime.UtcNow.Subtract(scanData.TicketData.FirstEntryArea2UTC).TotalDays >= scanData.TicketData.ValidAfterFirstScanArea2_days Then
-                            scanData.ScanResult = eScanResult.Expired
+                            scanData.ScanResult = eScanResult.NOKValidityExpired
                             scanData.ValidToUTC = scanData.TicketData.FirstEntryArea2UTC.AddDays(scanData.TicketData.ValidAfterFirstScanArea2_days)
                         End If
                     End If
@@ -654,15 +654,15 @@ Partial Public MustInherit Class LocalDB_Base
         ' There's still possibility that we can learn that from ranges we got (later, not now)
         '
 
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     ' And binds tighter than Or, so this reads as (from set And from in the
                     ' future) Or (until set And until passed). Both sides are always
                     ' evaluated.
                     If validDate(scanData.TicketData.ValidFromArea1UTC) And scanData.TicketData.ValidFromArea1UTC > DateTime.UtcNow Or
                         validDate(scanData.TicketData.ValidUntilArea1UTC) And scanData.TicketData.ValidUntilArea1UTC < DateTime.UtcNow Then
-                        scanData.ScanResult = eScanResult.InvalidPass_ForTime
+                        scanData.ScanResult = eScanResult.NOKRuleIntervalMissmatch
                         ' Only the bound that was actually violated is written to ValidFromUTC
                         ' or ValidToUTC.
                         If validDate(scanData.TicketData.ValidFromArea1UTC) AndAlso scanData.TicketData.ValidFromArea1UTC > DateTime.UtcNow Then
@@ -672,10 +672,10 @@ Partial Public MustInherit Class LocalDB_Base
                             scanData.ValidToUTC = scanData.TicketData.ValidUntilArea1UTC
                         End If
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If validDate(scanData.TicketData.ValidFromArea2UTC) And scanData.TicketData.ValidFromArea2UTC > DateTime.UtcNow Or
                         validDate(scanData.TicketData.ValidUntilArea2UTC) And scanData.TicketData.ValidUntilArea2UTC < DateTime.UtcNow Then
-                        scanData.ScanResult = eScanResult.InvalidPass_ForTime
+                        scanData.ScanResult = eScanResult.NOKRuleIntervalMissmatch
                         If validDate(scanData.TicketData.ValidFromArea2UTC) AndAlso scanData.TicketData.ValidFromArea2UTC > DateTime.UtcNow Then
                             scanData.ValidFromUTC = scanData.TicketData.ValidFromArea2UTC
                         End If
@@ -686,9 +686,9 @@ Partial Public MustInherit Class LocalDB_Base
             End Select
         End If
         ' Then we check the TimeOfDayInterval restrictions . If we are within these, we can tell that locally, too!!
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             Select Case scanData.CheckRulesFor
-                Case LocalScanData.eScanDirection.EndScan
+                Case LocalScanData.eScanDirection.Area1
                     ' IntValue 0 means the ticket has no time-of-day restriction for this
                     ' area.
                     If scanData.TicketData.ValidInTimeOfDayIntervalArea1.IntValue > 0 Then
@@ -716,10 +716,10 @@ Partial Public MustInherit Class LocalDB_Base
                         If Not (inInterval) Then
                             scanData.ValidFromUTC = tFrom.ToUniversalTime
                             scanData.ValidToUTC = tUntil.ToUniversalTime
-                            scanData.ScanResult = eScanResult.InvalidPass_ForTime
+                            scanData.ScanResult = eScanResult.NOKRuleIntervalMissmatch
                         End If
                     End If
-                Case LocalScanData.eScanDirection.StartScan
+                Case LocalScanData.eScanDirection.Area2
                     If scanData.TicketData.ValidInTimeOfDayIntervalArea2.IntValue > 0 Then
                         Dim inInterval As Boolean = False
                         Dim tFrom As DateTime = scanData.TicketData.ValidInTimeOfDayIntervalArea2.TimeFrom
@@ -738,25 +738,25 @@ Partial Public MustInherit Class LocalDB_Base
                         If Not (inInterval) Then
                             scanData.ValidFromUTC = tFrom.ToUniversalTime
                             scanData.ValidToUTC = tUntil.ToUniversalTime
-                            scanData.ScanResult = eScanResult.InvalidPass_ForTime
+                            scanData.ScanResult = eScanResult.NOKRuleIntervalMissmatch
                         End If
                     End If
             End Select
         End If
 
         ' Only proceed if the scan is OK, then check the permission requirements
-        If scanData.ScanResult = eScanResult.nop Then
+        If scanData.ScanResult = eScanResult.NotSet Then
             ' Upgrade validation runs only after every other local check has passed.
             CheckUpgradeTicketScan(scanData)
         End If
         ' Check if the scan is OK so far. If yes, set it to Ok.
         ' We can tell this scan result immediatelly because we did all checks locally.
-        If scanData.ScanResult = eScanResult.nop Then
-            ' ScanAction is compared for equality here, not as a bit mask, so VerificationOnly
+        If scanData.ScanResult = eScanResult.NotSet Then
+            ' ScanAction is compared for equality here, not as a bit mask, so CommitmentNecessary
             ' combined with other bits takes the Else branch.
-            If scanData.ScanAction = eScanAction.VerificationOnly Then
+            If scanData.ScanAction = eScanAction.CommitmentNecessary Then
                 'Non-committing scans can never be Pending or OK. We just test if they would work
-                scanData.ScanResult = eScanResult.ScanPending
+                scanData.ScanResult = eScanResult.OKPleaseCommit
                 scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
             Else
                 ' _MAXSPINS is the result this method assigns to a scan that passed every
@@ -765,25 +765,26 @@ Partial Public MustInherit Class LocalDB_Base
             End If
         End If
 
-        ' DemandConfirmation turns a passing result into ScanPending, so the scan is recorded
+        ' DemandConfirmation turns a passing result into OKPleaseCommit, so the scan is recorded
         ' only after CommitLocalScan.
         If TransDef.scanIsOK(scanData.ScanResult) AndAlso scanData.TicketData.DemandConfirmation Then
-            scanData.ScanResult = eScanResult.ScanPending
+            scanData.ScanResult = eScanResult.OKPleaseCommit
             scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
         End If
         ' Personalization requirement handling
         '
         If overridePersonalizationRequirements = False AndAlso
             TransDef.scanIsOK(scanData.ScanResult) AndAlso
-            (scanData.TicketData.PersonalizationSettings And ePersonalizationSetting.Personalization_Required) = ePersonalizationSetting.Personalization_Required Then
-            ' The scan stays OK in two cases: the ticket is personalized without
-            ' ConfirmScan_To_CancelPersonalization, or its personalization was cancelled
-            ' without ConfirmScan_To_Personalize. Every other case becomes ScanPending.
-            If (scanData.TicketData.PersonalizationStatus And ePersonalizationStatus.Personalized) = 0 OrElse
-                (scanData.TicketData.PersonalizationSettings And ePersonalizationSetting.ConfirmScan_To_CancelPersonalization) = ePersonalizationSetting.ConfirmScan_To_CancelPersonalization Then
-                If (scanData.TicketData.PersonalizationStatus And ePersonalizationStatus.PersonalizationCancelled) = 0 OrElse
-                    (scanData.TicketData.PersonalizationSettings And ePersonalizationSetting.ConfirmScan_To_Personalize) = ePersonalizationSetting.ConfirmScan_To_Personalize Then
-                    scanData.ScanResult = eScanResult.ScanPending
+            (scanData.TicketData.PersonalizationSettings And ePersonalizationSettings.PersonalizationChecksEnabled) = ePersonalizationSettings.PersonalizationChecksEnabled Then
+            ' The scan stays OK in two cases: the ticket is personalized on site without
+            ' OnSitePersonalizationMandatoryWhenAlreadyPersonalized, or it is pre-personalized
+            ' without OnSitePersonalizationMandatoryWhenPrePersonalized. Every other case becomes
+            ' OKPleaseCommit.
+            If (scanData.TicketData.PersonalizationStatus And ePersonalizationStatus.OnSitePersonalized) = 0 OrElse
+                (scanData.TicketData.PersonalizationSettings And ePersonalizationSettings.OnSitePersonalizationMandatoryWhenAlreadyPersonalized) = ePersonalizationSettings.OnSitePersonalizationMandatoryWhenAlreadyPersonalized Then
+                If (scanData.TicketData.PersonalizationStatus And ePersonalizationStatus.PrePersonalized) = 0 OrElse
+                    (scanData.TicketData.PersonalizationSettings And ePersonalizationSettings.OnSitePersonalizationMandatoryWhenPrePersonalized) = ePersonalizationSettings.OnSitePersonalizationMandatoryWhenPrePersonalized Then
+                    scanData.ScanResult = eScanResult.OKPleaseCommit
                     scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
                 End If
 
@@ -793,12 +794,12 @@ Partial Public MustInherit Class LocalDB_Base
         '
         If overrideGreenPassRequirements = False AndAlso
             TransDef.scanIsOK(scanData.ScanResult) AndAlso
-            (scanData.TicketData.GreenPassSettings And eGreenPassSetting.GreenPass_Required) = eGreenPassSetting.GreenPass_Required Then
+            (scanData.TicketData.GreenPassSettings And eGreenPassSettings.GreenPass_Required) = eGreenPassSettings.GreenPass_Required Then
             ' A required green pass keeps the scan pending unless a green certificate was
             ' presented and ConfirmScan is not set.
-            If (scanData.TicketData.GreenPassStatus And eGreenPassStatus.GreenCertificatePresented) = 0 OrElse
-                (scanData.TicketData.GreenPassSettings And eGreenPassSetting.ConfirmScan) = eGreenPassSetting.ConfirmScan Then
-                scanData.ScanResult = eScanResult.ScanPending
+            If (scanData.TicketData.GreenPassStatus And eGreenPassStatus.OnSiteGreenPassed) = 0 OrElse
+                (scanData.TicketData.GreenPassSettings And eGreenPassSettings.ConfirmScan) = eGreenPassSettings.ConfirmScan Then
+                scanData.ScanResult = eScanResult.OKPleaseCommit
                 scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
             End If
         End If
@@ -810,7 +811,7 @@ Partial Public MustInherit Class LocalDB_Base
     ''' DemandSamePL, must also share its price level.
     ''' </summary>
     Private Sub CheckUpgradeTicketScan(scanData As LocalScanData)
-        If (scanData.ScanAction And eScanAction.Upgrade) = eScanAction.Upgrade AndAlso scanData.TicketData.IsUpgradeEvent Then
+        If (scanData.ScanAction And eScanAction.UpgradeScan) = eScanAction.UpgradeScan AndAlso scanData.TicketData.IsUpgradeEvent Then
             ' We have to check if the upgrade ticket is valid for this ticket
             Dim tix As List(Of LocalTicketInfo) = GetTicketInfoByBarcode(scanData.EncNonce, scanData.UpgradeTicketBarcode, scanData.AreaChange.AreachangeID)
             Dim uts As New LocalTicketInfo
@@ -820,10 +821,10 @@ Partial Public MustInherit Class LocalDB_Base
             End If
             uts = tix(0)
             If uts.UpgradeServerEventID <> scanData.TicketData.ServerEventID Then
-                scanData.ScanResult = eScanResult.InvalidPass_UpgradeWrongEvent
+                scanData.ScanResult = eScanResult.NOKUpgradeEventDoesntMatch
             Else
                 If uts.DemandSamePL AndAlso uts.PriceLevel <> scanData.TicketData.PriceLevel Then
-                    scanData.ScanResult = eScanResult.InvalidPass_UpgradeWrongPriceLevel
+                    scanData.ScanResult = eScanResult.NOKUpgradePLDoesntMatch
                 End If
             End If
         End If
@@ -833,7 +834,7 @@ Partial Public MustInherit Class LocalDB_Base
     '
     Private Sub insertScanList(scanDataList As List(Of LocalScanData), instanceName As String)
         For Each scanData As LocalScanData In scanDataList
-            RegisterScan(scanData, 0, instanceName, "", ePersonalizationStatus.nop, eGreenPassStatus.nop, "")
+            RegisterScan(scanData, 0, instanceName, "", ePersonalizationStatus.unset, eGreenPassStatus.unset, "")
         Next
     End Sub
 
@@ -857,7 +858,7 @@ Partial Public MustInherit Class LocalDB_Base
 
     ' Commit Shared Medium - Allows Multiple Tickets to enter with one ticket scan
     '
-    Public Sub CommitSharedMediumScan(trO As Transaction, curAreaChange As ClientSession.AreaChange, allAreaChangeIDs() As Integer, checkSourceArea As Boolean, instanceName As String)
+    Public Sub CommitSharedMediumScan(trO As Transaction, curAreaChange As ClientSession.AreaChange, allAreaChangeIDs() As Integer, checkSourceArea As Boolean, instanceName As String) Implements ILocalStore.CommitSharedMediumScan
         Dim elementsTX As List(Of SharedMediumElementTX) = trO.getAll(Of SharedMediumElementTX)
         Dim scanList As New List(Of LocalScanData)
         ' Every element is re-evaluated locally and must match the result, scan text and flags
@@ -865,13 +866,13 @@ Partial Public MustInherit Class LocalDB_Base
         ' result stores none of them.
         For Each element As SharedMediumElementTX In elementsTX
 
-            ' Only elements reported as _MAXSPINS or ScanPending may be committed; anything
+            ' Only elements reported as _MAXSPINS or OKPleaseCommit may be committed; anything
             ' else means the transmitted and local ticket models differ.
-            If element.SharedMediumElementRX.result <> _MAXSPINS AndAlso element.SharedMediumElementRX.result <> eScanResult.ScanPending Then
-                Throw New EVACException(EVACException.eErrorCode.TicketModelMismatch)
+            If element.SharedMediumElementRX.result <> _MAXSPINS AndAlso element.SharedMediumElementRX.result <> eScanResult.OKPleaseCommit Then
+                Throw New EVACException(EVACException.eErrorCode.SharedMediumScan_cannot_commit_NOK_scans)
             End If
             Dim elementScanTX = element.SharedMediumElementRX.GetScanTX()
-            Dim scanData As New LocalScanData(elementScanTX, curAreaChange, allAreaChangeIDs, trO.Header.terminalNr, instanceName, "", ePersonalizationStatus.nop, eGreenPassStatus.nop, "")
+            Dim scanData As New LocalScanData(elementScanTX, curAreaChange, allAreaChangeIDs, trO.Header.terminalNr, instanceName, "", ePersonalizationStatus.unset, eGreenPassStatus.unset, "")
             scanData.TicketData = GetTicketInfoByServerTicketIDAndAreaChangeID(elementScanTX.EncNonce, element.SharedMediumElementRX.ServerTicketID, curAreaChange.AreachangeID)
             ' The overrides are forced on, as in prepareSharedMediumScan, so the recomputed
             ' result is comparable to the one sent.
@@ -886,7 +887,7 @@ Partial Public MustInherit Class LocalDB_Base
                 sb.Append(element.SharedMediumElementRX.result.ToString & " transmitted, " & localScanRX.result.ToString & " locally" & vbCrLf)
                 sb.Append(SerDes.deSerStr(element.SharedMediumElementRX.scanText) & " transmitted, " & SerDes.deSerStr(localScanRX.scanText) & " locally" & vbCrLf)
                 sb.Append(CType(element.SharedMediumElementRX.scanFlags, Integer).ToString & " transmitted, " & CType(localScanRX.scanFlags, Integer).ToString & " locally" & vbCrLf)
-                Throw New EVACException(EVACException.eErrorCode.ScanCommitFailureAfterRelogon, sb.ToString)
+                Throw New EVACException(EVACException.eErrorCode.SharedMediumScan_Result_differs, sb.ToString)
             End If
             element.SharedMediumElementRX.result = _MAXSPINS
             scanList.Add(scanData)
@@ -895,7 +896,7 @@ Partial Public MustInherit Class LocalDB_Base
         Dim commitRX As New SharedMediumCommitRX
         ' CommitedPersons counts every element that was inserted.
         commitRX.CommitedPersons = scanList.Count
-        trO.changePayLoad(eTransType.SharedMediumCommitRX, commitRX)
+        trO.changePayLoad(eTransType.sharedMediumScan, commitRX)
     End Sub
     Private Function validDate(inpDateUTC As DateTime) As Boolean
         ' Nothing (DateTime.MinValue) and any date at or before DEFAULTNULLDATE count as
@@ -1324,7 +1325,7 @@ Partial Public MustInherit Class LocalDB_Base
         End Try
     End Function
 
-    Public Function GetSyncedEventList(domainID As Integer) As List(Of TransDef.ClientSyncDLEventRX)
+    Public Function GetSyncedEventList(domainID As Integer) As List(Of TransDef.ClientSyncDLEventRX) Implements ILocalStore.GetSyncedEventList
         RequestOwnership(eDBContextOwner.Other)
         Try
             Return GetEventList_Internal(domainID)
@@ -1351,7 +1352,7 @@ Partial Public MustInherit Class LocalDB_Base
             End If
         End SyncLock
     End Function
-    Public Function GetCurrentActiveLocalEventIDs() As List(Of Integer) Implements ILocalStore.GetCurrentActiveLocalEventIDs
+    Public Function GetCurrentActiveLocalEventIDs() As List(Of Integer)
         Dim rv As New List(Of Integer)
         For Each ev As TransDef.ClientSyncDLEventRX In GetEventList_Internal(0)
             If ev.ActiveByFlagOrSchedule Then
@@ -1396,7 +1397,7 @@ Partial Public MustInherit Class LocalDB_Base
     End Property
     Private Shared ReadOnly _SharedEventListDict As New Dictionary(Of Integer, String)
     Private ReadOnly _PrivateEventListDict As Dictionary(Of Integer, String)
-    Public Property StoredEventListHash(domainID As Integer) As String
+    Public Property StoredEventListHash(domainID As Integer) As String Implements ILocalStore.StoredEventListHash
         Get
             ' A domain without a stored hash reads as "", so it never matches a non-empty
             ' hash.
@@ -1505,7 +1506,7 @@ Partial Public MustInherit Class LocalDB_Base
         Next
         Return True
     End Function
-    Public Function TwoFactorKeyMatch(tfkIdentifier As Integer) As Boolean
+    Public Function TwoFactorKeyMatch(tfkIdentifier As Integer) As Boolean Implements ILocalStore.TwoFactorKeyMatch
         For Each ev As TransDef.ClientSyncDLEventRX In GetEventList_Internal(0)
             If ev.TwoFactorKeyIdentifier = tfkIdentifier Then
                 Return True
@@ -1593,7 +1594,7 @@ Partial Public MustInherit Class LocalDB_Base
         ' 12, and 1 of 3 gives 33.
         rv.Percentage = If(totalTickets = 0, 100, CInt(100 * ticketsInArea / totalTickets))
         ' With percentage visibility, only the percentage is filled.
-        If visibility <> TransDef.eEntryStatsVisibility.percentage Then
+        If visibility <> TransDef.eEntryStatsVisibility.PercentageOnly Then
             rv.TotalTickets = totalTickets
             rv.TicketsInArea = ticketsInArea
         End If
@@ -1601,7 +1602,7 @@ Partial Public MustInherit Class LocalDB_Base
     End Function
     Public Function GetCurrentEntries(areaChangeID As Integer, targetAreaID As Integer, forInfoOnly As Boolean, visibility As TransDef.eEntryStatsVisibility) As CurrentEntries Implements ILocalStore.GetCurrentEntries
         ' notAllowed returns Nothing, not an empty result.
-        If visibility = TransDef.eEntryStatsVisibility.notAllowed Then
+        If visibility = TransDef.eEntryStatsVisibility.None Then
             Return Nothing
         End If
         If forInfoOnly Then
@@ -1650,7 +1651,7 @@ Partial Public MustInherit Class LocalDB_Base
             GiveBackOwnership(eDBContextOwner.Synchronization)
         End Try
     End Sub
-    Public ReadOnly Property PriorityDBActionOngoing As Boolean Implements ILocalStore.PriorityDBActionOngoing
+    Public ReadOnly Property PriorityDBActionOngoing As Boolean
         Get
             Return _PriorityDBActionOngoing
         End Get

@@ -58,7 +58,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
         {
             // OnStart also runs when the user comes back from a system settings screen, which this
             // optional handler reacts to.
-            Services.DevicePermissionService.ReturnedFromSettings?.Invoke();
+            UnifiedApp.Services.DevicePermissionService.ReturnedFromSettings?.Invoke();
             base.OnStart();
         }
 
@@ -136,7 +136,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
             // Request code 1 ends the session and restarts the app from the splash screen.
             if (requestCode == 1)
             {
-                Services.SessionService.ShutdownSession();
+                UnifiedApp.Services.SessionService.ShutdownSession();
 
                 Intent intent = new Intent(Application.Context, typeof(SplashActivity));
                 // CancelCurrent replaces any restart intent still pending from an earlier session

@@ -2,6 +2,7 @@ using Xamarin.Essentials;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.OrientationService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 {
     /// <summary>

@@ -3,6 +3,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using System.Collections.Generic;
 using System.IO;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.TranslationFile))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 {
     public class TranslationFile : ITranslationFileService

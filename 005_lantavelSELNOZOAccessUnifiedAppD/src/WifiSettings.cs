@@ -15,6 +15,7 @@ using Xamarin.Essentials;
 using AlertDialog = AndroidX.AppCompat.App.AlertDialog;
 using NetworkInfo = Android.Net.NetworkInfo;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.WifiSettings))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 {
     /// <summary>
@@ -26,8 +27,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
         public event EventHandler<WiFiNetworkSettingsModel> OnStateChanged;
 
         /// <summary>
-        /// Poll count for DoWork, at one poll per second, giving about 10 seconds. Events carry
-        /// _timeout - 1, which is 9.
+        /// Poll count for DoWork, at one poll per second, giving about 10 seconds. Its events carry
+        /// the seconds left, _timeout - i, down to 0; the network callbacks carry _timeout - 1 (0 once
+        /// the request is unavailable).
         /// </summary>
         private int _timeout = 10;
         private WiFiNetworkSettingsModel _settings;
@@ -62,7 +64,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                 NetworkUnavailable = () =>
                 {
                     _state = WiFiNetworkState.Unknown;
-                    Callback();
+                    // The request has ended without a network, so no time is left to wait.
+                    OnStateChanged?.Invoke(this, new WiFiNetworkSettingsModel(_settings.NetworkName, _state, 0));
                 },
                 NetworkBlocked = (nw, blocked) =>
                 {
@@ -181,7 +184,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                     // The state is sampled before the one-second sleep and reported after it.
                     SetNetworkStatus();
                     Thread.Sleep(1000);
-                    OnStateChanged?.Invoke(this, new WiFiNetworkSettingsModel(_settings.NetworkName, _state, _timeout - 1));
+                    OnStateChanged?.Invoke(this, new WiFiNetworkSettingsModel(_settings.NetworkName, _state, _timeout - i));
                     if (_state == WiFiNetworkState.Connected)
                     {
                         break;

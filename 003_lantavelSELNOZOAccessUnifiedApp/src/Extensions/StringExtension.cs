@@ -156,7 +156,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
 		/// <returns></returns>
         internal static string EmptyOrValue(this string str, string val)
         {
-            // Returns val for null, "" for an empty string, and val for any other string.
+            // Returns val for null, "" for an empty string, and the string itself otherwise.
             if (str == null)
             {
                 return val;
@@ -165,7 +165,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
             {
                 return "";
             }
-            return val;
+            return str;
         }
     }
 }

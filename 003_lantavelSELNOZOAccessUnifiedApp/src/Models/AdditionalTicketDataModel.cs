@@ -1,5 +1,5 @@
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.selnozo.access.TransObjects.HealthCheck;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
@@ -414,16 +414,16 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             {
                 if (Personalization.HasErrors)
                 {
-                    PersonalizationStatus = TransDef.ePersonalizationStatus.PersonalizationNotOK;
+                    PersonalizationStatus = TransDef.ePersonalizationStatus.OnSiteIncompleteDataOverridden;
                 }
                 else
                 {
-                    PersonalizationStatus = TransDef.ePersonalizationStatus.PersonalizationOK;
+                    PersonalizationStatus = TransDef.ePersonalizationStatus.OnSitePersonalized;
                 }
             }
             else
             {
-                PersonalizationStatus = TransDef.ePersonalizationStatus.Invalid;
+                PersonalizationStatus = TransDef.ePersonalizationStatus.unset;
             }
         }
 
@@ -441,7 +441,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
                 }
                 else
                 {
-                    GreenPassStatus = eGreenPassStatus.OK;
+                    GreenPassStatus = eGreenPassStatus.Success;
                 }
             }
             else

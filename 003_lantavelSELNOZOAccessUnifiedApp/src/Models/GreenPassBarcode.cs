@@ -231,13 +231,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             IsGreenPassScanEnabled = ((settings & eGreenPassSettings.GreenPassScanEnabled) > 0);
             IsGreenPassScanDisabled = ((settings & eGreenPassSettings.GreenPassScanDisabled) > 0);
             IsOverrideEnabled = ((settings & eGreenPassSettings.OverrideEnabled) > 0);
-            IsExternalApiUsed = ((settings & eGreenPassSettings.ExternalApiUsed) > 0);
+            IsExternalApiUsed = ((settings & eGreenPassSettings.UseApiFallback) > 0);
             IsApiFailureOverrideEnabled = ((settings & eGreenPassSettings.ApiFailureOverrideEnabled) > 0);
             IsMissingTestCriteriaOverrideEnabled = ((settings & eGreenPassSettings.MissingTestCriteriaOverrideEnabled) > 0);
             IsLifeBrainAllowed = ((settings & eGreenPassSettings.IsLifeBrainAllowed) > 0);
             // The RocDoc flag is only logged; it is not kept on the object.
             var allowsRocDoc = ((settings & eGreenPassSettings.IsRocDocApiEnabled) > 0);
-            IsAllProvidersAllowed = ((settings & eGreenPassSettings.IsAllProvidersAllowed) > 0);
+            IsAllProvidersAllowed = ((settings & eGreenPassSettings.AcknowledgeAllIssuers) > 0);
 
             _settings = settings;
             _details = details;
@@ -415,21 +415,21 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
                 case eGreenPassCheckResult.RESULT_FAIL:
                     HasErrors = true;
                     return result.Translate();
-                case eGreenPassCheckResult.RESULT_CRITERIA_OK:
+                case eGreenPassCheckResult.valid:
                     HasErrors = false;
                     return result.Translate();
                 case eGreenPassCheckResult.RESULT_FAIL_DATE_WRONG_RANGE:
-                case eGreenPassCheckResult.RESULT_FAIL_DATE_PAST_DUE:    
+                case eGreenPassCheckResult.expired:    
                     SetProofDateText();
                     HasErrors = true;
                     return result.Translate();
                 // These cases all show the same generic "does not match criteria" text instead of
                 // their own.
                 case eGreenPassCheckResult.RESULT_OK_BUT_NOT_VALID_UNTIL:
-                case eGreenPassCheckResult.RESULT_FAIL_BACKENDSERVICES:
-                case eGreenPassCheckResult.RESULT_FAIL_ALTERED:
+                case eGreenPassCheckResult.apiError:
+                case eGreenPassCheckResult.publicKeyError:
                 case eGreenPassCheckResult.RESULT_FAIL_VACCINE_OR_TESTTYPE_CANNOT_BE_DETERMINED:
-                case eGreenPassCheckResult.RESULT_FAIL_VACCINE_INVALID_BUT_VACCINATED:
+                case eGreenPassCheckResult.vaccineNotAcknowledged:
                 case eGreenPassCheckResult.RESULT_FAIL_VACCINE_INVALID_AND_NOT_VACCINATED:
                 case eGreenPassCheckResult.RESULT_FAIL_QR_CODE_INVALID:
                     SetProofDateText();
@@ -452,15 +452,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             var validityTimeStamp = _data.TestDateUTC.ToLocalTime();
             try
             {
-                if (_data.TypeOfProof == eGreenPassTypeOfProof.Test_Antibody)
+                if (_data.TypeOfProof == eGreenPassTypeOfProof.Antibody_Test)
                 {
                     validityTimeStamp = validityTimeStamp.Add(_details.AntiBodyTestAge_TimeSpan);
                 }
-                if (_data.TypeOfProof == eGreenPassTypeOfProof.Test_Ag)
+                if (_data.TypeOfProof == eGreenPassTypeOfProof.Antigen_Test)
                 {
                     validityTimeStamp = validityTimeStamp.Add(_details.AntigenTestAge_TimeSpan);
                 }
-                if (_data.TypeOfProof == eGreenPassTypeOfProof.Test_PCR)
+                if (_data.TypeOfProof == eGreenPassTypeOfProof.PCR_Test)
                 {
                     validityTimeStamp = validityTimeStamp.Add(_details.PCRTestAge_TimeSpan);
                 }

@@ -1,9 +1,9 @@
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.selnozo.access.TransObjects.HealthCheck;
-using lantavel.selnozo.access.TransObjects.TransDef;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 using System;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Models
@@ -15,7 +15,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
     public class IniData : IClientSettings
     {
         public eScanMode ScanMode { get; set; }
-        public eLanguage Language { get; set; } = eLanguage.Char0_English_USA_;
+        public eLanguage Language { get; set; } = eLanguage.en;
         public string UserName { get; set; } = "";
         public string ServerURL { get; set; } = "";
         public string LastServerURL { get; set; } = "";
@@ -26,7 +26,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
         public DateTime? ConfigurationValid { get; set; } = null;
         public DateTime? LastEventsSyncUTC { get; set; } = null;
         public int SyncInterval_s { get; set; } = 10;
-        public eSyncMode syncMode { get; set; } = eSyncMode.FullSync;
+        public eSyncMode syncMode { get; set; } = eSyncMode.auto;
         public bool acousticResponse { get; set; } = true;
         /// <summary>
         /// Default symbologies and credentials come from the services each time an instance is

@@ -1,4 +1,3 @@
-using lantavel.SELNOZO.Access.UnifiedApp.Services.Logging;
 using System;
 using System.Threading;
 

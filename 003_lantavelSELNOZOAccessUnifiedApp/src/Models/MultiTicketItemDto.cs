@@ -1,4 +1,4 @@
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using Xamarin.Forms;
 using lantavel.SELNOZO.Access.UnifiedApp.Styles;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;

@@ -141,6 +141,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 
         public string DeviceLabelText => TranslateExtension.Translate("Device");
 
+        public string DeleteButtonText => TranslateExtension.Translate("DeleteConfig");
+
 		/// <summary>
 		/// Key "ConfigScan" is translated here like the other labels.
 		/// </summary>

@@ -1,5 +1,6 @@
 using Plugin.Permissions;
 using Plugin.Permissions.Abstractions;
+using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 {

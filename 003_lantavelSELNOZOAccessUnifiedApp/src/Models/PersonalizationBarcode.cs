@@ -301,14 +301,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
         /// </summary>
         internal void ApplySettings(ePersonalizationSettings settings)
         {
-            IsFirstNameNecessary = (settings & ePersonalizationSettings.IsFirstnameNecessary) > 0;
-            IsLastNameNecessary = (settings & ePersonalizationSettings.IsLastnameNecessary) > 0;
-            IsEMailNecessary = (settings & ePersonalizationSettings.IsEMailNecesarry) > 0;
-            IsPhoneNecessary = (settings & ePersonalizationSettings.IsPhonenumberNecessary) > 0;
-            IsZIPNecessary = (settings & ePersonalizationSettings.IsZIPNecessary) > 0;
-            IsCountryCodeNecessary = (settings & ePersonalizationSettings.IsCountryCodeNecessary) > 0;
-            IsStreetNecessary = (settings & ePersonalizationSettings.IsStreetNecessary) > 0;
-            IsCityNecessary = (settings & ePersonalizationSettings.IsCityNecessary) > 0;
+            IsFirstNameNecessary = (settings & ePersonalizationSettings.FirstName_Necessary) > 0;
+            IsLastNameNecessary = (settings & ePersonalizationSettings.LastName_Necessary) > 0;
+            IsEMailNecessary = (settings & ePersonalizationSettings.EMail_Necessary) > 0;
+            IsPhoneNecessary = (settings & ePersonalizationSettings.Phone_Necessary) > 0;
+            IsZIPNecessary = (settings & ePersonalizationSettings.ZIP_Necessary) > 0;
+            IsCountryCodeNecessary = (settings & ePersonalizationSettings.Country_Necessary) > 0;
+            IsStreetNecessary = (settings & ePersonalizationSettings.Street_Necessary) > 0;
+            IsCityNecessary = (settings & ePersonalizationSettings.City_Necessary) > 0;
             CheckForErrors();
         }
 

@@ -1,4 +1,4 @@
-using SELNOZO.Access.TransObjects;
+using lantavel.selnozo.access.TransObjects;
 
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;

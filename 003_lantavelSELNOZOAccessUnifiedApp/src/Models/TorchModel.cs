@@ -1,4 +1,3 @@
-using lantavel.SELNOZO.Access.UnifiedApp.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;

@@ -3,7 +3,7 @@ using System;
 using SELNOZO.Access.LocalDB_Standard;
 
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.TransDef;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 
@@ -82,7 +82,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
       catch (Exception e)
       {
         Logger.Instance.Error("LoginService.ServerLocalLogin : " + e.Message);
-        throw new EVACException(EVACException.eErrorCode.eUnexpectedResponse);
+        throw new EVACException(EVACException.eErrorCode.CL_General_server_error);
       }
     }
 

@@ -2,10 +2,10 @@ using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.TransDef;
-using lantavel.selnozo.access.TransObjects.v53;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 using System;
 using static lantavel.selnozo.access.TransObjects.ClientSession;
+using ScanResult = lantavel.selnozo.access.TransObjects.ClientSession.ScanResult;
 using static lantavel.selnozo.access.TransObjects.TransDef.ClientSyncDLTicketRX_164;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Services
@@ -277,10 +277,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                 }
                 else if (!curSMP.ScanResult.ScanIsOK)
                 {
-                    // Here the whole bracketed text, including the parentheses, is passed to
-                    // Translate, unlike the ticket-type branch, which translates only the result
-                    // name.
-                    ticketData += $" ({curSMP.ScanResult.Result})".Translate(@"ScanResult");
+                    ticketData += " (" + curSMP.ScanResult.Result.ToString().Translate(@"ScanResult") + ")";
                 }
 
                 if (!string.IsNullOrEmpty(customerData))

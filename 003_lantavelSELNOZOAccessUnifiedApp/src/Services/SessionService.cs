@@ -23,6 +23,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         public static INfcService NfcService;
         public static IScanEngine Scanner { get; internal set; }
         public ClientSession Session { get { return _session; } }
+        /// <summary>
+        /// The session if one was built, without creating the service.
+        /// </summary>
+        internal static ClientSession CurrentSession { get { return _session; } }
 
         public SessionService()
         {

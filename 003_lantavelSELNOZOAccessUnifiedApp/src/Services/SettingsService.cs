@@ -11,6 +11,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using TransDef = lantavel.selnozo.access.TransObjects.TransDef;
+using HealthCheck = lantavel.selnozo.access.TransObjects.HealthCheck;
 using eTerminalConfigFlags = lantavel.selnozo.access.TransObjects.TransDef.eTerminalConfigFlags;
 using IConfiguration = lantavel.SELNOZO.Access.UnifiedApp.Abstractions.IClientSettings;
 using Credential = lantavel.SELNOZO.Access.UnifiedApp.Models.Credential;
@@ -36,7 +37,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             }
         }
 
-        internal static bool IsInfoModeEnabled => Singleton<SettingsService>.Instance.Config.InfoModeALlowance != TransDef.eInfoModeAllowance.None;
+        internal static bool IsInfoModeEnabled => Singleton<SettingsService>.Instance.Config.InfoModeALlowance != TransDef.eInfoModeAllowance.scanModeOnly;
 
         /// <summary>
         /// A PIN of zero counts as not enrolled.
@@ -99,7 +100,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         {
             get
             {
-                return Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.VALIDATE_GreenPass);
+                return Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.CheckGreenPassInstantly);
             }
         }
 
@@ -108,7 +109,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             get
             {
                 return Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(
-                    eTerminalConfigFlags.VALIDATE_PersonalizationCodes);
+                    eTerminalConfigFlags.ValidateCheckinInstantly);
             }
         }
 
@@ -117,7 +118,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             get
             {
                 return Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(
-                    eTerminalConfigFlags.TERMINAL_CountingSupport);
+                    eTerminalConfigFlags.CountingModeEnabled);
             }
         }
 
@@ -142,12 +143,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             get
             {
                 var enumerableList = new List<BarcodeType>();
-                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.VALIDATE_GreenPass))
+                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.CheckGreenPassInstantly))
                 {
                     enumerableList.Add(BarcodeType.GreenPass);
                 }
 
-                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.VALIDATE_PersonalizationCodes))
+                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.ValidateCheckinInstantly))
                 {
                     enumerableList.Add(BarcodeType.Personalization);
                 }
@@ -161,7 +162,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             get
             {
                 var enumerableList = new List<BarcodeType>();
-                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.AUTOCOMMIT_GreenPass))
+                if (Singleton<SettingsService>.Instance.TerminalConfigFlags.HasFlag(eTerminalConfigFlags.AutoCommitValidGreenPass))
                 {
                     enumerableList.Add(BarcodeType.GreenPass);
                 }
@@ -180,7 +181,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                 Singleton<SettingsService>.Instance.Config.InfoModeActive = value ||
                                                                             Singleton<SettingsService>.Instance.Config
                                                                                 .InfoModeALlowance ==
-                                                                            TransDef.eInfoModeAllowance.Default;
+                                                                            TransDef.eInfoModeAllowance.infoModeOnly;
                 Singleton<SettingsService>.Instance.SaveConfig();
             }
         }
@@ -323,7 +324,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             {
                 try
                 {
-                    if (!_session.Initialized)
+                    if (!_session.IsInitialized)
                     {
                         return "";
                     }
@@ -403,9 +404,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         {
             switch (Config.ScanEngine)
             {
-                case (TransDef.eScanEngine.ZXING):
+                case (TransDef.eScanEngine.Default):
                     return ScanEngineType.ZXing;
-                case (TransDef.eScanEngine.SCANDIT):
+                case (TransDef.eScanEngine.Scandit):
                     return ScanEngineType.Scandit;
                 default:
                     return ScanEngineType.NotSet;
@@ -419,9 +420,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                 case Device.Android:
                     return TransDef.eClientOSType.Android;
                 case Device.iOS:
-                    return TransDef.eClientOSType.IOS;
+                    return TransDef.eClientOSType.iOS;
                 default:
-                    return TransDef.eClientOSType.Unknown;
+                    return TransDef.eClientOSType.unknown;
             }
         }
 
@@ -455,7 +456,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             var intClientVersion = GetClientVersion();
             var settings = new ClientSettings
             {
-                ClientKind = TransDef.eClientKind.ClientKind_ClientSWR2_BarcodeScanner_SCT,
+                ClientKind = TransDef.eClientKind.AccessApp,
                 Language = Config.Language,
                 LocalDBPath = Path.Combine(ConfigConstants.GLOBAL_PATH, "LocalDB.sqlite"),
                 ServerUri = GetUri(),
@@ -629,14 +630,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
 
             // Visible leaves the user's current info-mode choice alone. Default forces info mode
             // on and None forces it off.
-            if (Config.InfoModeALlowance != TransDef.eInfoModeAllowance.Visible)
+            if (Config.InfoModeALlowance != TransDef.eInfoModeAllowance.scanModeAndInfoMode)
             {
-                if (Config.InfoModeALlowance == TransDef.eInfoModeAllowance.Default)
+                if (Config.InfoModeALlowance == TransDef.eInfoModeAllowance.infoModeOnly)
                 {
                     Config.InfoModeActive = true;
                 }
 
-                if (Config.InfoModeALlowance == TransDef.eInfoModeAllowance.None)
+                if (Config.InfoModeALlowance == TransDef.eInfoModeAllowance.scanModeOnly)
                 {
                     Config.InfoModeActive = false;
                 }

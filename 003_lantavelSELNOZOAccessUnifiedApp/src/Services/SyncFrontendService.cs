@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage;
 

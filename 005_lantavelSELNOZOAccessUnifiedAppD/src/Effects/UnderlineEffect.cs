@@ -2,6 +2,8 @@ using Android.Content;
 using Android.Graphics.Drawables;
 using Xamarin.Forms.Platform.Android;
 
+[assembly: Xamarin.Forms.ResolutionGroupName("lantavel")]
+[assembly: Xamarin.Forms.ExportEffect(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Effects.UnderlineEffect), "UnderlineEffect")]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Effects
 {
     public class UnderlineEffect : PlatformEffect

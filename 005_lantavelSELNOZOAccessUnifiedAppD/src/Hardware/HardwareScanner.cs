@@ -4,6 +4,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using Xamarin.Essentials;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Hardware.HardwareScanner))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Hardware
 {
 	/// <summary>

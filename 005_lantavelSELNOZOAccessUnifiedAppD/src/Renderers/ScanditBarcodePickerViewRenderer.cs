@@ -1,3 +1,5 @@
+[assembly: Xamarin.Forms.ExportRenderer(typeof(lantavel.SELNOZO.Access.UnifiedApp.Controls.ScanditScannerView), typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers.ScanditBarcodePickerViewRenderer))]
+
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
 {
     using System;
@@ -141,7 +143,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
         {
             try
             {
-                if (ScannerStatus == ScannerStatus.Running)
+                if (ScannerStatus.HasFlag(ScannerStatus.Running))
                 {
                     barcodePicker?.PauseScanning();
                     ScannerStatus = ScannerStatus.Paused | ScannerStatus.Working;
@@ -260,7 +262,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
         /// <param name="symbologySettings">symbology settings</param>
         private void SetSymbologySettings(ISymbologySettings symbologySettings)
         {
-            foreach (SymbologyInfo symbologyInfo in symbologySettings.Symbologies)
+            foreach (ISymbologyInfo symbologyInfo in symbologySettings.Symbologies)
             {
                 switch (symbologyInfo.Symbology)
                 {
@@ -384,7 +386,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
         /// </summary>
         /// <param name="symbology">symbology => SymbologyQr</param>
         /// <param name="settings">Symbology Settings</param>
-        private void SetSymbologyProperties(int symbology, SymbologyInfo settings)
+        private void SetSymbologyProperties(int symbology, ISymbologyInfo settings)
         {
             try
             {

@@ -11,6 +11,7 @@ using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
 using View = Xamarin.Forms.View;
 
+[assembly: Xamarin.Forms.ExportRenderer(typeof(lantavel.SELNOZO.Access.UnifiedApp.Controls.SoftScanButton), typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers.SoftScanButtonRenderer))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
 {
     /// <summary>

@@ -14,19 +14,20 @@ using Android.Views;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 
+[assembly: Xamarin.Forms.ExportRenderer(typeof(lantavel.SELNOZO.Access.UnifiedApp.Controls.ZXingScannerView), typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers.ZXingScanViewRenderer))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
 {
     /// <summary>
     /// Custom Implementation of the zxing.net-mobile nuget
     /// </summary>
-    public class ZXingScanViewRenderer : ViewRenderer<ZXingScannerView, ZSurfaceView>
+    public class ZXingScanViewRenderer : ViewRenderer<ZXingScannerView, ZXingSurfaceView>
     {
         protected ZXingScannerView formsView;
         public ScannerStatus ScannerStatus { get; private set; }
 
         private readonly Context _context;
         private MobileBarcodeScanningOptions _options;
-        private ZSurfaceView _surface;
+        private ZXingSurfaceView _surface;
         private ISymbologySettings _symbologySettings;
 
         /// <summary>
@@ -59,7 +60,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
                 // the options instance that SetSymbologies replaces.
                 SetSymbologies(settings);
 
-                _surface = new ZSurfaceView(Android.App.Application.Context, _options);
+                _surface = new ZXingSurfaceView(Android.App.Application.Context, _options);
 
                 SetNativeControl(_surface);
 

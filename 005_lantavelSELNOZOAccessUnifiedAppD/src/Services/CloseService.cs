@@ -3,11 +3,11 @@ using Android.Content;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
-using lantavel.SELNOZO.Access.UnifiedApp.Services.Scanning;
 using System.Threading.Tasks;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.CloseService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class CloseService : ICloseApplication
@@ -29,7 +29,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                     {
                         SessionService.ShutdownSession();
                         Singleton<SettingsService>.Instance.SaveConfig();
-                    });
+                    }).Wait();
                 }
                 catch
                 {
@@ -63,7 +63,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                     {
                         SessionService.ShutdownSession();
                         Singleton<SettingsService>.Instance.SaveConfig();
-                    });
+                    }).Wait();
                 }
                 catch
                 {

@@ -2,6 +2,7 @@ using Android.App;
 using Android.Provider;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.DeviceIdService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class DeviceIdService : IDeviceId

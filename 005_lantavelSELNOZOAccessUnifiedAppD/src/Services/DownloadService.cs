@@ -13,6 +13,7 @@ using System.Threading.Tasks;
 using Xamarin.Essentials;
 using OS = Android.OS;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.DownloadService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class DownloadService : IDownloadService

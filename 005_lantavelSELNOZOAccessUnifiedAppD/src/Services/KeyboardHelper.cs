@@ -4,6 +4,7 @@ using Android.Views.InputMethods;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using Xamarin.Essentials;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.KeyboardHelper))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class KeyboardHelper : IKeyboardHelper

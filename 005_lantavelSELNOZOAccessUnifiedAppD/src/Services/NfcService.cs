@@ -12,6 +12,7 @@ using Application = Android.App.Application;
 using Nfc = Android.Nfc;
 using Tag = Android.Nfc.Tag;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.NfcService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class NfcService : INfcService
@@ -100,8 +101,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 {
                     ErrorReceived?.Invoke(
                         new EvacScannerException(
-                            scanEngineType: ScanEngineType.NFC,
-                            code: ScannerErrorCode.NfcTagInvalid));
+                            engineType: ScanEngineType.NFC,
+                            errorCode: ScannerErrorCode.NfcTagInvalid));
                     return;
                 }
 
@@ -115,9 +116,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 ErrorReceived?.Invoke(
                     new EvacScannerException(
-                        scanEngineType: ScanEngineType.NFC,
-                        code: ScannerErrorCode.NfcException,
-                        innerException: exc));
+                        engineType: ScanEngineType.NFC,
+                        errorCode: ScannerErrorCode.NfcException,
+                        innerexception: exc));
                 Log.Error(Constants.APP_TAG, $"NfcService.TagReceived - Error {exc.Message}");
             }
         }
@@ -152,10 +153,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 }
 
                 Nfc.Tech.Ndef ndefTag = Nfc.Tech.Ndef.Get(tag);
-                if (ndefTag == null)
-                {
-                    return tagInfo;
-                }
                 var tagInfoResult = new NfcTagInfo(tag.GetId(), ndefTag != null);
                 return tagInfoResult;
             }

@@ -5,12 +5,14 @@ using System;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.NotificationService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class NotificationService : INotification
     {
         public void ShowActionSheet(string title, string cancel, string[] buttons, Action<string> callback)
         {
+            callback = InvokeOnce(callback);
             try
             {
                 Device.BeginInvokeOnMainThread(() =>
@@ -65,6 +67,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
         public void ShowPopUp(string title, string message, string ok, Action callback)
         {
+            callback = InvokeOnce(callback);
             try
             {
                 Device.BeginInvokeOnMainThread(() =>
@@ -91,6 +94,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
         public void ShowQuestion(string title, string message, string ok, string cancel, Action<bool?> callback)
         {
+            callback = InvokeOnce(callback);
             try
             {
                 Device.BeginInvokeOnMainThread(() =>
@@ -139,6 +143,34 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
         public void ShowToast(string message)
         {
             Android.Widget.Toast.MakeText(Platform.CurrentActivity.ApplicationContext, message, Android.Widget.ToastLength.Long).Show();
+        }
+
+        /// <summary>
+        /// A dialog is dismissed after a button or item is chosen too, so the dismiss listener's
+        /// call (null: closed without a choice) only counts when no choice came first.
+        /// </summary>
+        private static Action<T> InvokeOnce<T>(Action<T> callback)
+        {
+            var invoked = 0;
+            return value =>
+            {
+                if (System.Threading.Interlocked.Exchange(ref invoked, 1) == 0)
+                {
+                    callback?.Invoke(value);
+                }
+            };
+        }
+
+        private static Action InvokeOnce(Action callback)
+        {
+            var invoked = 0;
+            return () =>
+            {
+                if (System.Threading.Interlocked.Exchange(ref invoked, 1) == 0)
+                {
+                    callback?.Invoke();
+                }
+            };
         }
 
         private sealed class OnDismissListener : Java.Lang.Object, IDialogInterfaceOnDismissListener

@@ -4,6 +4,7 @@ using Android.OS;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using System;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.PackageInstallSourceService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class PackageInstallSourceService : IPackageInstallSource
@@ -18,7 +19,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                     return Application.Context.PackageManager.GetInstallerPackageName(packageName);
                 }
                 InstallSourceInfo installSourceInfo = Application.Context.PackageManager.GetInstallSourceInfo(packageName);
-                return installSourceInfo.OriginatingPackageName;
+                return installSourceInfo.InstallingPackageName;
             }
             catch (Exception exc)
             {

@@ -2,6 +2,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using Xamarin.Essentials;
 
+[assembly: Xamarin.Forms.Dependency(typeof(lantavel.SELNOZO.Access.UnifiedApp.Droid.Services.SyravioConfigReaderService))]
 namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 {
     public class SyravioConfigReaderService : ISyravioConfigReader

@@ -33,6 +33,16 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models.Enums
         /// <summary>
         ///  No network connectivity has been established.
         /// </summary>
-        Suspended = 0x20                //      SUSPENDED    No network connectivity has been established.
+        Suspended = 0x20,               //      SUSPENDED    No network connectivity has been established.
+
+        /// <summary>
+        ///  The network was not found.
+        /// </summary>
+        NotFound = 0x40,
+
+        /// <summary>
+        ///  No connection was established in time.
+        /// </summary>
+        TimedOut = 0x80
     }
 }

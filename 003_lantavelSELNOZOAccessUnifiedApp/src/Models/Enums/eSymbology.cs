@@ -62,6 +62,29 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models.Enums
         Us4state = 51,
         Us4stateFics = 52,
         Usplanet = 53,
-        Uspostnet = 54
+        Uspostnet = 54,
+        InterleavedTwoOfFiveMod10 = 55,
+        InterleavedTwoOfFiveMod43 = 56,
+        InterleavedTwoOfFiveMod102 = 57,
+        InterleavedTwoOfFiveMod103 = 58,
+
+        // other names of the members above
+        D25 = D2of5,
+        I25 = I2of5,
+        Itf = I2of5,
+        DataMatrix = Datamatrix,
+        Ean = Ean_All,
+        PDF417 = Pdf417,
+        MicroPDF417 = Micropdf,
+        MicroQR = Microqr,
+        MaxiCode = Maxicode,
+        MsiPlessey = Msi,
+        GS1Databar = Gs1Databar,
+        GS1DatabarExpanded = Gs1DatabarExp,
+        GS1DatabarLimited = Gs1DatabarLim,
+        UpcA = Upca,
+        UpcE = Upce0,
+        UpcE1 = Upce1,
+        Unknown = Undefined
     }
 }

@@ -7,6 +7,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models.Enums
     {
         nopass = 0,
         WPA = 1,
-        WEP = 2
+        WEP = 2,
+        nonEncrypted = nopass,
+        psk = WPA
     }
 }

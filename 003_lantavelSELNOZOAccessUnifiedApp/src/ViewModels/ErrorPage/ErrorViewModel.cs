@@ -53,11 +53,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ErrorPage
                     {
                         switch ((exception as EVACException).errorCode)
                         {
-                            case EVACException.eErrorCode.LoginFailedShowHardLogin:
+                            case EVACException.eErrorCode.Terminal_In_Use_Send_Hard_Logon:
                                 Model.StatusDescription = "ConfirmHardLogon".Translate();
                                 Model.IsLoginExplicitlyVisible = true;
                                 break;
-                            case EVACException.eErrorCode.UserPasswordExpired:
+                            case EVACException.eErrorCode.Password_Expired:
                                 Model.StatusDescription = "PasswordChangeNeeded".Translate();
                                 Model.IsChangePasswordVisible = true;
                                 break;
@@ -125,7 +125,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ErrorPage
             {
                 // The PIN is cleared on both paths so it is not kept in the model.
                 Model.PIN = "";
-                MessageBoxService.DisplayMessage("Error".Translate(), EVACException.eErrorCode.IncorrectPIN.Translate());
+                MessageBoxService.DisplayMessage("Error".Translate(), EVACException.eErrorCode.CL_Wrong_Settings_Pin.Translate());
             }
             else
             {

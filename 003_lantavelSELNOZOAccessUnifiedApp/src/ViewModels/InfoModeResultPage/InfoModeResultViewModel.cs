@@ -1,5 +1,5 @@
-using lantavel.selnozo.access.TransObjects.ClientSession;
-using lantavel.selnozo.access.TransObjects.TransDef;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
@@ -94,7 +94,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
                     return false;
 
                 var allUnknown = true;
-                ticketInfo?.TicketInfoList?.ForEach(x => allUnknown = allUnknown && x.ScanWouldResultIn == eScanResult.SRI_UNKNOWN_CODE);
+                ticketInfo?.TicketInfoList?.ForEach(x => allUnknown = allUnknown && x.ScanWouldResultIn == eScanResult.NOKBarcodeNotFound);
                 if (!allUnknown)
                     return false;
 
@@ -126,10 +126,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
 
                 //Need to show additional data for non warning results only
                 infoModeSwipePage.ExpectedScanResult = ti.ScanWouldResultIn.ToString().Translate("ScanResult");
-                if (ti.ScanWouldResultIn < eScanResult.SRI_UNKNOWN_CODE)
+                if (ti.ScanWouldResultIn < eScanResult.NOKBarcodeNotFound)
                     return null;
 
-                var isWarningOnly = ti.ScanWouldResultIn == eScanResult.SRI_UNKNOWN_CODE;
+                var isWarningOnly = ti.ScanWouldResultIn == eScanResult.NOKBarcodeNotFound;
 
                 infoModeSwipePage.EventTitle = CryptoService.DeserializeString(ti.EventTitle);
                 infoModeSwipePage.EventDate = isWarningOnly ? "-" : ti.EventDateUTC.ToLocalTime().ToShortDateString();
@@ -150,7 +150,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
 
                 // Ordering of eScanResult matters: values from SRI_MIN_SUCCESS up count as
                 // success.
-                var allGood = ti.ScanWouldResultIn >= eScanResult.SRI_MIN_SUCCESS;
+                var allGood = ti.ScanWouldResultIn >= eScanResult.OK;
                 infoModeSwipePage.ExpectedResultColor = allGood ? StylesHelper.GetTextSuccessColor() : StylesHelper.GetTextErrorColor();
                 // Icon glyph codes; the success and error glyphs also differ from those in
                 // GetScanHistory.
@@ -187,7 +187,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
                         TargetArea = CryptoService.DeserializeString(scanInfo.WantedTargetAreaName)
                     };
 
-                    var allGood = scanInfo.ScanResult >= eScanResult.SRI_MIN_SUCCESS;
+                    var allGood = scanInfo.ScanResult >= eScanResult.OK;
                     infoModeScanHistory.ResultColor = allGood ? StylesHelper.GetTextSuccessColor() : StylesHelper.GetTextErrorColor();
                     infoModeScanHistory.ResultIcon = allGood ? "f058" : "f057";
                     infoModeScanHistory.ResultText = scanInfo.ScanResult.ToString().Translate("ScanResult");

@@ -94,7 +94,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
         }
         /// <summary>
         /// Leaves SessionService.Scanner null when no engine is registered, the engine reports
-        /// NONE, or resolving it throws, so later code only has to test for null.
+        /// Default (no reader found), or resolving it throws, so later code only has to test for null.
         /// </summary>
         private void TryInitializeHardwareScanner()
         {
@@ -107,7 +107,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
                 if (SessionService.Scanner == null)
                     return;
 
-                if (SessionService.Scanner.ScanEngineType == eScanSource.NONE)
+                if (SessionService.Scanner.ScanEngineType == ScanEngineType.Default)
                     SessionService.Scanner = null;
             }
             catch
@@ -233,7 +233,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
 
             if (validUntilDate < DateTime.Now)
             {
-                throw new selnozo.access.TransObjects.EVACException(selnozo.access.TransObjects.EVACException.eErrorCode.CannotProcessRequest);
+                throw new selnozo.access.TransObjects.EVACException(selnozo.access.TransObjects.EVACException.eErrorCode.CL_Config_Expired);
             }
         }
 

@@ -363,14 +363,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
             if (config.BarcodeValidUntil != 0 &&
                 config.BarcodeValidUntilUTC <= DateTime.UtcNow)
             {
-                new ErrorView(new EVACException(EVACException.eErrorCode.ConfigBarcodeExpired)).LoadPage();
+                new ErrorView(new EVACException(EVACException.eErrorCode.CL_Config_Barcode_Expired)).LoadPage();
                 return false;
             }
 
             if (config.ConfigValidUntil != 0 &&
                 config.ConfigValidUntilUTC <= DateTime.UtcNow)
             {
-                new ErrorView(new EVACException(EVACException.eErrorCode.ConfigExpired)).LoadPage();
+                new ErrorView(new EVACException(EVACException.eErrorCode.CL_Config_Expired)).LoadPage();
                 return false;
             }
 

@@ -8,7 +8,6 @@ using System.Windows.Input;
 using Xamarin.Forms;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
-using lantavel.SELNOZO.Access.UnifiedApp.Helpers;
 using System.Threading.Tasks;
 using SessionAreaChange = lantavel.selnozo.access.TransObjects.ClientSession.AreaChange;
 

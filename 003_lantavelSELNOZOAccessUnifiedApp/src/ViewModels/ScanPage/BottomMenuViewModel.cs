@@ -64,9 +64,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             {
                 Model.IsInfoEnabled = SettingsService.IsInfoModeEnabled;
             }
-            // When info mode was saved as active, this call toggles the model flag on, since the
-            // model starts inactive.
-            if (SettingsService.IsInfoModeActive && SettingsService.IsInfoModeEnabled)
+            // When info mode was saved as active and the model is not yet active, this call
+            // toggles the model flag on.
+            if (SettingsService.IsInfoModeActive && SettingsService.IsInfoModeEnabled && !Model.IsInfoActive)
             {
                 OnInfoModeTapped();
             }            

@@ -2,7 +2,6 @@ using lantavel.selnozo.access.TransObjects;
 using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
-using lantavel.SELNOZO.Access.UnifiedApp.Resources;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using lantavel.SELNOZO.Access.UnifiedApp.Views.ErrorPage;
 using lantavel.SELNOZO.Access.UnifiedApp.Views.LoadingPage;
@@ -23,7 +22,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
     /// </summary>
     public class HeaderViewModel
     {
-        private eSyncState _syncStatus = eSyncState.None;
+        private eSyncState _syncStatus = eSyncState.none;
         private ClientSession _session => Singleton<SessionService>.Instance.Session;
         private bool _relogonTriggered = false;
          
@@ -311,12 +310,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         {
             Singleton<Logger>.Instance.Info($"HeaderViewModel.SyncStateChanged : launched, status: {syncState}");
 
-            var isSyncError = syncState == eSyncState.AreaListAccessTokenFailed
-                              || syncState == eSyncState.Stopped;
+            var isSyncError = syncState == eSyncState.errors
+                              || syncState == eSyncState.paused;
 
-            var isSyncing = syncState == eSyncState.Started
-                || syncState == eSyncState.AreaListDownloadFinished
-                || syncState == eSyncState.DeviceConfigAccessFinished;
+            var isSyncing = syncState == eSyncState.errors
+                || syncState == eSyncState.No_Connection
+                || syncState == eSyncState.disabled;
 
             var shouldSyncIconRun = !isSyncError && !isSyncing;
 
@@ -350,7 +349,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             // The Started state with an existing connection is shown as an error look. The None
             // state, like the DeviceConfigAccessFinished state, clears the status text and the
             // icon.
-            if (syncState == eSyncState.Started && _session.ConnectionIsExisting)
+            if (syncState == eSyncState.errors && _session.ConnectionIsExisting)
             {
                 Model.IsSyncStaticImageVisible = true;
                 Model.ConnectionStatus = "Error".Translate("ConnectionApp");
@@ -358,7 +357,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 Model.SyncStatusOK = false;
                 Model.HeaderSyncIcon = "\uf071";
             }
-            if (syncState == eSyncState.AreaListDownloadFinished)
+            if (syncState == eSyncState.No_Connection)
             {
                 Model.IsSyncStaticImageVisible = true;
                 Model.ConnectionStatus = "Disconnected".Translate("ConnectionApp");
@@ -366,7 +365,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 Model.SyncStatusOK = true;
                 Model.HeaderSyncIcon = "\uf2f1";
             }
-            if (syncState == eSyncState.DeviceConfigAccessFinished || syncState == eSyncState.None)
+            if (syncState == eSyncState.disabled || syncState == eSyncState.none)
             {
                 Model.IsSyncStaticImageVisible = true;
                 Model.ConnectionStatus = string.Empty;
@@ -433,8 +432,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
             // The first percentage report moves the stored status from None to NA. Later calls
             // leave it alone.
-            if (_syncStatus == eSyncState.None)
-                _syncStatus = eSyncState.NA;
+            if (_syncStatus == eSyncState.none)
+                _syncStatus = eSyncState.idling;
 
             var newPercentage = percentage / 100f;
             // A repeated percentage maps to the same float and is skipped, for example 45 becomes
@@ -461,10 +460,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
             try
             {
-                var isLocal = (connectionState & eConnectionFlags.IsLocal) > 0;
-                var isLocalConnected = isLocal & (connectionState & eConnectionFlags.Connected) > 0;
-                var isExternal = (connectionState & eConnectionFlags.IsExternal) > 0;
-                var isExternalConnected = isExternal & (connectionState & eConnectionFlags.Svc_UP) > 0;
+                var isLocal = (connectionState & eConnectionFlags.primaryNodeAvailable) > 0;
+                var isLocalConnected = isLocal & (connectionState & eConnectionFlags.primaryConnectionChecked) > 0;
+                var isExternal = (connectionState & eConnectionFlags.secondaryNodeAvailable) > 0;
+                var isExternalConnected = isExternal & (connectionState & eConnectionFlags.secondaryConnectionChecked) > 0;
 
                 // Any local or external flag counts as connected, even without the Connected or
                 // Svc_UP bit. The disconnected look appears only when neither flag is set.

@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 using System.Timers;
 using System.Windows.Input;
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
@@ -73,16 +73,16 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         private void InitTimer()
         {
             Logger.Instance.Info($"ScanResultViewModel.{nameof(InitTimer)} : launched, ScanStatus: {ScanViewModel.ScanStatus}");
-            // A display time of 1 second or less creates no timer here, so the result stays up
-            // until tapped; SetTimer may still create one later when the setting is 0 or more.
-            if (SettingsService.Instance.ScanResultDisplayTime <= 1) { return; }
+            // A negative display time (unlimited) creates no timer, so the result stays up until
+            // tapped.
+            if (SettingsService.Instance.ScanResultDisplayTime < 0) { return; }
             _displayTimer = new Timer();
             // The timer fires once per start; each shown result restarts it through
             // OnSetVisibility or ShowLastScannedData.
             _displayTimer.AutoReset = false;
             // The setting is in seconds and Timer.Interval is in milliseconds, so a setting of 5
             // gives 5000.
-            _displayTimer.Interval = SettingsService.Instance.ScanResultDisplayTime * 1000;
+            _displayTimer.Interval = Math.Max(1, SettingsService.Instance.ScanResultDisplayTime * 1000);
             // Removing before adding keeps a single handler attached if this method runs again on
             // the same timer.
             _displayTimer.Elapsed -= DisplayTimer_Elapsed;
@@ -183,9 +183,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
         private void SetTimer(int scanDuration)
         {
-            // When the setting is 0 or 1, InitTimer returns without creating a timer, so a null
-            // timer leads to another InitTimer call on every scan and the interval lines below are
-            // skipped.
+            // The timer is created on first use, and again after an unlimited setting dropped it.
             if (SettingsService.Instance.ScanResultDisplayTime >= 0 && _displayTimer == null)
             {
                 InitTimer();
@@ -203,7 +201,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             // ScanDuration_ms of 800 hides it after 0.8 seconds.
             if (SettingsService.Instance.ScanResultDisplayTime == 0 && _displayTimer != null)
             {
-                _displayTimer.Interval = scanDuration;
+                _displayTimer.Interval = Math.Max(1, scanDuration);
             }
             // Only the interval is set here; the countdown begins when OnSetVisibility(true)
             // starts the timer.
@@ -279,7 +277,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             if (last == null || SessionScanResult == null) { return false; }
 
             var hasTheSameCode = last.Barcode.Equals(SessionScanResult.Barcode);
-            var hasDoubleScanResult = SessionScanResult.Result == TransDef.eScanResult.ts_DOUBLE;
+            var hasDoubleScanResult = SessionScanResult.Result == TransDef.eScanResult.NOKDoubleScan;
             // A warning is raised only when the same barcode comes in again and the server
             // reported it as a double scan.
             if (!hasTheSameCode || !hasDoubleScanResult) { return false; }
@@ -462,7 +460,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                     error = new Exception("Error could not be parsed!");
                 }
                 var message = error is EvacScannerException exception ?
-                    exception.errorCode.Translate() :
+                    exception.GetErrorCode().Translate() :
                     error.Message;
                 // The same message shows only once unless repeats are asked for; EVAC errors are
                 // always shown again.

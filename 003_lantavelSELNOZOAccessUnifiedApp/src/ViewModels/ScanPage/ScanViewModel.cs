@@ -4,7 +4,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
-using lantavel.SELNOZO.Access.UnifiedApp.Controls.Scanner;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
@@ -106,7 +105,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 Singleton<Services.Logger>.Instance.Info("ScanViewModel.RelogonTrigger");
 
                 Model.UpdatePageFlags();
-                ScannerView.RefreshCameraView?.Invoke();
+                Controls.Scanner.RefreshCameraView?.Invoke();
 
                 AreaChangesViewModel.Relogon?.Invoke();
                 BottomMenuViewModel.Relogon?.Invoke();

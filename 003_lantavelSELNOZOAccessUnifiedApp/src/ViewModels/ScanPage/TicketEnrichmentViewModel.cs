@@ -7,9 +7,10 @@ using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
+using ScanResult = lantavel.selnozo.access.TransObjects.ClientSession.ScanResult;
 using lantavel.selnozo.access.TransObjects.HealthCheck;
-using lantavel.selnozo.access.TransObjects.TransDef;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 using Xamarin.Forms;
 using System.Timers;
 
@@ -605,8 +606,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             try
             {
                 Logger.Instance.Info($"TicketEnrichment.CancelScan : manually {manually}");
-                SessionService.Instance.Session.CancelTurnstileScan(ScanResultViewModel.SessionScanResult, manually ? eCancelScanReason.Manually : eCancelScanReason.AutoUndeterminedState);
-                ScanResultViewModel.SessionScanResult.OverwriteScanResult(manually ? eScanResult.Cancel : eScanResult.No_Access);
+                SessionService.Instance.Session.CancelTurnstileScan(ScanResultViewModel.SessionScanResult, manually ? eCancelScanReason.Manually : eCancelScanReason.Timeout);
+                ScanResultViewModel.SessionScanResult.OverwriteScanResult(manually ? eScanResult.NOKNotEnteredCanceled : eScanResult.NOKNotEnteredClientTimeout);
             }
             catch (Exception ex)
             {

@@ -4,7 +4,6 @@ using System.Runtime.CompilerServices;
 using System.Windows.Input;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
-using lantavel.SELNOZO.Access.UnifiedApp.Utilities;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 

@@ -240,7 +240,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
 
         private static void GotToConfigPage()
         {
-            PageExtension.LoadConfigPage(isSubpage: false, showNotification: true);
+            PageExtension.LoadConfigPage(forceLoadManualEntry: false, openAsModal: false);
         }
 
         //chbx_settings_power_saving_mode_tapped
@@ -355,6 +355,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
         private void OnScreenRotateTapped()
         {
             DeviceOrientation orientation = SessionService.OrientationService.GetOrientation();
+            // The choice is stored, so the rotation is restored at the next start.
+            Model.IsRotated = !Model.IsRotated;
 
             if (Model.IsRotated)
             {
@@ -372,7 +374,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                 // After a wrong PIN the field is cleared so the next attempt starts empty. The PIN
                 // view stays open.
                 Model.PIN = "";
-                MessageBoxService.DisplayMessage("Error".Translate(), selnozo.access.TransObjects.EVACException.eErrorCode._16016.Translate());
+                MessageBoxService.DisplayMessage("Error".Translate(), selnozo.access.TransObjects.EVACException.eErrorCode.CL_Wrong_Settings_Pin.Translate());
                 return;
             }
 

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Windows.Input;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;

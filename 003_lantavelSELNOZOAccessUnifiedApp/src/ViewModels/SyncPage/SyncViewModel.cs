@@ -2,8 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.ClientSession;
-using lantavel.selnozo.access.TransObjects.EVACException;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.EVACException;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
@@ -114,7 +114,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SyncPage
                 //start syncfrontend
                 Singleton<SyncFrontendService>.Instance.StartSyncFrontend();
 
-                bool isFastSyncMode = Singleton<SettingsService>.Instance.Config.syncMode == eSyncMode.SyncModeFast;
+                bool isFastSyncMode = Singleton<SettingsService>.Instance.Config.syncMode == eSyncMode.auto;
                 bool isLocallyLogon = Singleton<SessionService>.Instance.Session.LocallyLoggedOn;
 
                 // Offline when logged on locally or when not in fast sync mode.
@@ -141,12 +141,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SyncPage
                     return Task.FromResult(true);
                 }
                 TranslateEventList(list);
+                Model.EventCount = list.Count;
                 if (Model.IsOffline)
                 {
                     SetStatus(false);
                     return Task.FromResult(true);
                 }
-                Model.EventCount = list.Count;
                 // If the sync finished before the page appeared, no callbacks are waited for.
                 if (Singleton<SyncFrontendService>.Instance.Percentage >= 100)
                 {
@@ -355,7 +355,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SyncPage
                 Model.PIN = "";
                 MessageBoxService.DisplayMessage(
                     "Error".Translate(),
-                    eErrorCode.InvalidSettingsPin.Translate());
+                    eErrorCode.CL_Wrong_Settings_Pin.Translate());
                 return;
             }
             else

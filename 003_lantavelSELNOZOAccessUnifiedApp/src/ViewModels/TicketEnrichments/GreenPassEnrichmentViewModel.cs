@@ -139,7 +139,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// </summary>
         protected void DeleteDataForPreviousErrorResult()
         {
-            if (Model.HasErrors && _data != null && _checkResult != EnrichmentLib.eGreenPassCheckResult.RequireAdditionalPOC)
+            if (Model.HasErrors && _data != null && _checkResult != EnrichmentLib.eGreenPassCheckResult.additionalProofRequired)
             {
                 _data = null;
             }
@@ -243,7 +243,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                     return false;
                 }
 
-                if (SettingsService.TerminalConfigHasFlag(lantavel.selnozo.access.TransObjects.TransDef.eTerminalConfigFlags.IgnoreTicketInfo) && barcodeType == EnrichmentType)
+                if (SettingsService.TerminalConfigHasFlag(lantavel.selnozo.access.TransObjects.TransDef.eTerminalConfigFlags.DoNotRequireGreenPass) && barcodeType == EnrichmentType)
                 {
                     return false;
                 }
@@ -356,14 +356,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
             switch (result)
             {
-                case EnrichmentLib.eGreenPassCheckResult.Pass:
+                case EnrichmentLib.eGreenPassCheckResult.valid:
                     Model.HasErrors = false;
                     Model.ValidationResultBgColor = StylesHelper.GetSuccessColor();
                     return result.Translate();
 
                 case EnrichmentLib.eGreenPassCheckResult.Unknown:
                 case EnrichmentLib.eGreenPassCheckResult.RequireTicketInfo:
-                case EnrichmentLib.eGreenPassCheckResult.InvalidSignature:
+                case EnrichmentLib.eGreenPassCheckResult.publicKeyError:
                     Model.HasErrors = true;
                     Model.ValidationResultBgColor = StylesHelper.GetErrorColor();
                     return result.Translate();
@@ -371,7 +371,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                 case EnrichmentLib.eGreenPassCheckResult.InvalidDob:
                 case EnrichmentLib.eGreenPassCheckResult.NotValidYetRecovery:
                 case EnrichmentLib.eGreenPassCheckResult.NotValidYetTest:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidYetVac:
+                case EnrichmentLib.eGreenPassCheckResult.vaccineNotValidYet:
                 case EnrichmentLib.eGreenPassCheckResult.NotValidFurtherRecovery:
                 case EnrichmentLib.eGreenPassCheckResult.NotValidTest:
                 case EnrichmentLib.eGreenPassCheckResult.NotValidRecovery:
@@ -379,7 +379,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                     Model.ValidationResultBgColor = StylesHelper.GetErrorColor();
                     return Model.DoesNotMatchCriteria;
 
-                case EnrichmentLib.eGreenPassCheckResult.RequireAdditionalPOC:
+                case EnrichmentLib.eGreenPassCheckResult.additionalProofRequired:
                     Model.HasErrors = true;
                     Model.ValidationResultBgColor = StylesHelper.GetScanResultWarningColor();
                     return Model.RequireAdditionalProofOfHealthTest;
@@ -396,7 +396,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// The order matters here. The type filter comes first, then parsing, then domain or
         /// instant validation when there is no ticket, and finally the ticket settings.
         /// </summary>
-        public void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
+        public virtual void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
         {
             try
             {
@@ -478,11 +478,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
             Logger.Instance.Info("GreenPassEnrichmentViewModel.AcceptScan");
             if (_data == null)
             {
-                _status = EnrichmentLib.eGreenPassStatus.Error;
+                _status = EnrichmentLib.eGreenPassStatus.NotOK;
             }
             else if (Model.HasErrors)
             {
-                _status = EnrichmentLib.eGreenPassStatus.Error;
+                _status = EnrichmentLib.eGreenPassStatus.NotOK;
             }
             else
             {
@@ -507,8 +507,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
                 // _checkResult is not cleared here, so a later RefreshTranslations still renders
                 // the last result.
-                _settings = EnrichmentLib.eGreenPassSettings.None;
-                _status = EnrichmentLib.eGreenPassStatus.NoData;
+                _settings = EnrichmentLib.eGreenPassSettings.Unset;
+                _status = EnrichmentLib.eGreenPassStatus.unset;
 
                 EnrichmentState = TicketEnrichmentState.NotSet;
                 EnrichmentResult = EnrichmentResult.NoErrors;
@@ -609,7 +609,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
             // The UseNoTicketData flag counts only for results other than Pass and
             // RequireTicketInfo.
             var isNotValid = _checkResult == EnrichmentLib.eGreenPassCheckResult.RequireTicketInfo
-                || _checkResult == EnrichmentLib.eGreenPassCheckResult.Pass
+                || _checkResult == EnrichmentLib.eGreenPassCheckResult.valid
                     ? false
                     : ((int)_settings & (int)EnrichmentLib.eGreenPassSettings.UseNoTicketData) > 0;
             

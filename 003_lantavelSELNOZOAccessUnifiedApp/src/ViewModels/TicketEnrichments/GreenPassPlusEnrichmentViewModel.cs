@@ -24,7 +24,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// Unlike the base class, this never uses the domain or instant validation path. It always
         /// goes on to the ticket settings, which do nothing when there is no ticket result.
         /// </summary>
-        public void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
+        public override void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
         {
             try
             {

@@ -1,5 +1,5 @@
 using lantavel.selnozo.access.TransObjects;
-using lantavel.selnozo.access.TransObjects.TransDef;
+using static lantavel.selnozo.access.TransObjects.TransDef;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
@@ -128,7 +128,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 				// terminal does not have the EnrichValidate flag.
 				if (!SettingsService.ValidateInstantlyList.Contains(EnrichmentType))
 					return false;
-				if (SettingsService.TerminalConfigHasFlag(eTerminalConfigFlags.EnrichValidate))
+				if (SettingsService.TerminalConfigHasFlag(eTerminalConfigFlags.DoNotRequireOnSitePersonalization))
 					return false;
 
 				Singleton<Logger>.Instance.Info("PersonalizationEnrichmentViewModel.InstantValidateSettingsApplied");
@@ -209,7 +209,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
 				// The signature is checked only when the settings ask for it and the data carries
 				// one. A missing signature is left to CheckPersonalData to report.
-				if (!HasFlag(_settings, ePersonalizationSettings.PhoneSignature))
+				if (!HasFlag(_settings, ePersonalizationSettings.SignedPhone_Necessary))
 					return result;
 				if (string.IsNullOrEmpty(_data.PhoneSignature))
 					return result;
@@ -220,7 +220,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 				if (result.BaseResult == PersonalizationHelper.ePersonalCheckResult.MissingFields)
 					return result;
 
-				result.BaseResult = PersonalizationHelper.ePersonalCheckResult.SignatureFault;
+				result.BaseResult = PersonalizationHelper.ePersonalCheckResult.InvalidPhoneSignature;
 				return result;
 			}
 			catch (Exception ex)
@@ -239,14 +239,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			// Unknown values fall to default and count as no error.
 			switch (_checkResult.BaseResult)
 			{
-				case PersonalizationHelper.ePersonalCheckResult.UnknownError:
+				case PersonalizationHelper.ePersonalCheckResult.Unset:
 					Model.HasErrors = true;
 					break;
-				case PersonalizationHelper.ePersonalCheckResult.Success:
+				case PersonalizationHelper.ePersonalCheckResult.Valid:
 					Model.HasErrors = false;
 					// On success, the signature info line is cleared when signature checking is
 					// on.
-					if (HasFlag(_settings, ePersonalizationSettings.PhoneSignature))
+					if (HasFlag(_settings, ePersonalizationSettings.SignedPhone_Necessary))
 						Model.PhoneSignatureInfo = null;
 					break;
 				case PersonalizationHelper.ePersonalCheckResult.MissingFields:
@@ -255,7 +255,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 					// settings.
 					SetErrorMessages(_checkResult.MissingFields);
 					break;
-				case PersonalizationHelper.ePersonalCheckResult.SignatureFault:
+				case PersonalizationHelper.ePersonalCheckResult.InvalidPhoneSignature:
 					Model.HasErrors = true;
 					Model.PhoneSignatureError = Model.PhoneSignatureErrorLabel;
 					break;
@@ -355,13 +355,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			{
 				// The status is Empty when no data was parsed, LogicalError when the last check
 				// found errors, and Basic otherwise.
-				_status = ePersonalizationStatus.Empty;
+				_status = ePersonalizationStatus.OnSiteDataCaptureOverridden;
 				return;
 			}
 
 			_status = (Model.HasErrors)
-				? ePersonalizationStatus.LogicalError
-				: ePersonalizationStatus.Basic;
+				? ePersonalizationStatus.OnSiteIncompleteDataOverridden
+				: ePersonalizationStatus.OnSitePersonalized;
 		}
 
 		public void Reset()
@@ -461,7 +461,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			// or is blocked.
 			if (_data == null)
 			{
-				if (HasFlag(_settings, ePersonalizationSettings.Optional))
+				if (HasFlag(_settings, ePersonalizationSettings.SecuMayOverrideDataCapture))
 				{
 					EnrichmentResult = EnrichmentResult.CanOverride;
 					return;
@@ -492,7 +492,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
 			// The Override setting lets the operator continue despite errors. Without it,
 			// continuing is disabled.
-			if (HasFlag(_settings, ePersonalizationSettings.Override))
+			if (HasFlag(_settings, ePersonalizationSettings.SecuMayOverrideIncompleteData))
 			{
 				EnrichmentResult = EnrichmentResult.CanOverride;
 				return;
@@ -502,31 +502,31 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
 		private void ApplyDisplayedFields()
 		{
-			if (HasFlag(_settings, ePersonalizationSettings.DspFirstName))
+			if (HasFlag(_settings, ePersonalizationSettings.FirstName_Necessary))
 				Model.IsFirstNameNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspLastName))
+			if (HasFlag(_settings, ePersonalizationSettings.LastName_Necessary))
 				Model.IsLastNameNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspEmail))
+			if (HasFlag(_settings, ePersonalizationSettings.EMail_Necessary))
 				Model.IsEMailNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspPhone))
+			if (HasFlag(_settings, ePersonalizationSettings.Phone_Necessary))
 				Model.IsPhoneNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.PhoneSignature))
+			if (HasFlag(_settings, ePersonalizationSettings.SignedPhone_Necessary))
 				Model.IsPhoneSignatureNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspStreet))
+			if (HasFlag(_settings, ePersonalizationSettings.Street_Necessary))
 				Model.IsStreetNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspZip))
+			if (HasFlag(_settings, ePersonalizationSettings.ZIP_Necessary))
 				Model.IsZIPNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspCity))
+			if (HasFlag(_settings, ePersonalizationSettings.City_Necessary))
 				Model.IsCityNecessary = true;
 
-			if (HasFlag(_settings, ePersonalizationSettings.DspCountry))
+			if (HasFlag(_settings, ePersonalizationSettings.Country_Necessary))
 				Model.IsCountryCodeNecessary = true;
 		}
 
@@ -550,31 +550,31 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			// Old messages are cleared first, so fields fixed since the last check show no error.
 			ClearErrorMessages();
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspFirstName))
+			if (HasFlag(missingFields, ePersonalizationSettings.FirstName_Necessary))
 				Model.FirstNameError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspLastName))
+			if (HasFlag(missingFields, ePersonalizationSettings.LastName_Necessary))
 				Model.LastNameError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspEmail))
+			if (HasFlag(missingFields, ePersonalizationSettings.EMail_Necessary))
 				Model.EMailError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspStreet))
+			if (HasFlag(missingFields, ePersonalizationSettings.Street_Necessary))
 				Model.StreetError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspPhone))
+			if (HasFlag(missingFields, ePersonalizationSettings.Phone_Necessary))
 				Model.PhoneError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspZip))
+			if (HasFlag(missingFields, ePersonalizationSettings.ZIP_Necessary))
 				Model.ZIPError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspCity))
+			if (HasFlag(missingFields, ePersonalizationSettings.City_Necessary))
 				Model.CityError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.DspCountry))
+			if (HasFlag(missingFields, ePersonalizationSettings.Country_Necessary))
 				Model.CountryCodeError = null;
 
-			if (HasFlag(missingFields, ePersonalizationSettings.PhoneSignature))
+			if (HasFlag(missingFields, ePersonalizationSettings.SignedPhone_Necessary))
 				Model.PhoneSignatureError = Model.PhoneSignatureMissing;
 		}
 

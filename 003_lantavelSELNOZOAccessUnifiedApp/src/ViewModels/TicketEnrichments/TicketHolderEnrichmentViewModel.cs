@@ -1,5 +1,6 @@
 using System;
-using lantavel.selnozo.access.TransObjects.ClientSession;
+using static lantavel.selnozo.access.TransObjects.ClientSession;
+using ScanResult = lantavel.selnozo.access.TransObjects.ClientSession.ScanResult;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;

@@ -166,7 +166,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TutorialPage
                 Singleton<SettingsService>.Instance.ShouldLoadShowIntro = false;
             }
 
-            PageExtension.LoadPage(new LoadingView(loadMainPage: true));
+            PageExtension.LoadPage(new LoadingView(softLogin: true));
         }
         #endregion
     }

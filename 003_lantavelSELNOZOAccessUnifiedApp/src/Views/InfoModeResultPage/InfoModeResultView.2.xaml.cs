@@ -2,6 +2,7 @@ using System.Linq;
 using CarouselView.FormsPlugin.Abstractions;
 using lantavel.SELNOZO.Access.UnifiedApp.Controls;
 using lantavel.SELNOZO.Access.UnifiedApp.Converters;
+using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
@@ -17,13 +18,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
         /// afterwards.
         /// </summary>
         InfoModeResultViewModel _viewModel;
+        CarouselViewControl Carousel;
 
         protected override void OnBindingContextChanged()
         {
             base.OnBindingContextChanged();
             // Cast throws if any item is not a LocationModel, and First throws on an empty source,
             // so an empty carousel source faults here.
-            if(Carousel.ItemsSource == null || Carousel.ItemsSource.Cast<LocationModel>().First() == null) return;
+            if(Carousel?.ItemsSource == null || Carousel.ItemsSource.Cast<InfoModeSwipePage>().First() == null) return;
             
             _viewModel = ((InfoModeResultViewModel) BindingContext);
         }
@@ -43,7 +45,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
                 { "InverseBooleanConverter", new InverseBooleanConverter() }
             };
             SetValue(Xamarin.Forms.PlatformConfiguration.iOSSpecific.Page.UseSafeAreaProperty, true);
-            SetBinding(TitleProperty, "Model.Title");
+            this.SetBinding(TitleProperty, "Model.Title");
             NavigationPage.SetHasNavigationBar(this, true);
             NavigationPage.SetHasBackButton(this, true);
             AutomationId = "PAGE_INFO_MODE";
@@ -106,7 +108,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
             errorLayout.Children.Add(errorLabel);
             layout.Children.Add(errorLayout);
 
-            var carousel = new CarouselViewControl
+            var carousel = Carousel = new CarouselViewControl
             {
                 AutomationId = "CAROUSEL_INFO_MODE_PAGES",
                 ShowIndicators = true,
@@ -123,6 +125,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
             layout.Children.Add(carousel);
 
             Content = layout;
+        }
+
+        private object LoadPageTemplate()
+        {
+            return new InfoModeSwipePageView();
         }
     }
 }

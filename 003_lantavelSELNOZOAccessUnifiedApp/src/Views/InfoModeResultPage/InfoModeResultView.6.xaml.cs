@@ -1,10 +1,13 @@
 using lantavel.SELNOZO.Access.UnifiedApp.Controls;
 using Xamarin.Forms;
 
-namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
+namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 {
-    [global::Xamarin.Forms.Xaml.XamlFilePath("Views\\InfoModeResultPage\\InfoModeResultView.xaml")]
-    public partial class InfoModeResultsView : ContentPage {
+    public partial class InfoModeHistoryResultControl : ContentView {
+
+        public InfoModeHistoryResultControl() {
+            Content = (View)LoadDataTemplate();
+        }
 
         /// <summary>
         /// Looks the key up in the page's own resources first, then in the application's, so a

@@ -7,7 +7,6 @@ using Xamarin.Forms.PlatformConfiguration.iOSSpecific;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Views.LoadingPage
 {
-    [XamlFilePath("Views\\LoadingPage\\LoadingView.xaml")]
     public partial class LoadingView : ContentPage
     {
         private bool _softlogin;

@@ -1,7 +1,7 @@
 using lantavel.SELNOZO.Access.UnifiedApp.Controls;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using static lantavel.SELNOZO.Access.UnifiedApp.Extensions.TranslateExtension;
+using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Views.ScanPage
 {
@@ -41,7 +41,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.ScanPage
 
         protected override bool OnBackButtonPressed()
         {
-            Services.SessionService.CloseAppService?.CloseApplication(Translate("Quit"), Translate("ReallyQuit", "Question"), Translate("Yes"), Translate("No"));
+            Services.SessionService.CloseAppService?.CloseApplication(TranslateExtension.Translate("Quit"), TranslateExtension.Translate("ReallyQuit", "Question"), TranslateExtension.Translate("Yes"), TranslateExtension.Translate("No"));
             // Returning true always consumes the back press; leaving the page only happens through
             // the quit prompt, and nothing happens if CloseAppService is null.
             return true;

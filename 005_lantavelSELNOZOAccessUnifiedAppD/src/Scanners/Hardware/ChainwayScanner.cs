@@ -253,7 +253,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
                     }
 
                     var engine = SoftScan ? ScanEngineType.soft : ScanEngineType.chainway;
-                    IBarcodeModel barcode = new BarcodeModel(engine, receivedDataContainer, barcodeType, DateTime.UtcNow);
+                    IBarcodeModel barcode = new Droid.Models.BarcodeModel(engine, receivedDataContainer, barcodeType, DateTime.UtcNow);
 
                     BarcodeReceived?.Invoke(ScanEngineType.chainway, barcode);
 

@@ -5,7 +5,6 @@ using Xamarin.Forms.Xaml;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Views.ScanPage.Base
 {
-    [XamlFilePath("Views\\ScanPage\\Base\\ScanResultView.xaml")]
     public partial class ScanResultView : ContentView
     {
         /// <summary>

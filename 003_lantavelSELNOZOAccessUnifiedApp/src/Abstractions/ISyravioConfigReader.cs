@@ -1,0 +1,20 @@
+using lantavel.SELNOZO.Access.UnifiedApp.Models;
+
+namespace lantavel.SELNOZO.Access.UnifiedApp.Abstractions
+{
+    /// <summary>
+    /// Reads the configuration an older app left on the device, for migration.
+    /// </summary>
+    public interface ISyravioConfigReader
+    {
+        SyravioConfigData GetData();
+        string GetJSON();
+        float? GetClientKey();
+        bool? GetIsIntroFinished();
+        string GetSelectedAreaChangeName();
+        int? GetDoubleScanTimeout();
+        int? GetResultDisplayTimeout();
+        bool? GetEnergySaveEnabled();
+        bool HasOldConfig();
+    }
+}
