@@ -1,6 +1,7 @@
 // Stand-in for the access server's database: the plain data file (JSON) the server stub
 // answers from. Users, terminals with their terminal config, areas, area changes, events,
-// tickets with validity and entry rules, green pass keys and the client update package.
+// tickets with validity and entry rules, green pass keys, the client update package and the
+// administration items (see AdminStore).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -21,6 +22,8 @@ namespace AccessServerStub
         public List<GreenPassKeyData> GreenPassKeys { get; set; } = new List<GreenPassKeyData>();
         public ClientUpdateData ClientUpdate { get; set; } = new ClientUpdateData();
         public KeyListData KeyLists { get; set; } = new KeyListData();
+        /// <summary>Administration items: domain id (0 for domains and ticket systems) -> item type name -> items.</summary>
+        public Dictionary<int, Dictionary<string, JsonElement[]>> Admin { get; set; } = new Dictionary<int, Dictionary<string, JsonElement[]>>();
         /// <summary>Tickets per clientSync_DL reply.</summary>
         public int SyncPageSize { get; set; } = 200;
         /// <summary>Green pass keys per GreenPassPublicKey reply.</summary>

@@ -62,11 +62,14 @@ namespace AccessServerStub
         public readonly List<ScanRecord> Scans = new List<ScanRecord>();
         /// <summary>Terminal number -> client key of the device logged on there.</summary>
         public readonly Dictionary<int, long> Sessions = new Dictionary<int, long>();
+        /// <summary>The administration items (in memory only).</summary>
+        public readonly AdminStore Admin;
 
         public ServerState(ServerData data, string stateFile)
         {
             Data = data;
             _stateFile = stateFile;
+            Admin = new AdminStore(data.Admin, data.Domain.Id);
             foreach (var t in data.Tickets)
             {
                 Tickets[t.Id] = new TicketState { ElementId = ++_elementCounter };

@@ -130,7 +130,9 @@ namespace AccessServerStub
                 case eTransType.sharedMediumScan: SharedMediumCommit(req, reply, c); break;
                 case eTransType.changePassword: ChangePassword(req, reply, c); break;
                 default:
-                    throw new EVACException(EVACException.eErrorCode.Unknown_transactionType);
+                    if (!_s.Admin.Handle(req, reply, c.User.Rights))
+                        throw new EVACException(EVACException.eErrorCode.Unknown_transactionType);
+                    break;
             }
         }
 

@@ -10,49 +10,7 @@ Imports Xunit
 ''' test starts on a free loopback port with a copy of its sample data.
 ''' </summary>
 Public Class ServerJobsTests
-    Implements IDisposable
-
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "srvjobs-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _server As AccessServer
-    Private ReadOnly _sessions As New List(Of ClientSession)
-
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        File.Copy(Path.Combine(AppContext.BaseDirectory, "data.json"), Path.Combine(_dir, "data.json"))
-        _server = New AccessServer(Path.Combine(_dir, "data.json"))
-        _server.Start(AccessServer.FreePort())
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each s In _sessions
-            s.Shutdown()
-        Next
-        _server.Stop()
-        Try
-            Directory.Delete(_dir, True)
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Private Function Logon(user As String, password As String, terminal As Integer) As ClientSession
-        Dim home As String = Path.Combine(_dir, "client-" & _sessions.Count)
-        Directory.CreateDirectory(home)
-        Dim session As New ClientSession(TransDef.eLanguage.en, False, New List(Of String))
-        _sessions.Add(session)
-        session.InitOrReInitSession(New ClientSettings With {
-            .ServerUri = New Uri(_server.ServiceUrl),
-            .UserCredentials = New ClientSession.UserCredential(user, password, terminal),
-            .ClientKind = TransDef.eClientKind.AccessApp,
-            .ClientOSType = TransDef.eClientOSType.Android,
-            .ClientKey = 4711,
-            .Timeout_ms = 20000,
-            .ConnectionCheckTimeout_ms = 3000,
-            .PersistorFilePath = Path.Combine(home, "LogonData.config"),
-            .MediaPath = Path.Combine(home, "Media"),
-            .LocalDBPath = Path.Combine(home, "LocalDB.sqlite")})
-        session.Logon(False, Nothing, Nothing, False)
-        Return session
-    End Function
+    Inherits ServerTestBase
 
     ''' <summary>Opens the local store as the app does after a logon; sync starts with it.</summary>
     Private Shared Function OpenStore(session As ClientSession) As LocalDB_SQLite
