@@ -10,6 +10,10 @@ namespace ScanditBarcodePicker.Android
     public static class ScanditLicense
     {
         public static string AppKey { get; set; }
+
+        /// <summary>Not a Scandit member. The stand-in has no licence to check keys against, so it takes no key as
+        /// licensed: an unlicensed picker shows the camera and recognises nothing.</summary>
+        internal static bool IsLicensed => false;
     }
 
     public class ScanSettings : Java.Lang.Object
@@ -91,17 +95,21 @@ namespace ScanditBarcodePicker.Android
 
         public event EventHandler<ScanEventArgs> Scan;
 
-        public void StartScanning() { IsScanning = true; IsPaused = false; _all.Clear(); ScanditCamera.Attach(this); }
+        public void StartScanning()
+        {
+            IsScanning = true; IsPaused = false; _all.Clear(); ScanditCamera.Attach(this);
+            if (!ScanditLicense.IsLicensed) global::Android.Util.Log.Warn("ScanditSDK", "The license key is not valid for this app: no codes are recognized.");
+        }
         public void PauseScanning() { if (IsScanning) IsPaused = true; }
         public void ResumeScanning() { if (IsScanning) IsPaused = false; }
         public void StopScanning() { IsScanning = false; IsPaused = false; IsTorchOn = false; ScanditCamera.Detach(this); }
         public void SwitchTorchOn(bool on) { if (IsScanning) IsTorchOn = on; }
         public void ApplyScanSettings(ScanSettings settings) => _settings = settings.Copy();
 
-        /// <summary>Recognises a code in view when scanning runs, the license key is set and its symbology is on.</summary>
+        /// <summary>Recognises a code in view when scanning runs, the app is licensed and its symbology is on.</summary>
         internal bool Recognize(string data, int symbology)
         {
-            if (!IsScanning || IsPaused || string.IsNullOrEmpty(ScanditLicense.AppKey) || !_settings.IsSymbologyEnabled(symbology)) return false;
+            if (!IsScanning || IsPaused || !ScanditLicense.IsLicensed || !_settings.IsSymbologyEnabled(symbology)) return false;
             var code = new Barcode(data, symbology);
             _all.Add(code);
             Scan?.Invoke(this, new ScanEventArgs(new ScanSession { NewlyRecognizedCodes = new List<Barcode> { code }, AllRecognizedCodes = _all.ToList() }));

@@ -27,9 +27,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models.Enums
         Working = 1 << 11,
         Prepared = 1 << 12,
         Failed = 1 << 13,
-        StartedProcessing = 1 << 14,
+        // a camera engine that processes frames is running: pause and shutdown test HasFlag(Running)
+        Processing = Running | 1 << 16,
+        StartedProcessing = Processing,
         StoppedProcessing = 1 << 15,
-        Processing = 1 << 16,
         EngineAction = 1 << 17,
         UnableToStart = 1 << 18,
 

@@ -380,13 +380,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
         private void ConnectWifi(string wifiCode)
         {
             // The SSID and password are pulled out of a Wi-Fi code shaped like
-            // "S:name;P:secret;T:WPA;". They are wrapped in quotes before being handed to the
-            // Wi-Fi settings. If a field is missing, Regex.Match returns an empty match, which
-            // gives "\"\"".
+            // "S:name;P:secret;T:WPA;". They are handed on unquoted: the Wi-Fi settings quote
+            // them where the platform wants it. If a field is missing, Regex.Match returns an
+            // empty match, which gives "".
             var networkName =
-                "\"" + Regex.Match(wifiCode, "(?<=S:)((?:[^;?\"$[\\]+])|(?:\\[\\;,:]))+(?<!\\;)(?=;)") + "\"";
+                Regex.Match(wifiCode, "(?<=S:)((?:[^;?\"$[\\]+])|(?:\\[\\;,:]))+(?<!\\;)(?=;)").ToString();
             var password =
-                "\"" + Regex.Match(wifiCode, "(?<=P:)((?:\\[\\;,:])|(?:[^;]))+(?<!\\;)(?=;)") + "\"";
+                Regex.Match(wifiCode, "(?<=P:)((?:\\[\\;,:])|(?:[^;]))+(?<!\\;)(?=;)").ToString();
             var networkType = Regex.Match(wifiCode, "(?<=T:)[a-zA-Z]+(?=;)").ToString();
 
             if (_wifiSettings != null)

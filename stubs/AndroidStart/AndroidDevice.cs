@@ -1,0 +1,168 @@
+// Stands in for the Android device the app runs on: installs the app from its manifest, starts MainApplication
+// and the launcher activity, runs the main thread's loop, and carries out what a user does on the device
+// (reads a barcode with the device's reader or camera, holds an NFC tag, taps, types, presses back).
+using System;
+using System.IO;
+using System.Linq;
+using Android.App;
+using Android.OS;
+using Android.Runtime;
+using Xamarin.Forms;
+using Xamarin.Forms.Platform.Android;
+using lantavel.SELNOZO.Access.UnifiedApp.Droid;
+
+namespace AndroidStart
+{
+    public sealed class AndroidDevice
+    {
+        private InputView _lastTyped;
+
+        /// <param name="deviceDirectory">The device's storage (app data, preferences, sdcard).</param>
+        /// <param name="hardwareScanner">A Zebra device with its built-in scanner; otherwise a phone that reads barcodes with its camera.</param>
+        public AndroidDevice(string deviceDirectory, bool hardwareScanner)
+        {
+            AndroidHost.DeviceDirectory = deviceDirectory;
+            HardwareScanner = hardwareScanner;
+            if (hardwareScanner)
+            {
+                Build.Manufacturer = "Zebra Technologies";
+                Build.Model = "TC52";
+            }
+        }
+
+        public bool HardwareScanner { get; }
+
+        /// <summary>Installs the app as its manifest says; the manifest's normal permissions are granted now, the dangerous
+        /// ones (camera, storage, location) when the app asks and the user allows. The app's files (LocalApplicationData)
+        /// go to its data folder, as on a device.</summary>
+        public void Install()
+        {
+            AndroidHost.LoadManifest(Path.Combine(AppContext.BaseDirectory, "Properties", "AndroidManifest.xml"));
+            AndroidHost.PackageManager.InstalledPackages[AndroidHost.PackageName] = null; // sideloaded: no installer package
+            string files = Path.Combine(AndroidHost.DataDirectory, "files");
+            Directory.CreateDirectory(files);
+            System.Environment.SetEnvironmentVariable("XDG_DATA_HOME", files);
+        }
+
+        /// <summary>The launcher icon is tapped: the application is created on this thread (the main thread) and the launcher activity started.</summary>
+        public void Launch()
+        {
+            AndroidHost.StartApplication(typeof(MainApplication));
+            Android.App.Application.Context.StartActivity(AndroidHost.LauncherIntent(typeof(MainApplication).Assembly));
+        }
+
+        /// <summary>Runs the main thread's loop for <paramref name="millis"/> ms.</summary>
+        public void Run(int millis) => Looper.MainLooper.RunFor(millis);
+
+        /// <summary>The page the user sees (null while no Forms activity is on top).</summary>
+        public Page VisiblePage => (AndroidHost.CurrentActivity as FormsAppCompatActivity)?.VisiblePage;
+
+        public string ScreenText => Screen.Render(VisiblePage, AndroidHost.Dialogs);
+
+        public string PageText => Screen.Render(VisiblePage, new Dialog[0]);
+
+        public string DialogText => Screen.RenderDialogs(AndroidHost.Dialogs);
+
+        /// <summary>Carries out one user action (see Program's usage). Returns null when done, otherwise why it could not
+        /// be done (yet), e.g. the element is not on screen.</summary>
+        public string Execute(string line)
+        {
+            line = line.Trim();
+            int sp = line.IndexOf(' ');
+            string verb = (sp < 0 ? line : line.Substring(0, sp)).ToLowerInvariant();
+            string arg = sp < 0 ? "" : line.Substring(sp + 1).Trim();
+            switch (verb)
+            {
+                case "scan": return Scan(arg);
+                case "nfc": return Nfc(arg);
+                case "tap": return Tap(arg);
+                case "type": return Type(arg);
+                case "enter":
+                    if (_lastTyped is Entry entry) { ((IEntryController)entry).SendCompleted(); return null; }
+                    return "no entry typed into";
+                case "back": AndroidHost.PressBack(); return null;
+                default: return "unknown command: " + verb;
+            }
+        }
+
+        private string Scan(string data)
+        {
+            if (data.Length == 0) return "scan what?";
+            if (HardwareScanner)
+                return Symbol.XamarinEMDK.EmdkDevice.Scan(data, Symbol.XamarinEMDK.Barcode.LabelType.Qrcode) ? null : "the scanner is not reading";
+            // the camera shows the code to the scan view that is open: ZXing's, or Scandit's (which has no licence here)
+            bool read = ZXing.Mobile.DeviceCamera.ShowBarcode(data) != null || ScanditBarcodePicker.Android.ScanditCamera.Show(data);
+            return read ? null : "no camera view decodes";
+        }
+
+        private static string Nfc(string hex)
+        {
+            hex = new string(hex.Where(Uri.IsHexDigit).ToArray());
+            if (hex.Length == 0 || hex.Length % 2 != 0) return "nfc <tag id in hex>";
+            var id = Enumerable.Range(0, hex.Length / 2).Select(i => Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray();
+            if (AndroidHost.Nfc == null) return "the device has no NFC";
+            return AndroidHost.Nfc.DeliverTag(new Android.Nfc.Tag(id)) ? null : "no app listens for NFC tags";
+        }
+
+        private string Tap(string text)
+        {
+            if (text.Length == 0) return "tap what?";
+            var dialog = AndroidHost.Dialogs.LastOrDefault() as AlertDialog;
+            if (dialog != null)
+            {
+                var button = Screen.DialogButtons(dialog).FirstOrDefault(b => string.Equals(b.Text, text, StringComparison.OrdinalIgnoreCase));
+                if (button != null) { button.PerformClick(); return null; }
+                int item = dialog.Items.ToList().FindIndex(i => string.Equals(i, text, StringComparison.OrdinalIgnoreCase));
+                if (item < 0 && int.TryParse(text, out int n) && n >= 1 && n <= dialog.Items.Count) item = n - 1;
+                if (item >= 0) { dialog.ClickItem(item); return null; }
+                return "not in the dialog: " + text;
+            }
+            var page = VisiblePage;
+            var element = page == null ? null : Screen.FindByText(page, text);
+            if (element == null) return "not on screen: " + text;
+            if (element is Button b)
+            {
+                if (!b.IsEnabled) return "disabled: " + text;
+                ((IButtonController)b).SendPressed();
+                ((IButtonController)b).SendReleased();
+                ((IButtonController)b).SendClicked();
+                return null;
+            }
+            for (Element e = element; e != null; e = e.Parent)
+            {
+                if (e is VisualElement ve && !ve.IsEnabled) return "disabled: " + text;
+                if (e is View v && v.GestureRecognizers.OfType<TapGestureRecognizer>().FirstOrDefault() is TapGestureRecognizer tap)
+                {
+                    tap.SendTapped(v);
+                    return null;
+                }
+            }
+            return "nothing happens on tapping: " + text;
+        }
+
+        private string Type(string arg)
+        {
+            string name, text;
+            if (arg.StartsWith("\""))
+            {
+                int end = arg.IndexOf('"', 1);
+                if (end < 0) return "type <entry> <text>";
+                name = arg.Substring(1, end - 1);
+                text = arg.Substring(end + 1).TrimStart();
+            }
+            else
+            {
+                int sp = arg.IndexOf(' ');
+                name = sp < 0 ? arg : arg.Substring(0, sp);
+                text = sp < 0 ? "" : arg.Substring(sp + 1);
+            }
+            var page = VisiblePage;
+            var entry = page == null ? null : Screen.FindEntry(page, name);
+            if (entry == null) return "no such entry: " + name;
+            if (!entry.IsEnabled || entry.IsReadOnly) return "read-only: " + name;
+            entry.Text = text;
+            _lastTyped = entry;
+            return null;
+        }
+    }
+}

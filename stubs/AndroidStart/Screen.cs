@@ -1,0 +1,170 @@
+// Stands in for the device's display: what the user sees, as text. Walks the visible Xamarin.Forms page's
+// element tree (labels, buttons, entries, switches, pickers, lists…) and the Android dialogs on top, and finds
+// the element a user taps or types into by its text.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+using Android.App;
+using Android.Content;
+using Xamarin.Forms;
+
+namespace AndroidStart
+{
+    public static class Screen
+    {
+        /// <summary>The page and dialogs on screen as text.</summary>
+        public static string Render(Page page, IReadOnlyList<Dialog> dialogs)
+        {
+            var sb = new StringBuilder();
+            if (page != null)
+            {
+                sb.Append("== ").Append(page.GetType().Name);
+                if (!string.IsNullOrEmpty(page.Title)) sb.Append(" \"").Append(page.Title).Append('"');
+                sb.AppendLine(" ==");
+                int entry = 0;
+                var captions = new Dictionary<Element, Label>();
+                foreach (var input in Elements(page).OfType<InputView>()) if (Caption(input) is Label caption) captions[input] = caption;
+                Walk(page, "  ", sb, ref entry, captions);
+            }
+            sb.Append(RenderDialogs(dialogs));
+            return sb.ToString();
+        }
+
+        /// <summary>The dialogs on screen as text.</summary>
+        public static string RenderDialogs(IReadOnlyList<Dialog> dialogs)
+        {
+            var sb = new StringBuilder();
+            foreach (var d in dialogs.OfType<AlertDialog>())
+            {
+                sb.Append("-- dialog: ").AppendLine(d.Title);
+                if (!string.IsNullOrEmpty(d.Message)) sb.Append("  ").AppendLine(d.Message.Replace("\n", "\n  "));
+                for (int i = 0; i < d.Items.Count; i++) sb.Append("  (").Append(i + 1).Append(") ").AppendLine(d.Items[i]);
+                var buttons = DialogButtons(d).Select(b => "[" + b.Text + "]").ToList();
+                if (buttons.Count > 0) sb.Append("  ").AppendLine(string.Join(" ", buttons));
+            }
+            return sb.ToString();
+        }
+
+        public static IEnumerable<Android.Widget.Button> DialogButtons(AlertDialog d) =>
+            new[] { DialogInterface.ButtonPositive, DialogInterface.ButtonNeutral, DialogInterface.ButtonNegative }
+                .Select(d.GetButton).Where(b => b != null);
+
+        private static bool Shown(Element e) => !(e is VisualElement v) || (v.IsVisible && v.Opacity > 0);
+
+        private static void Walk(Element e, string indent, StringBuilder sb, ref int entry, Dictionary<Element, Label> captions)
+        {
+            if (!Shown(e) || (e is Label && captions.ContainsValue((Label)e))) return;
+            string line = Describe(e, ref entry, captions.TryGetValue(e, out var caption) ? TextOf(caption) : null);
+            if (line != null) sb.Append(indent).AppendLine(line.Replace("\n", "\n" + indent));
+            if (e is ItemsView || e is ListView)
+            {
+                foreach (var item in ItemViews(e)) Walk(item, indent + "  ", sb, ref entry, captions);
+                return;
+            }
+            foreach (var child in ((IElementController)e).LogicalChildren) Walk(child, indent, sb, ref entry, captions);
+        }
+
+        /// <summary>The label that names an entry: the one beside it in the smallest layout that holds the entry.</summary>
+        private static Label Caption(InputView input)
+        {
+            for (var p = input.Parent; p != null && !(p is Page); p = p.Parent)
+            {
+                var inside = Elements(p).ToList();
+                if (inside.OfType<InputView>().Count() > 1) return null;
+                var label = inside.OfType<Label>().FirstOrDefault(l => !string.IsNullOrWhiteSpace(TextOf(l)));
+                if (label != null) return label;
+            }
+            return null;
+        }
+
+        private static string Describe(Element e, ref int entry, string caption)
+        {
+            switch (e)
+            {
+                case Label l:
+                    var text = l.FormattedText != null ? string.Concat(l.FormattedText.Spans.Select(s => s.Text)) : l.Text;
+                    return string.IsNullOrWhiteSpace(text) || text.Any(IsIconGlyph) ? null : text.Trim();
+                case Button b:
+                    return string.IsNullOrEmpty(b.Text) ? null : "[" + b.Text + "]" + (b.IsEnabled ? "" : " (disabled)");
+                case Entry en:
+                    entry++;
+                    return $"entry {entry} \"{(string.IsNullOrEmpty(en.Placeholder) ? caption : en.Placeholder)}\": {(en.IsPassword ? new string('*', (en.Text ?? "").Length) : en.Text)}" + (en.IsEnabled ? "" : " (disabled)");
+                case Editor ed:
+                    entry++;
+                    return $"entry {entry} \"{(string.IsNullOrEmpty(ed.Placeholder) ? caption : ed.Placeholder)}\": {ed.Text}";
+                case Switch sw:
+                    return "switch: " + (sw.IsToggled ? "on" : "off");
+                case CheckBox cb:
+                    return cb.IsChecked ? "[x]" : "[ ]";
+                case Picker p:
+                    return $"picker \"{p.Title}\": {p.SelectedItem}";
+                case ActivityIndicator ai:
+                    return ai.IsRunning ? "(busy)" : null;
+                case ProgressBar pb:
+                    return $"progress: {pb.Progress:P0}";
+                default:
+                    return null;
+            }
+        }
+
+        /// <summary>Icon fonts draw their glyphs from the private use area: a label with one is an icon.</summary>
+        private static bool IsIconGlyph(char c) => (c >= '\uE000' && c <= '\uF8FF') || char.IsSurrogate(c);
+
+        /// <summary>A list's items as its item template builds them (on a device the list's renderer does this).</summary>
+        private static IEnumerable<Element> ItemViews(Element list)
+        {
+            IEnumerable items = (list as ItemsView)?.ItemsSource ?? (list as ListView)?.ItemsSource;
+            DataTemplate template = (list as ItemsView)?.ItemTemplate ?? (list as ListView)?.ItemTemplate;
+            if (items == null) yield break;
+            foreach (var item in items)
+            {
+                if (template == null) { yield return new Label { Text = item?.ToString() }; continue; }
+                var t = template is DataTemplateSelector sel ? sel.SelectTemplate(item, list) : template;
+                var content = t.CreateContent();
+                var view = content is ViewCell cell ? cell.View : content as View;
+                if (content is TextCell tc) view = new Label { BindingContext = item, Text = tc.Text };
+                if (view == null) continue;
+                if (content is BindableObject bo) bo.BindingContext = item;
+                view.BindingContext = item;
+                yield return view;
+            }
+        }
+
+        /// <summary>The visible elements in screen order.</summary>
+        public static IEnumerable<Element> Elements(Element root)
+        {
+            if (!Shown(root)) yield break;
+            yield return root;
+            foreach (var child in ((IElementController)root).LogicalChildren)
+                foreach (var e in Elements(child)) yield return e;
+        }
+
+        public static string TextOf(Element e) => e switch
+        {
+            Label l => l.FormattedText != null ? string.Concat(l.FormattedText.Spans.Select(s => s.Text)) : l.Text,
+            Button b => b.Text,
+            _ => null,
+        };
+
+        /// <summary>The element whose text is <paramref name="text"/> (case-insensitive; else the first that contains it).</summary>
+        public static Element FindByText(Page page, string text)
+        {
+            var withText = Elements(page).Where(e => !string.IsNullOrWhiteSpace(TextOf(e))).ToList();
+            return withText.FirstOrDefault(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase))
+                ?? withText.FirstOrDefault(e => TextOf(e).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0);
+        }
+
+        /// <summary>An entry by its number on screen, its placeholder, or the label that names it.</summary>
+        public static InputView FindEntry(Page page, string name)
+        {
+            var all = Elements(page).ToList();
+            var entries = all.OfType<InputView>().Where(v => v is Entry || v is Editor).ToList();
+            if (int.TryParse(name, out int n)) return n >= 1 && n <= entries.Count ? entries[n - 1] : null;
+            bool Matches(string s) => s != null && s.IndexOf(name, StringComparison.OrdinalIgnoreCase) >= 0;
+            return entries.FirstOrDefault(v => Matches((v as Entry)?.Placeholder ?? (v as Editor)?.Placeholder))
+                ?? entries.FirstOrDefault(v => Caption(v) is Label l && Matches(TextOf(l)));
+        }
+    }
+}
