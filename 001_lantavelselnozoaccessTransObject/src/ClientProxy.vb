@@ -13,14 +13,10 @@ Imports lantavel.selnozo.access.TransObjects.TransDef
 Public Class ClientProxy
 
     Private _Session As ClientSession
-    ''' <summary>
-    ''' The caller's key for this proxy. No admin wire type carries it.
-    ''' </summary>
-    Private _Key As String
 
+    ''' <param name="key">The caller's key for this proxy. No admin wire type carries it.</param>
     Public Sub New(ByVal session As ClientSession, ByVal key As String)
         _Session = session
-        _Key = key
     End Sub
 
     ''' <summary>

@@ -53,17 +53,17 @@ Public Class Crypt2018
     End Function
 
     Public Shared Function EncryptPlain(data As Byte(), key As Byte(), iv As Byte()) As Byte()
-        Using aesAlg As Aes = Aes.Create()
-            Using enc As ICryptoTransform = aesAlg.CreateEncryptor(key, iv)
-                Return enc.TransformFinalBlock(data, 0, data.Length)
-            End Using
-        End Using
+        Return TransformPlain(data, key, iv, True)
     End Function
 
     Public Shared Function DecryptPlain(data As Byte(), key As Byte(), iv As Byte()) As Byte()
+        Return TransformPlain(data, key, iv, False)
+    End Function
+
+    Private Shared Function TransformPlain(data As Byte(), key As Byte(), iv As Byte(), encrypt As Boolean) As Byte()
         Using aesAlg As Aes = Aes.Create()
-            Using dec As ICryptoTransform = aesAlg.CreateDecryptor(key, iv)
-                Return dec.TransformFinalBlock(data, 0, data.Length)
+            Using t As ICryptoTransform = If(encrypt, aesAlg.CreateEncryptor(key, iv), aesAlg.CreateDecryptor(key, iv))
+                Return t.TransformFinalBlock(data, 0, data.Length)
             End Using
         End Using
     End Function

@@ -4,7 +4,6 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
 {
     public class PublicKeyException : Exception
     {
-        public PublicKeyException() : base() { }
         public PublicKeyException(string message) : base(message) { }
     }
 

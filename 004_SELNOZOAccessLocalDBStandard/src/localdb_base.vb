@@ -1601,7 +1601,7 @@ Partial Public MustInherit Class LocalDB_Base
         Return rv
     End Function
     Public Function GetCurrentEntries(areaChangeID As Integer, targetAreaID As Integer, forInfoOnly As Boolean, visibility As TransDef.eEntryStatsVisibility) As CurrentEntries Implements ILocalStore.GetCurrentEntries
-        ' notAllowed returns Nothing, not an empty result.
+        ' None returns Nothing, not an empty result.
         If visibility = TransDef.eEntryStatsVisibility.None Then
             Return Nothing
         End If

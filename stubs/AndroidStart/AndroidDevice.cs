@@ -101,7 +101,7 @@ namespace AndroidStart
             if (hex.Length == 0 || hex.Length % 2 != 0) return "nfc <tag id in hex>";
             var id = Enumerable.Range(0, hex.Length / 2).Select(i => Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray();
             if (AndroidHost.Nfc == null) return "the device has no NFC";
-            return AndroidHost.Nfc.DeliverTag(new Android.Nfc.Tag(id)) ? null : "no app listens for NFC tags";
+            return AndroidHost.Nfc.DeliverTag(new Android.Nfc.Tag(id, new Android.Nfc.NdefMessage())) ? null : "no app listens for NFC tags";
         }
 
         private string Tap(string text)

@@ -48,7 +48,7 @@ namespace AndroidStart
         }
 
         public static IEnumerable<Android.Widget.Button> DialogButtons(AlertDialog d) =>
-            new[] { DialogInterface.ButtonPositive, DialogInterface.ButtonNeutral, DialogInterface.ButtonNegative }
+            new[] { DialogInterface.ButtonPositive, DialogInterface.ButtonNegative }
                 .Select(d.GetButton).Where(b => b != null);
 
         private static bool Shown(Element e) => !(e is VisualElement v) || (v.IsVisible && v.Opacity > 0);

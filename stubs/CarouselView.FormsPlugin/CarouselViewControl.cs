@@ -12,7 +12,6 @@ namespace CarouselView.FormsPlugin.Abstractions
 {
     public enum CarouselViewOrientation { Horizontal, Vertical }
 
-    public enum ScrollDirection { Left, Right, Up, Down }
 
     public class PositionSelectedEventArgs : EventArgs
     {
@@ -60,14 +59,6 @@ namespace CarouselView.FormsPlugin.Abstractions
         /// <summary>The item at Position, or null.</summary>
         public object CurrentItem => ItemsSource?.Cast<object>().ElementAtOrDefault(Position);
 
-        /// <summary>A swipe to the next (forward) or previous page, when swiping is on and there is one.</summary>
-        public bool Swipe(bool forward)
-        {
-            int target = Position + (forward ? 1 : -1);
-            if (!IsSwipeEnabled || target < 0 || target >= Count) return false;
-            Position = target;
-            return true;
-        }
 
         private void OnItemsSourceChanged(IEnumerable oldItems, IEnumerable newItems)
         {

@@ -13,7 +13,6 @@ namespace Android.App
     [AttributeUsage(AttributeTargets.Class, AllowMultiple = false, Inherited = false)]
     public sealed class ActivityAttribute : Attribute
     {
-        public string Label { get; set; }
         public string Theme { get; set; }
         public string Icon { get; set; }
         public string RoundIcon { get; set; }
@@ -23,27 +22,14 @@ namespace Android.App
         public ConfigChanges ConfigurationChanges { get; set; }
         public ScreenOrientation ScreenOrientation { get; set; } = ScreenOrientation.Unspecified;
         public SoftInput WindowSoftInputMode { get; set; }
-        public LaunchMode LaunchMode { get; set; }
     }
 
     [AttributeUsage(AttributeTargets.Class, AllowMultiple = false, Inherited = false)]
     public sealed class ApplicationAttribute : Attribute
     {
         public bool Debuggable { get; set; }
-        public string Label { get; set; }
-        public string Icon { get; set; }
     }
 
-    [AttributeUsage(AttributeTargets.Class, AllowMultiple = true, Inherited = false)]
-    public sealed class IntentFilterAttribute : Attribute
-    {
-        public IntentFilterAttribute(string[] actions) { Actions = actions; }
-        public string[] Actions { get; }
-        public string[] Categories { get; set; }
-        public string DataScheme { get; set; }
-    }
-
-    public enum LaunchMode { Multiple = 0, SingleTop = 1, SingleTask = 2, SingleInstance = 3 }
 
     public enum Result { Canceled = 0, Ok = -1, FirstUser = 1 }
 
@@ -60,7 +46,6 @@ namespace Android.App
 
         public virtual void OnCreate() { }
 
-        public virtual void OnTerminate() { }
     }
 
     public class Window : Java.Lang.Object
@@ -73,9 +58,7 @@ namespace Android.App
 
         public View DecorView { get; }
 
-        public SoftInput Attributes { get; set; }
 
-        public void SetSoftInputMode(SoftInput mode) { Attributes = mode; }
     }
 
     public class Activity : ContextWrapper
@@ -91,8 +74,6 @@ namespace Android.App
         public View CurrentFocus { get; set; }
         public ScreenOrientation RequestedOrientation { get; set; } = ScreenOrientation.Unspecified;
         public bool IsFinishing { get; private set; }
-        public bool IsDestroyed { get; private set; }
-        public Activity Parent => null;
         public override Resources Resources => AndroidHost.Resources;
 
         /// <summary>The state the host last drove this activity to (created, started, resumed…). Not an Android member.</summary>
@@ -110,13 +91,6 @@ namespace Android.App
         public virtual void OnConfigurationChanged(Configuration newConfig) { }
         public virtual void OnBackPressed() { Finish(); }
 
-        public virtual void SetContentView(View view) { Window.DecorView.AddChild(view); }
-
-        public void RunOnUiThread(Action action)
-        {
-            if (Looper.MainLooper.IsCurrentThread) action();
-            else new Handler(Looper.MainLooper).Post(action);
-        }
 
         public void StartActivityForResult(Intent intent, int requestCode) => AndroidHost.StartActivityForResult(this, intent, requestCode);
 
@@ -138,8 +112,7 @@ namespace Android.App
         internal void PerformResume() { LifecycleState = "resumed"; OnResume(); }
         internal void PerformPause() { LifecycleState = "paused"; OnPause(); }
         internal void PerformStop() { LifecycleState = "stopped"; OnStop(); }
-        internal void PerformDestroy() { LifecycleState = "destroyed"; IsDestroyed = true; OnDestroy(); }
-        internal void PerformActivityResult(int requestCode, Result resultCode, Intent data) => OnActivityResult(requestCode, resultCode, data);
+        internal void PerformDestroy() { LifecycleState = "destroyed"; OnDestroy(); }
         internal void PerformBackPressed() => OnBackPressed();
     }
 
@@ -270,7 +243,6 @@ namespace Android.App
             public Builder SetMessage(string message) { MessageText = message; return this; }
             public Builder SetPositiveButton(string text, EventHandler<DialogClickEventArgs> handler) { ButtonHandlers[DialogInterface.ButtonPositive] = (text, handler); return this; }
             public Builder SetNegativeButton(string text, EventHandler<DialogClickEventArgs> handler) { ButtonHandlers[DialogInterface.ButtonNegative] = (text, handler); return this; }
-            public Builder SetNeutralButton(string text, EventHandler<DialogClickEventArgs> handler) { ButtonHandlers[DialogInterface.ButtonNeutral] = (text, handler); return this; }
             public Builder SetItems(string[] items, EventHandler<DialogClickEventArgs> handler) { ItemTexts = items; ItemHandler = handler; return this; }
             public Builder SetOnDismissListener(IDialogInterfaceOnDismissListener listener) { DismissListener = listener; return this; }
 

@@ -16,7 +16,6 @@ namespace Android.Content
         public const string ConnectivityService = "connectivity";
         public const string WifiService = "wifi";
         public const string NfcService = "nfc";
-        public const string VibratorService = "vibrator";
         public const string BatteryService = "batterymanager";
         public const string LocationService = "location";
 
@@ -41,15 +40,6 @@ namespace Android.Content
             return new Java.IO.File(dir);
         }
 
-        public virtual Java.IO.File FilesDir
-        {
-            get
-            {
-                var dir = Path.Combine(AndroidHost.DataDirectory, "files");
-                Directory.CreateDirectory(dir);
-                return new Java.IO.File(dir);
-            }
-        }
 
         public virtual void StartActivity(Intent intent) => AndroidHost.StartActivity(this, intent);
 
@@ -99,7 +89,6 @@ namespace Android.Content
         public const string ActionMain = "android.intent.action.MAIN";
         public const string ActionView = "android.intent.action.VIEW";
         public const string ActionInstallPackage = "android.intent.action.INSTALL_PACKAGE";
-        public const string CategoryLauncher = "android.intent.category.LAUNCHER";
 
         private readonly Bundle _extras = new Bundle();
 
@@ -123,26 +112,17 @@ namespace Android.Content
         public string Type { get; set; }
         public ActivityFlags Flags { get; set; }
         public string Package { get; set; }
-        public Bundle Extras => _extras;
 
         public Intent SetAction(string action) { Action = action; return this; }
         public Intent SetFlags(ActivityFlags flags) { Flags = flags; return this; }
         public Intent AddFlags(ActivityFlags flags) { Flags |= flags; return this; }
-        public Intent SetData(Android.Net.Uri data) { Data = data; return this; }
         public Intent SetDataAndType(Android.Net.Uri data, string type) { Data = data; Type = type; return this; }
         public Intent SetPackage(string packageName) { Package = packageName; return this; }
         public Intent SetComponent(ComponentName component) { Component = component; return this; }
 
         public Intent PutExtra(string name, string value) { _extras.PutString(name, value); return this; }
-        public Intent PutExtra(string name, int value) { _extras.PutInt(name, value); return this; }
-        public Intent PutExtra(string name, long value) { _extras.PutLong(name, value); return this; }
-        public Intent PutExtra(string name, bool value) { _extras.PutBoolean(name, value); return this; }
 
-        public bool HasExtra(string name) => _extras.ContainsKey(name);
         public string GetStringExtra(string name) => _extras.GetString(name);
-        public int GetIntExtra(string name, int defaultValue) => _extras.GetInt(name, defaultValue);
-        public long GetLongExtra(string name, long defaultValue) => _extras.GetLong(name, defaultValue);
-        public bool GetBooleanExtra(string name, bool defaultValue) => _extras.GetBoolean(name, defaultValue);
 
         public override string ToString() => $"Intent {{ act={Action} dat={Data} typ={Type} cmp={Component?.ClassName} flg={Flags} }}";
     }
@@ -179,7 +159,6 @@ namespace Android.Content
     {
         public const int ButtonPositive = -1;
         public const int ButtonNegative = -2;
-        public const int ButtonNeutral = -3;
     }
 
     public interface IDialogInterfaceOnDismissListener
@@ -187,10 +166,6 @@ namespace Android.Content
         void OnDismiss(IDialogInterface dialog);
     }
 
-    public interface IDialogInterfaceOnClickListener
-    {
-        void OnClick(IDialogInterface dialog, int which);
-    }
 
     public class DialogClickEventArgs : EventArgs
     {
@@ -201,7 +176,6 @@ namespace Android.Content
 
     public class ContentResolver : Java.Lang.Object
     {
-        public Stream OpenInputStream(Android.Net.Uri uri) => File.OpenRead(uri.Path);
     }
 }
 
@@ -291,9 +265,8 @@ namespace Android.Content.PM
 
     public class InstallSourceInfo : Java.Lang.Object
     {
-        public InstallSourceInfo(string installing, string originating) { InstallingPackageName = installing; OriginatingPackageName = originating; }
+        public InstallSourceInfo(string installing) { InstallingPackageName = installing; }
         public string InstallingPackageName { get; }
-        public string OriginatingPackageName { get; }
     }
 
     public class PackageManager : Java.Lang.Object
@@ -318,7 +291,7 @@ namespace Android.Content.PM
             return installer;
         }
 
-        public InstallSourceInfo GetInstallSourceInfo(string packageName) => new InstallSourceInfo(GetInstallerPackageName(packageName), null);
+        public InstallSourceInfo GetInstallSourceInfo(string packageName) => new InstallSourceInfo(GetInstallerPackageName(packageName));
 
         public bool HasSystemFeature(string name) => SystemFeatures.Contains(name);
 

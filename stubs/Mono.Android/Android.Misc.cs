@@ -22,21 +22,11 @@ namespace Android.Nfc
 
         public byte[] GetId() => _id.ToArray();
 
-        public string[] GetTechList() => NdefMessage != null ? new[] { "android.nfc.tech.NfcA", "android.nfc.tech.Ndef" } : new[] { "android.nfc.tech.NfcA" };
     }
 
-    public class NdefRecord : Java.Lang.Object
-    {
-        public NdefRecord(byte[] payload) { Payload = payload; }
-        public byte[] Payload { get; }
-        public byte[] GetPayload() => Payload;
-    }
 
     public class NdefMessage : Java.Lang.Object
     {
-        public NdefMessage(params NdefRecord[] records) { Records = records; }
-        public NdefRecord[] Records { get; }
-        public NdefRecord[] GetRecords() => Records;
     }
 
     public class NfcAdapter : Java.Lang.Object
@@ -53,15 +43,10 @@ namespace Android.Nfc
         public void EnableReaderMode(Activity activity, IReaderCallback callback, NfcReaderFlags flags, Bundle extras)
         {
             _callback = callback;
-            ReaderFlags = flags;
         }
 
         public void DisableReaderMode(Activity activity) => _callback = null;
 
-        public NfcReaderFlags ReaderFlags { get; private set; }
-
-        /// <summary>Whether an activity listens in reader mode. Not an Android member.</summary>
-        public bool IsReaderModeOn => _callback != null;
 
         /// <summary>Hands a tag held to the reader to the reader-mode callback (off the main thread, as on a device). Not an Android member.</summary>
         public bool DeliverTag(Tag tag)
@@ -86,7 +71,6 @@ namespace Android.Nfc.Tech
         private Ndef(Tag tag) { Tag = tag; }
 
         public Tag Tag { get; }
-        public NdefMessage CachedNdefMessage => Tag.NdefMessage;
 
         /// <summary>The NDEF view of a tag, or null when the tag isn't NDEF formatted.</summary>
         public static Ndef Get(Tag tag) => tag?.NdefMessage != null ? new Ndef(tag) : null;
@@ -119,7 +103,6 @@ namespace Android.Util
             return line.Length;
         }
 
-        public static int Debug(string tag, string msg) => Write('D', tag, msg);
         public static int Info(string tag, string msg) => Write('I', tag, msg);
         public static int Warn(string tag, string msg) => Write('W', tag, msg);
         public static int Error(string tag, string msg) => Write('E', tag, msg);
@@ -145,8 +128,6 @@ namespace Android
             public const string ReadExternalStorage = "android.permission.READ_EXTERNAL_STORAGE";
             public const string WriteExternalStorage = "android.permission.WRITE_EXTERNAL_STORAGE";
             public const string AccessFineLocation = "android.permission.ACCESS_FINE_LOCATION";
-            public const string AccessWifiState = "android.permission.ACCESS_WIFI_STATE";
-            public const string ChangeWifiState = "android.permission.CHANGE_WIFI_STATE";
             public const string Vibrate = "android.permission.VIBRATE";
         }
     }
@@ -179,7 +160,6 @@ namespace Android.OS
         /// <summary>Charge in percent (0-100).</summary>
         public int Level { get; set; } = 100;
         public BatteryPlugged Plugged { get; set; } = BatteryPlugged.Ac;
-        public bool IsCharging => Plugged != BatteryPlugged.None && Level < 100;
     }
 }
 
@@ -198,8 +178,6 @@ namespace Android.Locations
     /// <summary>Location fixes: the host records the last known one per provider.</summary>
     public class LocationManager : Java.Lang.Object
     {
-        public const string GpsProvider = "gps";
-        public const string NetworkProvider = "network";
 
         private readonly System.Collections.Generic.Dictionary<string, Location> _last = new System.Collections.Generic.Dictionary<string, Location>();
 
@@ -207,7 +185,5 @@ namespace Android.Locations
 
         public System.Collections.Generic.IList<string> GetProviders(bool enabledOnly) => new System.Collections.Generic.List<string>(_last.Keys);
 
-        /// <summary>Records a fix from a provider. Not an Android member.</summary>
-        public void SetLastKnownLocation(Location location) => _last[location.Provider] = location;
     }
 }

@@ -14,7 +14,6 @@ namespace Android.Net
         private Uri(string text, string path) { _text = text; Path = path; }
 
         public string Path { get; }
-        public string Scheme => _text.Contains(":") ? _text.Substring(0, _text.IndexOf(':')) : null;
 
         public static Uri Parse(string text) => new Uri(text, System.Uri.TryCreate(text, UriKind.Absolute, out var u) ? u.AbsolutePath : text);
 

@@ -28,7 +28,6 @@ namespace Android.OS
         public static class VersionCodes
         {
             public const int N = 24;
-            public const int O = 26;
             public const int Q = 29;
             public const int R = 30;
         }
@@ -40,23 +39,13 @@ namespace Android.OS
 
         public Bundle() { }
 
-        public Bundle(Bundle other) { foreach (var kv in other._values) _values[kv.Key] = kv.Value; }
 
-        public ICollection<string> KeySet() => _values.Keys;
-        public bool ContainsKey(string key) => _values.ContainsKey(key);
-        public bool IsEmpty => _values.Count == 0;
-        public void Remove(string key) => _values.Remove(key);
+
 
         public void PutInt(string key, int value) => _values[key] = value;
-        public void PutLong(string key, long value) => _values[key] = value;
-        public void PutBoolean(string key, bool value) => _values[key] = value;
         public void PutString(string key, string value) => _values[key] = value;
 
-        public int GetInt(string key, int defaultValue = 0) => _values.TryGetValue(key, out var v) && v is int i ? i : defaultValue;
-        public long GetLong(string key, long defaultValue = 0) => _values.TryGetValue(key, out var v) && v is long l ? l : defaultValue;
-        public bool GetBoolean(string key, bool defaultValue = false) => _values.TryGetValue(key, out var v) && v is bool b ? b : defaultValue;
         public string GetString(string key) => _values.TryGetValue(key, out var v) ? v as string : null;
-        public object Get(string key) => _values.TryGetValue(key, out var v) ? v : null;
     }
 
     public static class Environment
@@ -99,23 +88,12 @@ namespace Android.OS
             }
         }
 
-        internal void RemoveAll(Action action)
-        {
-            lock (_lock) _items.RemoveAll(x => x.action == action);
-        }
 
         internal void Quit()
         {
             lock (_lock) { _quitting = true; Monitor.PulseAll(_lock); }
         }
 
-        internal bool Quitting { get { lock (_lock) return _quitting; } }
-
-        /// <summary>True when no message is due now.</summary>
-        public bool IsIdle
-        {
-            get { lock (_lock) return _items.Count == 0 || _items[0].due > Now; }
-        }
 
         /// <summary>Takes the next due action, waiting up to <paramref name="waitMillis"/> (-1: until quit) for one.</summary>
         internal Action Next(int waitMillis)
@@ -162,11 +140,6 @@ namespace Android.OS
 
         public static Looper MyLooper() => t_current ?? (s_main != null && s_main.IsCurrentThread ? s_main : null);
 
-        public static void Prepare()
-        {
-            if (t_current != null) throw new InvalidOperationException("Only one Looper may be created per thread");
-            Bind(new Looper(System.Threading.Thread.CurrentThread));
-        }
 
         /// <summary>Makes the calling thread the main thread (a former main looper that was never run is taken over);
         /// as in Xamarin.Android, awaits on it continue on it (its SynchronizationContext posts to the looper).</summary>
@@ -186,26 +159,6 @@ namespace Android.OS
             return looper;
         }
 
-        /// <summary>Runs the calling thread's messages until Quit.</summary>
-        public static void Loop()
-        {
-            var me = MyLooper() ?? throw new InvalidOperationException("No Looper; Looper.Prepare() wasn't called on this thread.");
-            while (true)
-            {
-                var action = me.Queue.Next(-1);
-                if (action == null) return;
-                action();
-            }
-        }
-
-        /// <summary>Runs every message that is due now (and those they post with no delay); returns how many ran. Not an Android member: the host's pump.</summary>
-        public int RunUntilIdle()
-        {
-            int n = 0;
-            Action action;
-            while ((action = Queue.Next(0)) != null) { action(); n++; }
-            return n;
-        }
 
         /// <summary>Runs messages for up to <paramref name="millis"/> ms, including delayed ones that fall due meanwhile. Not an Android member.</summary>
         public int RunFor(int millis)
@@ -224,7 +177,6 @@ namespace Android.OS
         }
 
         public void Quit() => Queue.Quit();
-        public void QuitSafely() => Queue.Quit();
     }
 
     public class Handler : Java.Lang.Object
@@ -239,7 +191,6 @@ namespace Android.OS
 
         public bool PostDelayed(Action action, long delayMillis) => Looper.Queue.Enqueue(action, delayMillis);
 
-        public void RemoveCallbacks(Action action) => Looper.Queue.RemoveAll(action);
     }
 
     internal sealed class LooperSynchronizationContext : SynchronizationContext

@@ -40,8 +40,6 @@ namespace Android.Views
         public float GetX() => _x;
         public float GetY() => _y;
 
-        public static MotionEvent Obtain(long downTime, long eventTime, MotionEventActions action, float x, float y, int metaState) =>
-            new MotionEvent(action, x, y, x, y);
     }
 
     public class WindowInsets : Java.Lang.Object { }
@@ -96,7 +94,6 @@ namespace Android.Views
             Parent._children.Add(this);
         }
 
-        public bool RequestFocus() { IsFocused = true; return true; }
         public virtual void ClearFocus() { IsFocused = false; foreach (var c in _children) c.ClearFocus(); }
 
         public void AddChild(View child)
@@ -125,15 +122,6 @@ namespace Android.Views
 
         public bool PerformClick() { Click?.Invoke(this, EventArgs.Empty); return Click != null; }
 
-        public bool PerformLongClick()
-        {
-            var args = new LongClickEventArgs(true);
-            LongClick?.Invoke(this, args);
-            return LongClick != null && args.Handled;
-        }
-
-        /// <summary>Delivers a touch: a ViewGroup asks OnInterceptTouchEvent first, then the view handles it.</summary>
-        public virtual bool DispatchTouchEvent(MotionEvent e) => OnTouchEvent(e);
 
         public virtual bool OnTouchEvent(MotionEvent e) => Click != null || LongClick != null;
 
@@ -149,11 +137,7 @@ namespace Android.Views
             void OnSystemUiVisibilityChange([GeneratedEnum] StatusBarVisibility visibility);
         }
 
-        public class LongClickEventArgs : EventArgs
-        {
-            public LongClickEventArgs(bool handled) { Handled = handled; }
-            public bool Handled { get; set; }
-        }
+        public class LongClickEventArgs : EventArgs { }
     }
 
     public class ViewGroup : View
@@ -163,13 +147,6 @@ namespace Android.Views
         public void AddView(View child) => AddChild(child);
         public void RemoveView(View child) => RemoveChild(child);
 
-        public override bool DispatchTouchEvent(MotionEvent e)
-        {
-            if (OnInterceptTouchEvent(e)) return OnTouchEvent(e);
-            for (int i = Children.Count - 1; i >= 0; i--)
-                if (Children[i].DispatchTouchEvent(e)) return true;
-            return OnTouchEvent(e);
-        }
 
         public virtual bool OnInterceptTouchEvent(MotionEvent e) => false;
     }
@@ -185,21 +162,16 @@ namespace Android.Views.InputMethods
 
     public class InputMethodManager : Java.Lang.Object
     {
-        /// <summary>Whether the soft keyboard is up. Not an Android member.</summary>
-        public bool IsSoftInputShown { get; private set; }
+        // The keyboard is not drawn: a request succeeds when it names a window or a view.
 
         public bool HideSoftInputFromWindow(IBinder windowToken, HideSoftInputFlags flags)
         {
-            if (windowToken == null) return false;
-            IsSoftInputShown = false;
-            return true;
+            return windowToken != null;
         }
 
         public bool ShowSoftInput(View view, ShowFlags flags)
         {
-            if (view == null) return false;
-            IsSoftInputShown = true;
-            return true;
+            return view != null;
         }
     }
 }

@@ -18,7 +18,6 @@ namespace Android.Runtime
         private static readonly object s_lock = new object();
         private static readonly List<Activity> s_activities = new List<Activity>();
         private static readonly List<(Context ctx, BroadcastReceiver receiver, IntentFilter filter)> s_receivers = new List<(Context, BroadcastReceiver, IntentFilter)>();
-        private static readonly Dictionary<string, Java.Lang.Object> s_services = new Dictionary<string, Java.Lang.Object>();
 
         /// <summary>The app's package name.</summary>
         public static string PackageName { get; set; } = "app.package";
@@ -129,11 +128,6 @@ namespace Android.Runtime
             }
         }
 
-        /// <summary>Answers a runtime permission request instead of the user (null, the default: the system dialog asks).</summary>
-        public static Func<string, bool> PermissionRequestHandler { get; set; }
-
-        /// <summary>Decides what an activity start does; default: <see cref="LaunchActivity"/> on the main thread for an activity of this app, otherwise <see cref="ExternalIntentHandler"/>.</summary>
-        public static Action<Context, Intent> StartActivityHook { get; set; }
 
         /// <summary>Intents for other apps (installer, other packages…): the host may show or record them.</summary>
         public static Action<Intent> ExternalIntentHandler { get; set; } = i => LogWriter?.WriteLine("I/ActivityManager: START " + i);
@@ -141,9 +135,6 @@ namespace Android.Runtime
         /// <summary>What JavaSystem.Exit does (default: ends the process).</summary>
         public static Action<int> ExitHandler { get; set; } = System.Environment.Exit;
 
-        public static event Action<Activity> ActivityResumed;
-        public static event Action<Dialog> DialogShown;
-        public static event Action<Dialog> DialogDismissed;
         public static event Action<Android.Widget.Toast> ToastShown;
 
         public static Application Application { get; private set; }
@@ -178,7 +169,6 @@ namespace Android.Runtime
 
         internal static void StartActivity(Context from, Intent intent)
         {
-            if (StartActivityHook != null) { StartActivityHook(from, intent); return; }
             if (intent.ActivityType != null) new Handler(Looper.MainLooper).Post(() => LaunchActivity(intent));
             else ExternalIntentHandler?.Invoke(intent);
         }
@@ -199,7 +189,6 @@ namespace Android.Runtime
             if (declared != null)
             {
                 activity.RequestedOrientation = declared.ScreenOrientation;
-                activity.Window.Attributes = declared.WindowSoftInputMode;
             }
             lock (s_lock)
             {
@@ -212,28 +201,7 @@ namespace Android.Runtime
             activity.PerformStart();
             activity.PerformResume();
             below?.PerformStop();
-            ActivityResumed?.Invoke(activity);
             return activity;
-        }
-
-        /// <summary>The user leaves the app (home key, another app's screen): the top activity is paused and stopped.</summary>
-        public static void SendToBackground()
-        {
-            var top = CurrentActivity;
-            if (top == null || top.LifecycleState != "resumed") return;
-            top.PerformPause();
-            top.PerformStop();
-        }
-
-        /// <summary>The user comes back to the app: the top activity is restarted, started and resumed.</summary>
-        public static void BringToForeground()
-        {
-            var top = CurrentActivity;
-            if (top == null || top.LifecycleState != "stopped") return;
-            top.PerformRestart();
-            top.PerformStart();
-            top.PerformResume();
-            ActivityResumed?.Invoke(top);
         }
 
         /// <summary>Dialogs on screen, the newest last.</summary>
@@ -263,7 +231,6 @@ namespace Android.Runtime
                 {
                     if (top.LifecycleState == "stopped") { top.PerformRestart(); top.PerformStart(); }
                     top.PerformResume();
-                    ActivityResumed?.Invoke(top);
                 }
             });
         }
@@ -285,8 +252,8 @@ namespace Android.Runtime
         }
 
         /// <summary>Asks the user for each requested permission not yet granted (a permission group once), then posts the
-        /// activity's OnRequestPermissionsResult. The question is <see cref="PermissionRequestHandler"/> when set, else the
-        /// system dialog "Allow … to …?" with the buttons Allow and Deny (back: deny).</summary>
+        /// activity's OnRequestPermissionsResult. The question is the system dialog "Allow … to …?" with the buttons Allow
+        /// and Deny (back: deny).</summary>
         internal static void RequestPermissions(Activity activity, string[] permissions, int requestCode)
         {
             var results = new Permission[permissions.Length];
@@ -310,7 +277,6 @@ namespace Android.Runtime
                 if (CheckPermission(p) == Permission.Granted) { results[i] = Permission.Granted; Ask(i + 1); return; }
                 if (DeclaredPermissions != null && !DeclaredPermissions.Contains(p)) { results[i] = Permission.Denied; Ask(i + 1); return; }
                 if (answers.TryGetValue(PermissionGroup(p), out var earlier)) { Answer(i, earlier); Ask(i + 1); return; }
-                if (PermissionRequestHandler != null) { Answer(i, PermissionRequestHandler(p)); Ask(i + 1); return; }
 
                 bool answered = false;
                 new AlertDialog.Builder(activity)
@@ -389,23 +355,19 @@ namespace Android.Runtime
                 case Context.WifiService: return Wifi;
                 case Context.BatteryService: return Battery;
                 case Context.LocationService: return Locations;
-                default: lock (s_lock) return s_services.TryGetValue(name, out var s) ? s : null;
+                default: return null;
             }
         }
 
-        /// <summary>Adds a further system service (e.g. one an SDK stand-in provides).</summary>
-        public static void AddSystemService(string name, Java.Lang.Object service) { lock (s_lock) s_services[name] = service; }
 
         internal static void OnDialogShown(Dialog dialog)
         {
             lock (s_lock) s_dialogs.Add(dialog);
-            DialogShown?.Invoke(dialog);
         }
 
         internal static void OnDialogDismissed(Dialog dialog)
         {
             lock (s_lock) s_dialogs.Remove(dialog);
-            DialogDismissed?.Invoke(dialog);
         }
 
         internal static void OnToast(Android.Widget.Toast toast)

@@ -46,11 +46,6 @@ namespace AndroidX.Core.Content
             return Android.Net.Uri.Content(authority, file);
         }
     }
-
-    public static class ContextCompat
-    {
-        public static Android.Content.PM.Permission CheckSelfPermission(Context context, string permission) => context.CheckSelfPermission(permission);
-    }
 }
 
 namespace AndroidX.Core.View

@@ -9,9 +9,7 @@ namespace Java.Lang
     {
         public Object() { }
 
-        public Object(IntPtr handle, JniHandleOwnership transfer) { Handle = handle; }
-
-        public IntPtr Handle { get; }
+        public Object(IntPtr handle, JniHandleOwnership transfer) { }
 
         public void Dispose()
         {
@@ -58,7 +56,6 @@ namespace Java.IO
 
         public bool Exists() => System.IO.File.Exists(Path) || System.IO.Directory.Exists(Path);
 
-        public bool Mkdirs() { System.IO.Directory.CreateDirectory(Path); return true; }
 
         public override string ToString() => Path;
     }

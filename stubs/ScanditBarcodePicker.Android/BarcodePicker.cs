@@ -42,13 +42,11 @@ namespace ScanditBarcodePicker.Android
     public interface IScanSession
     {
         IList<Barcode> NewlyRecognizedCodes { get; }
-        IList<Barcode> AllRecognizedCodes { get; }
     }
 
     internal sealed class ScanSession : IScanSession
     {
         public IList<Barcode> NewlyRecognizedCodes { get; set; } = new List<Barcode>();
-        public IList<Barcode> AllRecognizedCodes { get; set; } = new List<Barcode>();
     }
 
     public class ScanEventArgs : EventArgs
@@ -62,23 +60,17 @@ namespace ScanditBarcodePicker.Android
         internal ScanOverlay(global::Android.Content.Context context) { RootView = new global::Android.Views.View(context); }
 
         public global::Android.Views.View RootView { get; }
-        public bool BeepEnabled { get; private set; } = true;
-        public bool VibrateEnabled { get; private set; } = true;
-        public bool TorchEnabled { get; private set; } = true;
-        public int GuiStyle { get; private set; }
-        public int CameraSwitchVisibility { get; private set; }
-
-        public void SetBeepEnabled(bool enabled) => BeepEnabled = enabled;
-        public void SetVibrateEnabled(bool enabled) => VibrateEnabled = enabled;
-        public void SetTorchEnabled(bool enabled) => TorchEnabled = enabled;
-        public void SetGuiStyle(int guiStyle) => GuiStyle = guiStyle;
-        public void SetCameraSwitchVisibility(int visibility) => CameraSwitchVisibility = visibility;
+        // The overlay's look (beep, vibration, torch button, GUI style, camera switch) shows nothing here.
+        public void SetBeepEnabled(bool enabled) { }
+        public void SetVibrateEnabled(bool enabled) { }
+        public void SetTorchEnabled(bool enabled) { }
+        public void SetGuiStyle(int guiStyle) { }
+        public void SetCameraSwitchVisibility(int visibility) { }
     }
 
     public class BarcodePicker : Java.Lang.Object
     {
         private ScanSettings _settings;
-        private readonly List<Barcode> _all = new List<Barcode>();
 
         public BarcodePicker(global::Android.Content.Context context, ScanSettings settings)
         {
@@ -91,19 +83,18 @@ namespace ScanditBarcodePicker.Android
         public ScanOverlay OverlayView { get; }
         public bool IsScanning { get; private set; }
         public bool IsPaused { get; private set; }
-        public bool IsTorchOn { get; private set; }
 
         public event EventHandler<ScanEventArgs> Scan;
 
         public void StartScanning()
         {
-            IsScanning = true; IsPaused = false; _all.Clear(); ScanditCamera.Attach(this);
+            IsScanning = true; IsPaused = false; ScanditCamera.Attach(this);
             if (!ScanditLicense.IsLicensed) global::Android.Util.Log.Warn("ScanditSDK", "The license key is not valid for this app: no codes are recognized.");
         }
         public void PauseScanning() { if (IsScanning) IsPaused = true; }
         public void ResumeScanning() { if (IsScanning) IsPaused = false; }
-        public void StopScanning() { IsScanning = false; IsPaused = false; IsTorchOn = false; ScanditCamera.Detach(this); }
-        public void SwitchTorchOn(bool on) { if (IsScanning) IsTorchOn = on; }
+        public void StopScanning() { IsScanning = false; IsPaused = false; ScanditCamera.Detach(this); }
+        public void SwitchTorchOn(bool on) { }
         public void ApplyScanSettings(ScanSettings settings) => _settings = settings.Copy();
 
         /// <summary>Recognises a code in view when scanning runs, the app is licensed and its symbology is on.</summary>
@@ -111,8 +102,7 @@ namespace ScanditBarcodePicker.Android
         {
             if (!IsScanning || IsPaused || !ScanditLicense.IsLicensed || !_settings.IsSymbologyEnabled(symbology)) return false;
             var code = new Barcode(data, symbology);
-            _all.Add(code);
-            Scan?.Invoke(this, new ScanEventArgs(new ScanSession { NewlyRecognizedCodes = new List<Barcode> { code }, AllRecognizedCodes = _all.ToList() }));
+            Scan?.Invoke(this, new ScanEventArgs(new ScanSession { NewlyRecognizedCodes = new List<Barcode> { code } }));
             return true;
         }
     }
@@ -125,7 +115,6 @@ namespace ScanditBarcodePicker.Android
         internal static void Attach(BarcodePicker p) { lock (s_pickers) if (!s_pickers.Contains(p)) s_pickers.Add(p); }
         internal static void Detach(BarcodePicker p) { lock (s_pickers) s_pickers.Remove(p); }
 
-        public static bool IsOpen { get { lock (s_pickers) return s_pickers.Count > 0; } }
 
         /// <summary>Shows a code (its data and Barcode.Symbology* kind) to the camera; returns whether a picker recognised it.</summary>
         public static bool Show(string data, int symbology = Barcode.SymbologyQr)

@@ -60,8 +60,6 @@ namespace Symbol.XamarinEMDK.Barcode
             return scanner;
         }
 
-        /// <summary>Raises Connection, as when a scanner is attached or detached. Not an EMDK member.</summary>
-        public void NotifyConnection(ScannerInfo info, ConnectionState state) => Connection?.Invoke(this, new ScannerConnectionEventArgs(info, state));
 
         internal void ReleaseAll()
         {
@@ -92,10 +90,9 @@ namespace Symbol.XamarinEMDK.Barcode
 
         public class ScanData : Java.Lang.Object
         {
-            internal ScanData(string data, LabelType labelType) { Data = data; LabelType = labelType; TimeStamp = DateTime.Now.ToString("o"); }
+            internal ScanData(string data, LabelType labelType) { Data = data; LabelType = labelType; }
             public string Data { get; }
             public LabelType LabelType { get; }
-            public string TimeStamp { get; }
         }
     }
 

@@ -113,16 +113,12 @@ namespace Xamarin.Essentials
         }
     }
 
-    public enum EmailBodyFormat { PlainText = 0, Html = 1 }
 
     public class EmailMessage
     {
         public string Subject { get; set; }
         public string Body { get; set; }
-        public EmailBodyFormat BodyFormat { get; set; }
         public List<string> To { get; set; } = new List<string>();
-        public List<string> Cc { get; set; } = new List<string>();
-        public List<string> Bcc { get; set; } = new List<string>();
     }
 
     public static class Email

@@ -18,7 +18,6 @@ namespace Xamarin.Essentials
         /// <summary>The activity on top (the host tracks the activities, as Essentials' lifecycle callbacks do).</summary>
         public static Activity CurrentActivity => AndroidHost.CurrentActivity ?? s_initActivity;
 
-        public static Android.Content.Context AppContext => Application.Context;
     }
 
     public class FeatureNotSupportedException : NotSupportedException
@@ -26,6 +25,7 @@ namespace Xamarin.Essentials
         public FeatureNotSupportedException() { }
         public FeatureNotSupportedException(string message) : base(message) { }
     }
+
 
     public class PermissionException : UnauthorizedAccessException
     {
@@ -58,9 +58,6 @@ namespace Xamarin.Essentials
         private readonly string _name;
         private DevicePlatform(string name) { _name = name; }
         public static DevicePlatform Android { get; } = new DevicePlatform("Android");
-        public static DevicePlatform iOS { get; } = new DevicePlatform("iOS");
-        public static DevicePlatform UWP { get; } = new DevicePlatform("UWP");
-        public static DevicePlatform Unknown { get; } = new DevicePlatform("Unknown");
         public bool Equals(DevicePlatform other) => _name == other._name;
         public override bool Equals(object obj) => obj is DevicePlatform p && Equals(p);
         public override int GetHashCode() => _name?.GetHashCode() ?? 0;
@@ -74,8 +71,6 @@ namespace Xamarin.Essentials
         private readonly string _name;
         private DeviceIdiom(string name) { _name = name; }
         public static DeviceIdiom Phone { get; } = new DeviceIdiom("Phone");
-        public static DeviceIdiom Tablet { get; } = new DeviceIdiom("Tablet");
-        public static DeviceIdiom Unknown { get; } = new DeviceIdiom("Unknown");
         public bool Equals(DeviceIdiom other) => _name == other._name;
         public override bool Equals(object obj) => obj is DeviceIdiom p && Equals(p);
         public override int GetHashCode() => _name?.GetHashCode() ?? 0;
@@ -97,19 +92,16 @@ namespace Xamarin.Essentials
         public static DeviceType DeviceType => DeviceType.Physical;
     }
 
-    public enum DisplayOrientation { Unknown = 0, Portrait = 1, Landscape = 2 }
 
     public readonly struct DisplayInfo
     {
-        public DisplayInfo(double width, double height, double density, DisplayOrientation orientation)
+        public DisplayInfo(double width, double height)
         {
-            Width = width; Height = height; Density = density; Orientation = orientation;
+            Width = width; Height = height;
         }
 
         public double Width { get; }
         public double Height { get; }
-        public double Density { get; }
-        public DisplayOrientation Orientation { get; }
     }
 
     public static class DeviceDisplay
@@ -117,10 +109,10 @@ namespace Xamarin.Essentials
         /// <summary>Whether the activity's window keeps the screen on (FLAG_KEEP_SCREEN_ON).</summary>
         public static bool KeepScreenOn { get; set; }
 
-        /// <summary>The display in pixels: a 1080×1920 phone at density 3, turned as the resources' configuration says.</summary>
+        /// <summary>The display in pixels: a 1080×1920 phone, turned as the resources' configuration says.</summary>
         public static DisplayInfo MainDisplayInfo =>
             AndroidHost.Configuration.Orientation == Android.Content.Res.Orientation.Landscape
-                ? new DisplayInfo(1920, 1080, 3, DisplayOrientation.Landscape)
-                : new DisplayInfo(1080, 1920, 3, DisplayOrientation.Portrait);
+                ? new DisplayInfo(1920, 1080)
+                : new DisplayInfo(1080, 1920);
     }
 }

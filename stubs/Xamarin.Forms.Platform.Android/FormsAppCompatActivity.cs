@@ -23,8 +23,6 @@ namespace Xamarin.Forms.Platform.Android
 
         public FormsAppCompatActivity(IntPtr handle, JniHandleOwnership transfer) : base(handle, transfer) { }
 
-        /// <summary>The application LoadApplication was given. Not a Xamarin.Forms member.</summary>
-        public Application LoadedApplication => _application;
 
         protected void LoadApplication(Application application)
         {

@@ -1,5 +1,5 @@
 // Stand-in for Xamarin.Forms.Platform.Android's PopupManager: Page.DisplayAlert / DisplayActionSheet become
-// Android AlertDialogs on the current activity (which a host sees through AndroidHost.DialogShown).
+// Android AlertDialogs on the current activity (a host sees them in AndroidHost.Dialogs).
 using System.Collections.Generic;
 using System.Linq;
 using Android.Content;

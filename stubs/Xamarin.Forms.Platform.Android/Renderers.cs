@@ -22,16 +22,11 @@ namespace Xamarin.Forms.Platform.Android
         public TElement OldElement { get; }
     }
 
-    public class VisualElementChangedEventArgs : ElementChangedEventArgs<VisualElement>
-    {
-        public VisualElementChangedEventArgs(VisualElement oldElement, VisualElement newElement) : base(oldElement, newElement) { }
-    }
 
     public interface IVisualElementRenderer : IRegisterable, IDisposable
     {
         VisualElement Element { get; }
         AView View { get; }
-        event EventHandler<VisualElementChangedEventArgs> ElementChanged;
         void SetElement(VisualElement element);
     }
 
@@ -52,9 +47,6 @@ namespace Xamarin.Forms.Platform.Android
 
         AView IVisualElementRenderer.View => this;
 
-        public event EventHandler<VisualElementChangedEventArgs> ElementChanged;
-
-        public event EventHandler<ElementChangedEventArgs<TElement>> ElementChange;
 
         void IVisualElementRenderer.SetElement(VisualElement element) => SetElement((TElement)element);
 
@@ -70,10 +62,9 @@ namespace Xamarin.Forms.Platform.Android
             }
             OnElementChanged(new ElementChangedEventArgs<TElement>(oldElement, element));
             EffectUtilities.RegisterEffectControlProvider(this, oldElement, element);
-            ElementChanged?.Invoke(this, new VisualElementChangedEventArgs(oldElement, element));
         }
 
-        protected virtual void OnElementChanged(ElementChangedEventArgs<TElement> e) => ElementChange?.Invoke(this, e);
+        protected virtual void OnElementChanged(ElementChangedEventArgs<TElement> e) { }
 
         protected virtual void OnElementPropertyChanged(object sender, PropertyChangedEventArgs e)
         {

@@ -29,7 +29,6 @@ namespace ZXing.Mobile
 
         public bool IsScanning { get; private set; }
         public bool IsAnalyzing { get; private set; }
-        public bool IsTorchOn { get; private set; }
         public CameraResolution Resolution { get; private set; }
 
         /// <summary>The camera has a flash when the device says so.</summary>
@@ -61,7 +60,6 @@ namespace ZXing.Mobile
         {
             IsScanning = false;
             IsAnalyzing = false;
-            IsTorchOn = false;
             _callback = null;
             DeviceCamera.Detach(this);
         }
@@ -70,17 +68,12 @@ namespace ZXing.Mobile
 
         public void ResumeAnalysis() { if (IsScanning) IsAnalyzing = true; }
 
-        public void Torch(bool on) { if (HasTorch && IsScanning) IsTorchOn = on; }
+        // The host's frames need no torch and no focusing.
+        public void Torch(bool on) { }
 
-        public void ToggleTorch() => Torch(!IsTorchOn);
+        public void AutoFocus() { }
 
-        /// <summary>Last focus request: (-1,-1) for a whole-frame autofocus. Not a ZXing.Net.Mobile member.</summary>
-        public (int X, int Y) LastFocus { get; private set; } = (-1, -1);
-        public int FocusCount { get; private set; }
-
-        public void AutoFocus() { if (IsScanning && !ScanningOptions.DisableAutofocus) { LastFocus = (-1, -1); FocusCount++; } }
-
-        public void AutoFocus(int x, int y) { if (IsScanning && !ScanningOptions.DisableAutofocus) { LastFocus = (x, y); FocusCount++; } }
+        public void AutoFocus(int x, int y) { }
 
         /// <summary>Decodes one preview frame (luminance bytes) and reports a result to the callback.</summary>
         internal Result AnalyzeFrame(LuminanceSource frame)
@@ -109,7 +102,6 @@ namespace ZXing.Mobile
         /// <summary>Preview sizes the camera offers.</summary>
         public static List<(int Width, int Height)> Resolutions { get; } = new List<(int, int)> { (640, 480), (1280, 720), (1920, 1080) };
 
-        public static bool IsOpen { get { lock (s_views) return s_views.Count > 0; } }
 
         internal static void Attach(ZXingSurfaceView view) { lock (s_views) if (!s_views.Contains(view)) s_views.Add(view); }
 

@@ -1,4 +1,3 @@
-using System;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using Xunit;
@@ -17,6 +16,7 @@ namespace CSTests
         [InlineData("{\"BT\":\"C1\",\"URL\":\"http://127.0.0.1/service.asmx\",\"T\":12,\"U\":\"gate\"}", BarcodeType.BasicConfig)]
         [InlineData("WIFI:S:Gate 3;T:WPA;P:secret;;", BarcodeType.WiFiConfig)]
         [InlineData("{\"vid\":\"4711\",\"fn\":\"Anna\",\"ln\":\"Muster\"}", BarcodeType.Personalization)]
+        [InlineData("e2fk0001-13-AAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAA==", BarcodeType.TwoFactorKey)]
         [InlineData("", BarcodeType.NotSet)]
         public void SetBarcodeType_TellsTheKindOfBarcode(string barcode, BarcodeType expected)
         {
@@ -25,14 +25,5 @@ namespace CSTests
             Assert.Equal(expected, ScanResultMediator.BarcodeType);
         }
 
-        [Fact]
-        public void SetBarcodeType_TwoFactorKey_IsNoTicket()
-        {
-            string key = "e2fk0001-13-" + Convert.ToBase64String(new byte[64]);
-
-            ScanResultMediator.SetBarcodeType(key);
-
-            Assert.Equal(BarcodeType.TwoFactorKey, ScanResultMediator.BarcodeType);
-        }
     }
 }

@@ -22,11 +22,7 @@ namespace CSTests
         [Fact]
         public void EUTest_SignedWithOwnKey_IsValid()
         {
-            var key = ECDsa.Create(ECCurve.NamedCurves.nistP256);
-            string bc = EUTestPass(key, "eu-valid", DateTime.UtcNow.AddHours(-2));
-            Keys.Set(eGreenPassIssuer.EUDGC, "eu-valid", key);
-
-            GreenPassData data = GreenPassHelper.ParseGreenPass(bc, Keys);
+            GreenPassData data = ParsedEUTest("eu-valid", DateTime.UtcNow.AddHours(-2));
 
             Assert.Equal(eGreenPassIssuer.EUDGC, data.Issuer);
             Assert.Equal(eGreenPassTypeOfProof.PCR_Test, data.TypeOfProof);
@@ -51,11 +47,7 @@ namespace CSTests
         [Fact]
         public void EUTest_OlderThanAllowed_IsExpired()
         {
-            var key = ECDsa.Create(ECCurve.NamedCurves.nistP256);
-            string bc = EUTestPass(key, "eu-old", DateTime.UtcNow.AddHours(-80));
-            Keys.Set(eGreenPassIssuer.EUDGC, "eu-old", key);
-
-            GreenPassData data = GreenPassHelper.ParseGreenPass(bc, Keys);
+            GreenPassData data = ParsedEUTest("eu-old", DateTime.UtcNow.AddHours(-80));
 
             Assert.Equal(eGreenPassCheckResult.expired, GreenPassHelper.CheckGreenPass(data, AllIssuers, Details(), 1000).BaseResult);
         }
@@ -105,11 +97,7 @@ namespace CSTests
         [Fact]
         public void EUTest_KeyRestrictedToVaccination_OrIssuerNotAllowed_IsRefused()
         {
-            var key = ECDsa.Create(ECCurve.NamedCurves.nistP256);
-            string bc = EUTestPass(key, "eu-restricted", DateTime.UtcNow.AddHours(-2));
-            Keys.Set(eGreenPassIssuer.EUDGC, "eu-restricted", key, eGreenPassTypeOfProof.Vaccination);
-
-            GreenPassData data = GreenPassHelper.ParseGreenPass(bc, Keys);
+            GreenPassData data = ParsedEUTest("eu-restricted", DateTime.UtcNow.AddHours(-2), eGreenPassTypeOfProof.Vaccination);
 
             Assert.Equal(eGreenPassCheckResult.publicKeyError, GreenPassHelper.CheckGreenPass(data, AllIssuers, Details(), 1000).BaseResult);
             Assert.Equal(eGreenPassCheckResult.issuerNotAcknowledged, GreenPassHelper.CheckGreenPass(data, eGreenPassSettings.IsCHLightAllowed, Details(), 1000).BaseResult);
@@ -219,6 +207,16 @@ namespace CSTests
             vaccine.SetMinVaxAgeAfterFirstVaccination(GreenPassDetails.eGreenPassUnit.Day, 14);
             details.StoredVaccineList = new List<GreenPassDetails.VaccineSetting> { vaccine };
             return details;
+        }
+
+        /// <summary>
+        /// An EU test pass signed with a fresh key that is registered under kid, parsed.
+        /// </summary>
+        private static GreenPassData ParsedEUTest(string kid, DateTime sampled, eGreenPassTypeOfProof restriction = eGreenPassTypeOfProof.Unset)
+        {
+            var key = ECDsa.Create(ECCurve.NamedCurves.nistP256);
+            Keys.Set(eGreenPassIssuer.EUDGC, kid, key, restriction);
+            return GreenPassHelper.ParseGreenPass(EUTestPass(key, kid, sampled), Keys);
         }
 
         /// <summary>

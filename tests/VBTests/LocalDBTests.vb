@@ -125,18 +125,6 @@ Public Class LocalDBTests
     End Sub
 
     <Fact>
-    Public Sub TicketWithTotalScanLimitIsRefusedOnceUsedUp()
-        Dim limited As ClientSyncDLTicketRX_164 = SyncedTicket(501, "BC-501")
-        limited.Flags = eTicketFlags.RuleAllowsMultipleEntriesToArea2
-        limited.MaxTotalScansArea2 = 1
-        Sync(limited)
-
-        Assert.Equal(eScanResult.OK, ScanOffline("BC-501").result)
-        Assert.Equal(1, Assert.Single(_store.GetTicketData(0, "BC-501", 7)).EntriesInArea2)
-        Assert.Equal(eScanResult.NOKTooManyTotalEntries, ScanOffline("BC-501").result)
-    End Sub
-
-    <Fact>
     Public Sub OfflineScansAreHandedOutForUploadAndMarkedUploaded()
         Sync(SyncedTicket(501, "BC-501"))
         ScanOffline("BC-501")

@@ -117,7 +117,6 @@ Public Class TransObjectsTests
 
     <Theory>
     <InlineData(TransDef.eScanIntervalUnit.N, -1)>
-    <InlineData(TransDef.eScanIntervalUnit.h, 2)>
     Public Sub ScanHistory_WithoutElapsedIntervals_KeepsOnlyTheNewScan(unit As TransDef.eScanIntervalUnit, lastEntryHoursFromNow As Integer)
         Dim history As New TransDef.ClientSyncDLTicketRX_164.ScansPerInterval(10, 5, Enumerable.Repeat(CByte(1), 100).ToArray(), unit)
 

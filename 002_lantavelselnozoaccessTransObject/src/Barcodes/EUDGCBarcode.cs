@@ -18,10 +18,6 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
     {
         #region Constructors
 
-        internal EUDGCBarcode(string inStr) : base(inStr)
-        {
-        }
-
         internal EUDGCBarcode(string inStr, IPublicKeyProvider pubKeyProvider) : base(inStr, pubKeyProvider)
         {
         }

@@ -8,13 +8,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Abstractions
     public interface ISyravioConfigReader
     {
         SyravioConfigData GetData();
-        string GetJSON();
-        float? GetClientKey();
-        bool? GetIsIntroFinished();
-        string GetSelectedAreaChangeName();
-        int? GetDoubleScanTimeout();
-        int? GetResultDisplayTimeout();
-        bool? GetEnergySaveEnabled();
         bool HasOldConfig();
     }
 }

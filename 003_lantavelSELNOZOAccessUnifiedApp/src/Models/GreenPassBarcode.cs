@@ -226,7 +226,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             Singleton<Logger>.Instance.Info($"GreenPassBarcode.ApplySettings - launched. Settings: {settings};");
 
             // Each flag is a bitwise test. Any set bit of the named mask makes it true; for
-            // example, settings equal to OverrideEnabled|ExternalApiUsed sets just those two.
+            // example, settings equal to OverrideEnabled|UseApiFallback sets just those two.
             IsUnset = ((settings & eGreenPassSettings.Unset) > 0);
             IsGreenPassScanEnabled = ((settings & eGreenPassSettings.GreenPassScanEnabled) > 0);
             IsGreenPassScanDisabled = ((settings & eGreenPassSettings.GreenPassScanDisabled) > 0);

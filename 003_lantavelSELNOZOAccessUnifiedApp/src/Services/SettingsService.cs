@@ -176,7 +176,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             get { return Singleton<SettingsService>.Instance.Config.InfoModeActive; }
             set
             {
-                // The setter cannot turn info mode off while the allowance is Default. It is then
+                // The setter cannot turn info mode off while the allowance is infoModeOnly. It is then
                 // forced back to true before saving.
                 Singleton<SettingsService>.Instance.Config.InfoModeActive = value ||
                                                                             Singleton<SettingsService>.Instance.Config
@@ -628,8 +628,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                 Config.DatabasePath = tempDbPath;
             }
 
-            // Visible leaves the user's current info-mode choice alone. Default forces info mode
-            // on and None forces it off.
+            // scanModeAndInfoMode leaves the user's current info-mode choice alone. infoModeOnly forces
+            // info mode on and scanModeOnly forces it off.
             if (Config.InfoModeALlowance != TransDef.eInfoModeAllowance.scanModeAndInfoMode)
             {
                 if (Config.InfoModeALlowance == TransDef.eInfoModeAllowance.infoModeOnly)

@@ -153,6 +153,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 }
 
                 Nfc.Tech.Ndef ndefTag = Nfc.Tech.Ndef.Get(tag);
+                if (ndefTag == null)
+                {
+                    return tagInfo;
+                }
                 var tagInfoResult = new NfcTagInfo(tag.GetId(), ndefTag != null);
                 return tagInfoResult;
             }

@@ -109,8 +109,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
         }
 
         /// <summary>
-        /// Returns null for results below SRI_UNKNOWN_CODE, so SetModel drops them.
-        /// SRI_UNKNOWN_CODE is kept as a warning page without event date and time. On an exception,
+        /// Returns null for results below NOKBarcodeNotFound, so SetModel drops them.
+        /// NOKBarcodeNotFound is kept as a warning page without event date and time. On an exception,
         /// the partly filled page is still returned after the message is shown.
         /// </summary>
         private InfoModeSwipePage GetSwipePageDetails(TicketInfoTicketRX ti, int encNonce)
@@ -148,7 +148,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.InfoModeResultPage
 
                 infoModeSwipePage.SeatInfo = ScanResultDetailsService.GetSeatData(ti);
 
-                // Ordering of eScanResult matters: values from SRI_MIN_SUCCESS up count as
+                // Ordering of eScanResult matters: values from OK up count as
                 // success.
                 var allGood = ti.ScanWouldResultIn >= eScanResult.OK;
                 infoModeSwipePage.ExpectedResultColor = allGood ? StylesHelper.GetTextSuccessColor() : StylesHelper.GetTextErrorColor();

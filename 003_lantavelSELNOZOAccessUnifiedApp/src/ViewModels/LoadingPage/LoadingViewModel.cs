@@ -219,7 +219,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
         }
         /// <summary>
         /// A null validity means no expiry. Otherwise, a value earlier than local now throws
-        /// CannotProcessRequest, shown on ErrorView.
+        /// CL_Config_Expired, shown on ErrorView.
         /// </summary>
         private void CheckConfigExpiration()
         {

@@ -346,8 +346,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 Model.IsSyncRunning = false;
             }
 
-            // The Started state with an existing connection is shown as an error look. The None
-            // state, like the DeviceConfigAccessFinished state, clears the status text and the
+            // The errors state with an existing connection is shown as an error look. The none
+            // state, like the disabled state, clears the status text and the
             // icon.
             if (syncState == eSyncState.errors && _session.ConnectionIsExisting)
             {
@@ -430,7 +430,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         {
             Singleton<Logger>.Instance.Info($"HeaderViewModel.SyncPercentageChanged : launched, percentage: {percentage}");
 
-            // The first percentage report moves the stored status from None to NA. Later calls
+            // The first percentage report moves the stored status from none to idling. Later calls
             // leave it alone.
             if (_syncStatus == eSyncState.none)
                 _syncStatus = eSyncState.idling;
@@ -465,8 +465,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 var isExternal = (connectionState & eConnectionFlags.secondaryNodeAvailable) > 0;
                 var isExternalConnected = isExternal & (connectionState & eConnectionFlags.secondaryConnectionChecked) > 0;
 
-                // Any local or external flag counts as connected, even without the Connected or
-                // Svc_UP bit. The disconnected look appears only when neither flag is set.
+                // Any local or external flag counts as connected, even without the
+                // primaryConnectionChecked or secondaryConnectionChecked bit. The disconnected look appears only when neither flag is set.
                 if (isLocalConnected || isExternalConnected || isLocal || isExternal)
                 {
                     Model.ConnectionStatus = "Connected".Translate("ConnectionApp");

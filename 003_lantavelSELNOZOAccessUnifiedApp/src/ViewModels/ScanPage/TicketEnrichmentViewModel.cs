@@ -57,7 +57,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 return new Command(() =>
                 {
                     // Manual cancel: the scan is cancelled with reason Manually and the result
-                    // becomes Cancel, not No_Access.
+                    // becomes NOKNotEnteredCanceled, not NOKNotEnteredClientTimeout.
                     CommitScan(true, true, false);
                 });
             }
@@ -455,7 +455,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 Model.TimerSecondsRemaining = 0;
 
                 // On expiry the scan is accepted only when auto-commit applies. Otherwise it is
-                // cancelled as AutoUndeterminedState, and the result becomes No_Access.
+                // cancelled as Timeout, and the result becomes NOKNotEnteredClientTimeout.
                 if (_autoCommit && _noErrorsResult)
                 {
                     CommitScan();

@@ -606,7 +606,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                 ? !isTicketMissing && ((int)_settings & (int)EnrichmentLib.eGreenPassSettings.UseNoPocData) > 0
                 : false;
             
-            // The UseNoTicketData flag counts only for results other than Pass and
+            // The UseNoTicketData flag counts only for results other than valid and
             // RequireTicketInfo.
             var isNotValid = _checkResult == EnrichmentLib.eGreenPassCheckResult.RequireTicketInfo
                 || _checkResult == EnrichmentLib.eGreenPassCheckResult.valid

@@ -125,7 +125,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			try
 			{
 				// Instant validation applies only if this type is in the instant list and the
-				// terminal does not have the EnrichValidate flag.
+				// terminal does not have the DoNotRequireOnSitePersonalization flag.
 				if (!SettingsService.ValidateInstantlyList.Contains(EnrichmentType))
 					return false;
 				if (SettingsService.TerminalConfigHasFlag(eTerminalConfigFlags.DoNotRequireOnSitePersonalization))
@@ -353,8 +353,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
 			if (_data == null)
 			{
-				// The status is Empty when no data was parsed, LogicalError when the last check
-				// found errors, and Basic otherwise.
+				// The status is OnSiteDataCaptureOverridden when no data was parsed,
+				// OnSiteIncompleteDataOverridden when the last check found errors, and OnSitePersonalized otherwise.
 				_status = ePersonalizationStatus.OnSiteDataCaptureOverridden;
 				return;
 			}
@@ -457,7 +457,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 		{
 			Singleton<Logger>.Instance.Info("PersonalizationEnrichmentViewModel.SetResultState");
 
-			// Without data, the Optional setting alone decides whether the operator may override
+			// Without data, the SecuMayOverrideDataCapture setting alone decides whether the operator may override
 			// or is blocked.
 			if (_data == null)
 			{
@@ -490,7 +490,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 				return;
 			}
 
-			// The Override setting lets the operator continue despite errors. Without it,
+			// The SecuMayOverrideIncompleteData setting lets the operator continue despite errors. Without it,
 			// continuing is disabled.
 			if (HasFlag(_settings, ePersonalizationSettings.SecuMayOverrideIncompleteData))
 			{

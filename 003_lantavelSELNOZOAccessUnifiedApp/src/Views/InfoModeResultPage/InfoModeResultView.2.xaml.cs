@@ -23,7 +23,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
         protected override void OnBindingContextChanged()
         {
             base.OnBindingContextChanged();
-            // Cast throws if any item is not a LocationModel, and First throws on an empty source,
+            // Cast throws if any item is not an InfoModeSwipePage, and First throws on an empty source,
             // so an empty carousel source faults here.
             if(Carousel?.ItemsSource == null || Carousel.ItemsSource.Cast<InfoModeSwipePage>().First() == null) return;
             
