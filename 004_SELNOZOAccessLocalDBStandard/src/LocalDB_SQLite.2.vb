@@ -164,12 +164,12 @@ Partial Public Class LocalDB_SQLite
 
         If (_EventUpdateCmd Is Nothing) Then
             _EventUpdateCmd = _conn.CreateCommand
-            ' The row the caller found is matched on its LocalEventID, which is never touched.
-            ' MinSyncElementID is set to the value the caller passes in.
-            _EventUpdateCmd.CommandText = "UPDATE [Event] SET IsActive=@IsActive, EventUUID=@EventUUID, IsUpgradeEvent=@IsUpgradeEvent, UpgradeEventID=@UpgradeEventID, ActiveFromUTC=@ActiveFromUTC, ActiveToUTC=@ActiveToUTC, EventTitle=@EventTitle, EventDateUTC=@EventDate, OwnerPublicKeyLength=@OwnerPublicKeyLength, AdditionalDataLength=@AdditionalDataLength, OwnerPublicKey=@OwnerPublicKey, AdditionalData=@AdditionalData, TFKIdentifier=@TFKIdentifier, MinSyncElementID=@MinSyncElementID WHERE LocalEventID=@LocalEventID;"
+            ' The row is matched on ServerEventID together with MinSyncElementID, and neither
+            ' of these columns is changed here. If the stored MinSyncElementID differs, no row
+            ' is updated, and LocalEventID is never touched.
+            _EventUpdateCmd.CommandText = "UPDATE [Event] SET IsActive=@IsActive, EventUUID=@EventUUID, IsUpgradeEvent=@IsUpgradeEvent, UpgradeEventID=@UpgradeEventID, ActiveFromUTC=@ActiveFromUTC, ActiveToUTC=@ActiveToUTC, EventTitle=@EventTitle, EventDateUTC=@EventDate, OwnerPublicKeyLength=@OwnerPublicKeyLength, AdditionalDataLength=@AdditionalDataLength, OwnerPublicKey=@OwnerPublicKey, AdditionalData=@AdditionalData, TFKIdentifier=@TFKIdentifier WHERE ServerEventID=@ServerEventID And MinSyncElementID=@MinSyncElementID;"
 
             _EventUpdateCmd.Parameters.Add(New SqliteParameter("@ServerEventID", 0))
-            _EventUpdateCmd.Parameters.Add(New SqliteParameter("@LocalEventID", 0))
             _EventUpdateCmd.Parameters.Add(New SqliteParameter("@MinSyncElementID", 0))
             _EventUpdateCmd.Parameters.Add(New SqliteParameter("@IsActive", False))
             _EventUpdateCmd.Parameters.Add(New SqliteParameter("@EventUUID", ""))

@@ -252,7 +252,6 @@ Public Class LocalDB_SQLite
                     If sdr.Read AndAlso Not sdr.IsDBNull(0) Then
                         LocalEvID = sdr.GetInt32(0)
                         _EventUpdateCmd.Parameters("@ServerEventID").Value = el.ServerEventID
-                        _EventUpdateCmd.Parameters("@LocalEventID").Value = LocalEvID
                         ' Keeps the larger of incoming and stored MinSyncElementID. For
                         ' example, stored 800 and incoming 500 give 800, while stored 0 and
                         ' incoming 500 give 500.

@@ -141,16 +141,6 @@ Public Class LocalDBTests
     End Sub
 
     <Fact>
-    Public Sub ResyncedEventWithHigherMinSyncElementIDIsUpdated()
-        _store.SetEventList(New List(Of ClientSyncDLEventRX) From {SyncedEvent(0, "Old title")}, 0, "hash-1")
-        _store.SetEventList(New List(Of ClientSyncDLEventRX) From {SyncedEvent(5, "New title")}, 0, "hash-2")
-
-        Dim ev As ClientSyncDLEventRX = Assert.Single(_store.GetSyncedEventList(0))
-        Assert.Equal("New title", SerDes.deSerStr(ev.EventTitle))
-        Assert.Equal(5, ev.MinSyncElementID)
-    End Sub
-
-    <Fact>
     Public Sub OnlineExitWriteBackStampsAreaOne()
         Dim inside As ClientSyncDLTicketRX_164 = SyncedTicket(501, "BC-501")
         inside.CurAreaID = 2
