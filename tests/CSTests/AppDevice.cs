@@ -1,0 +1,116 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Text;
+using System.Threading.Tasks;
+using AccessServerStub;
+using Xunit;
+
+namespace CSTests
+{
+    /// <summary>
+    /// A device folder and the server stand-in (stubs/Server) on a free loopback port with a copy of a data file of the
+    /// tests (data/). <see cref="Run"/> starts the app as README's start does: the start program (stubs/AndroidStart) as
+    /// a process of its own, the session script on its standard input, what the user sees read from its output.
+    /// </summary>
+    public class AppDevice : IDisposable
+    {
+        public readonly string Dir = Path.Combine(Path.GetTempPath(), "appjobs-" + Guid.NewGuid().ToString("N"));
+        public AccessServer Server { get; }
+        public string DeviceDir => Path.Combine(Dir, "device");
+        public string DeviceDirOf(string device) => Path.Combine(Dir, device);
+        public string Url => Server.ServiceUrl;
+
+        public AppDevice() : this("app.json") { }
+
+        protected AppDevice(string dataFile)
+        {
+            Directory.CreateDirectory(Dir);
+            string data = Path.Combine(Dir, "data.json");
+            File.Copy(Path.Combine(AppContext.BaseDirectory, "data", dataFile), data);
+            Server = new AccessServer(data);
+            Server.Start(AccessServer.FreePort());
+        }
+
+        /// <summary>The manual login form filled in and sent (the start ends on the sync page).</summary>
+        public string LoginForm(string user = "gate", string password = "secret") =>
+            $"type \"Server address\" {Url}\ntype Username {user}\ntype password {password}\ntype Terminal 1\ntap Login\ntap Yes\n";
+
+        /// <summary>A fresh install on this device's folder: permissions, tutorial, manual login; then the sync page.</summary>
+        public string Install(string options = "", string device = "device") =>
+            Run(FirstStart + LoginForm() + "wait 300", "--fresh " + options, device);
+
+        /// <summary>A fresh install's first screens answered: permissions granted, the tutorial closed.</summary>
+        public const string FirstStart = "tap Grant permissions\ntap Allow\ntap Start\n";
+
+        /// <summary>Starts the app on this device with <paramref name="script"/> as what the user does; returns the screens.</summary>
+        public string Run(string script, string options = "", string device = "device")
+        {
+            var psi = new ProcessStartInfo("dotnet")
+            {
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true,
+                RedirectStandardError = true,
+                UseShellExecute = false,
+            };
+            psi.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "AndroidStart.dll"));
+            psi.ArgumentList.Add("--data");
+            psi.ArgumentList.Add(DeviceDirOf(device));
+            foreach (var o in options.Split(' ', StringSplitOptions.RemoveEmptyEntries)) psi.ArgumentList.Add(o);
+            using var p = Process.Start(psi);
+            var output = p.StandardOutput.ReadToEndAsync();
+            var errors = p.StandardError.ReadToEndAsync();
+            p.StandardInput.Write(script.Replace("\r", "") + "\nquit\n");
+            p.StandardInput.Close();
+            if (!p.WaitForExit(120000))
+            {
+                p.Kill(true);
+                p.WaitForExit();
+            }
+            Task.WaitAll(output, errors);
+            var dbg = Environment.GetEnvironmentVariable("APPJOBS_DEBUG");
+            if (dbg != null) File.WriteAllText(Path.Combine(dbg, DateTime.Now.ToString("HHmmss.fff") + "-" + device + ".txt"), script + "\n=====\n" + output.Result + errors.Result);
+            return output.Result + errors.Result;
+        }
+
+        /// <summary>What the screen shows after the <paramref name="n"/>th time the user did <paramref name="action"/>:
+        /// the output from its echo to the next action's.</summary>
+        public static string After(string output, string action, int n = 1)
+        {
+            int at = -1;
+            for (int i = 0; i < n; i++)
+            {
+                at = output.IndexOf("> " + action + "\n", at + 1, StringComparison.Ordinal);
+                Assert.True(at >= 0, $"not done {n}x: {action}\n{output}");
+            }
+            at += action.Length + 3;
+            int next = output.IndexOf("\n> ", at - 1, StringComparison.Ordinal);
+            return next < 0 ? output.Substring(at) : output.Substring(at, next + 1 - at);
+        }
+
+        public void Dispose()
+        {
+            Server.Stop();
+            try { Directory.Delete(Dir, true); } catch (IOException) { }
+        }
+    }
+
+    /// <summary>A device with the app installed and logged in to the server stand-in once, for a test class to share.</summary>
+    public class LoggedInDevice : AppDevice
+    {
+        public LoggedInDevice() : this("app.json", "") { }
+
+        protected LoggedInDevice(string dataFile, string options) : base(dataFile)
+        {
+            Options = options;
+            string output = Install(options);
+            Assert.Contains("events synchronized", output);
+        }
+
+        public string Options { get; }
+
+        /// <summary>Starts the app again (past the sync page, on to the scan page) and does <paramref name="script"/> there.</summary>
+        public string Scan(string script) => Run("tap Scan tickets\n" + script, Options);
+    }
+}
