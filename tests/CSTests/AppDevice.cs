@@ -34,15 +34,19 @@ namespace CSTests
         }
 
         /// <summary>The manual login form filled in and sent (the start ends on the sync page).</summary>
-        public string LoginForm(string user = "gate", string password = "secret") =>
-            $"type \"Server address\" {Url}\ntype Username {user}\ntype password {password}\ntype Terminal 1\ntap Login\ntap Yes\n";
+        public string LoginForm(string user = "gate", string password = "secret", int terminal = 1) =>
+            $"type \"Server address\" {Url}\ntype Username {user}\ntype password {password}\ntype Terminal {terminal}\ntap Login\ntap Yes\n";
 
         /// <summary>A fresh install on this device's folder: permissions, tutorial, manual login; then the sync page.</summary>
-        public string Install(string options = "", string device = "device") =>
-            Run(FirstStart + LoginForm() + "wait 300", "--fresh " + options, device);
+        public string Install(string options = "", string device = "device", int terminal = 1) =>
+            Run((options.Contains("--camera") ? CameraFirstStart + "tap Manual configuration\n" : FirstStart) + LoginForm(terminal: terminal) + "wait 300",
+                "--fresh " + options, device);
 
         /// <summary>A fresh install's first screens answered: permissions granted, the tutorial closed.</summary>
         public const string FirstStart = "tap Grant permissions\ntap Allow\ntap Start\n";
+
+        /// <summary>The same on a phone that reads with its camera: camera and storage allowed, the tutorial skipped.</summary>
+        public const string CameraFirstStart = "tap Grant permissions\ntap Allow\ntap Allow\ntap Skip\n";
 
         /// <summary>Starts the app on this device with <paramref name="script"/> as what the user does; returns the screens.</summary>
         public string Run(string script, string options = "", string device = "device")
@@ -101,10 +105,10 @@ namespace CSTests
     {
         public LoggedInDevice() : this("app.json", "") { }
 
-        protected LoggedInDevice(string dataFile, string options) : base(dataFile)
+        protected LoggedInDevice(string dataFile, string options, int terminal = 1) : base(dataFile)
         {
             Options = options;
-            string output = Install(options);
+            string output = Install(options, terminal: terminal);
             Assert.Contains("events synchronized", output);
         }
 
@@ -112,5 +116,17 @@ namespace CSTests
 
         /// <summary>Starts the app again (past the sync page, on to the scan page) and does <paramref name="script"/> there.</summary>
         public string Scan(string script) => Run("tap Scan tickets\n" + script, Options);
+    }
+
+    /// <summary>A device logged in once on terminal 2, which has no double-scan trap (a ticket may be read again at once).</summary>
+    public class Terminal2Device : LoggedInDevice
+    {
+        public Terminal2Device() : base("app.json", "", 2) { }
+    }
+
+    /// <summary>A phone without hardware scanner (<c>--camera</c>), logged in once.</summary>
+    public class CameraDevice : LoggedInDevice
+    {
+        public CameraDevice() : base("app.json", "--camera") { }
     }
 }
