@@ -2,11 +2,15 @@
 // and the launcher activity, runs the main thread's loop, and carries out what a user does on the device
 // (reads a barcode with the device's reader or camera, holds an NFC tag, taps, types, presses back).
 using System;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using Android.App;
 using Android.OS;
 using Android.Runtime;
+using MetaKeyStates = Android.Views.MetaKeyStates;
+using MotionEvent = Android.Views.MotionEvent;
+using MotionEventActions = Android.Views.MotionEventActions;
 using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
 using lantavel.SELNOZO.Access.UnifiedApp.Droid;
@@ -39,6 +43,7 @@ namespace AndroidStart
         {
             AndroidHost.LoadManifest(Path.Combine(AppContext.BaseDirectory, "Properties", "AndroidManifest.xml"));
             AndroidHost.PackageManager.InstalledPackages[AndroidHost.PackageName] = null; // sideloaded: no installer package
+            AndroidHost.PackageManager.SystemFeatures.Add("android.hardware.telephony"); // the device can dial
             string files = Path.Combine(AndroidHost.DataDirectory, "files");
             Directory.CreateDirectory(files);
             System.Environment.SetEnvironmentVariable("XDG_DATA_HOME", files);
@@ -57,9 +62,10 @@ namespace AndroidStart
         /// <summary>The page the user sees (null while no Forms activity is on top).</summary>
         public Page VisiblePage => (AndroidHost.CurrentActivity as FormsAppCompatActivity)?.VisiblePage;
 
-        public string ScreenText => Screen.Render(VisiblePage, AndroidHost.Dialogs);
+        public string ScreenText => PageText + DialogText;
 
-        public string PageText => Screen.Render(VisiblePage, new Dialog[0]);
+        /// <summary>The visible page, or the Settings app's App info screen while it is on top.</summary>
+        public string PageText => AndroidHost.CurrentActivity is AppInfoActivity info ? Screen.RenderAppInfo(info) : Screen.Render(VisiblePage, new Dialog[0]);
 
         public string DialogText => Screen.RenderDialogs(AndroidHost.Dialogs);
 
@@ -76,6 +82,7 @@ namespace AndroidStart
                 case "scan": return Scan(arg);
                 case "nfc": return Nfc(arg);
                 case "tap": return Tap(arg);
+                case "drag": return Drag(arg);
                 case "type": return Type(arg);
                 case "enter":
                     if (_lastTyped is Entry entry) { ((IEntryController)entry).SendCompleted(); return null; }
@@ -107,6 +114,8 @@ namespace AndroidStart
         private string Tap(string text)
         {
             if (text.Length == 0) return "tap what?";
+            if (AndroidHost.CurrentActivity is AppInfoActivity info && AndroidHost.Dialogs.Count == 0)
+                return info.Allow(text) ? null : "not on screen: " + text;
             var dialog = AndroidHost.Dialogs.LastOrDefault() as AlertDialog;
             if (dialog != null)
             {
@@ -128,6 +137,7 @@ namespace AndroidStart
                 ((IButtonController)b).SendClicked();
                 return null;
             }
+            if (element is VisualElement touched && touched.IsEnabled && Touch(touched, 0, 0)) return null;
             for (Element e = element; e != null; e = e.Parent)
             {
                 if (e is VisualElement ve && !ve.IsEnabled) return "disabled: " + text;
@@ -138,6 +148,41 @@ namespace AndroidStart
                 }
             }
             return "nothing happens on tapping: " + text;
+        }
+
+        /// <summary>A finger on the element's view (its renderer): down, moved by (dx, dy) pixels in steps, up. False when the
+        /// view does not take the touch (its OnTouchEvent declines the down).</summary>
+        private bool Touch(VisualElement element, float dx, float dy)
+        {
+            var view = Platform.GetRenderer(element)?.View;
+            if (view == null) return false;
+            float x = view.GetX(), y = view.GetY();
+            long downTime = System.Environment.TickCount64;
+            if (!view.DispatchTouchEvent(MotionEvent.Obtain(downTime, downTime, MotionEventActions.Down, x, y, MetaKeyStates.None))) return false;
+            int steps = dx != 0 || dy != 0 ? 5 : 0;
+            for (int i = 1; i <= steps; i++)
+            {
+                Run(20);
+                view.DispatchTouchEvent(MotionEvent.Obtain(downTime, System.Environment.TickCount64, MotionEventActions.Move, x + dx * i / steps, y + dy * i / steps, MetaKeyStates.None));
+            }
+            Run(20);
+            view.DispatchTouchEvent(MotionEvent.Obtain(downTime, System.Environment.TickCount64, MotionEventActions.Up, x + dx, y + dy, MetaKeyStates.None));
+            return true;
+        }
+
+        /// <summary>drag &lt;element&gt; &lt;dx&gt; &lt;dy&gt;: the element (by text or AutomationId) is pressed and moved by dx, dy pixels.</summary>
+        private string Drag(string arg)
+        {
+            var parts = arg.Split(' ', StringSplitOptions.RemoveEmptyEntries);
+            if (parts.Length < 3 || !float.TryParse(parts[parts.Length - 2], NumberStyles.Float, CultureInfo.InvariantCulture, out float dx)
+                || !float.TryParse(parts[parts.Length - 1], NumberStyles.Float, CultureInfo.InvariantCulture, out float dy))
+                return "drag <element> <dx> <dy>";
+            string name = string.Join(" ", parts.Take(parts.Length - 2)).Trim('"');
+            var page = VisiblePage;
+            var element = page == null ? null : Screen.FindByText(page, name) as VisualElement;
+            if (element == null) return "not on screen: " + name;
+            if (!element.IsEnabled) return "disabled: " + name;
+            return Touch(element, dx, dy) ? null : "does not move: " + name;
         }
 
         private string Type(string arg)

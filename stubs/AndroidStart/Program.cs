@@ -12,15 +12,17 @@ namespace AndroidStart
     public static class Program
     {
         private const string Usage =
-@"usage: AndroidStart [--data DIR] [--fresh] [--camera] [--log FILE]
+@"usage: AndroidStart [--data DIR] [--fresh] [--camera] [--wifi NETWORKS] [--log FILE]
   --data DIR   the device's storage (default: $ANDROID_STUB_DATA or ~/.android-stub)
   --fresh      wipe the device's storage first (a fresh install)
   --camera     a phone without hardware scanner: barcodes are read by the camera view (default: Zebra with scanner)
+  --wifi SSID[=PASSPHRASE][,SSID…]  Wi-Fi networks in range (without passphrase: an open network)
   --log FILE   write the device log there (default: DIR/logcat.txt)
 input, one a line:
   scan <data>           the device's reader (or camera) reads a barcode
   nfc <hex id>          an NFC tag is held to the device
-  tap <text>            tap the button/label (or dialog button/item) with this text
+  tap <text>            tap the button/label (or dialog button/item) with this text (or AutomationId)
+  drag <element> <dx> <dy>  press the element (text or AutomationId) and move it by dx, dy pixels
   type <entry> <text>   type into the entry given by its number, placeholder or label (quote names with spaces)
   enter                 the keyboard's enter key on the entry typed into last
   back                  the back key
@@ -31,7 +33,7 @@ input, one a line:
 
         public static int Main(string[] args)
         {
-            string data = null, log = null;
+            string data = null, log = null, wifi = null;
             bool fresh = false, camera = false;
             for (int i = 0; i < args.Length; i++)
             {
@@ -39,6 +41,7 @@ input, one a line:
                 {
                     case "--data" when i + 1 < args.Length: data = args[++i]; break;
                     case "--log" when i + 1 < args.Length: log = args[++i]; break;
+                    case "--wifi" when i + 1 < args.Length: wifi = args[++i]; break;
                     case "--fresh": fresh = true; break;
                     case "--camera": camera = true; break;
                     default: Console.Error.WriteLine(Usage); return 2;
@@ -57,8 +60,14 @@ input, one a line:
             };
             AndroidHost.ToastShown += t => Console.WriteLine("(toast: " + t.Text + ")");
             AndroidHost.ExternalIntentHandler = intent => Console.WriteLine("(the app starts another app: " + intent + ")");
+            AndroidHost.Connectivity.ActiveNetworkChanged += n => Console.WriteLine(n == null ? "(network: disconnected)" : "(network: connected to " + n + ")");
 
             var device = new AndroidDevice(data, hardwareScanner: !camera);
+            foreach (var network in (wifi ?? "").Split(',', StringSplitOptions.RemoveEmptyEntries))
+            {
+                int eq = network.IndexOf('=');
+                AndroidHost.Wifi.NetworksInRange[eq < 0 ? network : network.Substring(0, eq)] = eq < 0 ? null : network.Substring(eq + 1);
+            }
             device.Install();
             device.Launch();
 

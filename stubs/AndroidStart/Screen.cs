@@ -4,11 +4,18 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Net;
 using System.Text;
+using System.Text.RegularExpressions;
 using Android.App;
 using Android.Content;
+using Android.Runtime;
+using lantavel.SELNOZO.Access.UnifiedApp.Controls;
 using Xamarin.Forms;
+using Xamarin.Forms.Platform.Android;
+using AView = Android.Views.View;
 
 namespace AndroidStart
 {
@@ -104,9 +111,70 @@ namespace AndroidStart
                     return ai.IsRunning ? "(busy)" : null;
                 case ProgressBar pb:
                     return $"progress: {pb.Progress:P0}";
+                case WebView wv:
+                    return WebText(wv.Source);
+                case View v when !string.IsNullOrEmpty(v.AutomationId) && HandlesTouch(v):
+                    var at = Platform.GetRenderer(v).View;
+                    return $"[{v.AutomationId}] at {at.GetX():0},{at.GetY():0}" + (v is SoftScanButton ssb && ssb.CanMove ? " (moving on)" : "");
                 default:
                     return null;
             }
+        }
+
+        /// <summary>A view whose renderer handles touch events itself (a custom control without text, e.g. the soft scan button).</summary>
+        private static bool HandlesTouch(View v) =>
+            Platform.GetRenderer(v)?.View is AView view && view.GetType().GetMethod(nameof(AView.OnTouchEvent)).DeclaringType != typeof(AView);
+
+        /// <summary>What a web view shows, as text lines: an HTML string's text, or the page a file: or file:///android_asset/
+        /// URL names (the app's assets); another URL is named only.</summary>
+        private static string WebText(WebViewSource source)
+        {
+            switch (source)
+            {
+                case HtmlWebViewSource html:
+                    return HtmlText(html.Html);
+                case UrlWebViewSource url when !string.IsNullOrEmpty(url.Url):
+                    const string assets = "file:///android_asset/";
+                    try
+                    {
+                        if (url.Url.StartsWith(assets, StringComparison.OrdinalIgnoreCase))
+                            using (var reader = new StreamReader(AndroidHost.Assets.Open(Uri.UnescapeDataString(url.Url.Substring(assets.Length)))))
+                                return HtmlText(reader.ReadToEnd());
+                        if (url.Url.StartsWith("file:", StringComparison.OrdinalIgnoreCase))
+                            return HtmlText(File.ReadAllText(new Uri(url.Url).LocalPath));
+                    }
+                    catch (Exception e) when (e is IOException || e is Java.IO.IOException || e is UnauthorizedAccessException)
+                    {
+                        return "(web page not found: " + url.Url + ")";
+                    }
+                    return "(web page " + url.Url + ")";
+                default:
+                    return null;
+            }
+        }
+
+        /// <summary>The text of an HTML document, a line per block (paragraph, heading, list item, line break).</summary>
+        private static string HtmlText(string html)
+        {
+            if (string.IsNullOrEmpty(html)) return null;
+            html = Regex.Replace(html, @"<(head|style|script|title)\b.*?</\1\s*>", "", RegexOptions.Singleline | RegexOptions.IgnoreCase);
+            html = Regex.Replace(html, @"\s+", " ");
+            html = Regex.Replace(html, @"<br\s*/?>|</?(p|div|h[1-6]|li|ul|ol|tr|table|body)\b[^>]*>", "\n", RegexOptions.IgnoreCase);
+            html = WebUtility.HtmlDecode(Regex.Replace(html, "<[^>]*>", ""));
+            var lines = html.Split('\n').Select(l => Regex.Replace(l, @"\s+", " ").Trim()).Where(l => l.Length > 0).ToList();
+            return lines.Count == 0 ? null : string.Join("\n", lines);
+        }
+
+        /// <summary>The Settings app's App info screen for the app: its label, version and runtime permissions.</summary>
+        public static string RenderAppInfo(AppInfoActivity info)
+        {
+            var sb = new StringBuilder();
+            sb.Append("== App info \"").Append(AndroidHost.AppLabel).AppendLine("\" ==");
+            sb.Append("  version ").AppendLine(AndroidHost.VersionName);
+            sb.AppendLine("  Permissions");
+            foreach (var (name, permissions) in info.PermissionGroups)
+                sb.Append("  ").Append(name).Append(": ").AppendLine(AppInfoActivity.IsAllowed(permissions) ? "allowed" : "not allowed");
+            return sb.ToString();
         }
 
         /// <summary>Icon fonts draw their glyphs from the private use area: a label with one is an icon.</summary>
@@ -148,11 +216,12 @@ namespace AndroidStart
             _ => null,
         };
 
-        /// <summary>The element whose text is <paramref name="text"/> (case-insensitive; else the first that contains it).</summary>
+        /// <summary>The element whose text is <paramref name="text"/> (case-insensitive, a button before a label of the same text; else the one with that AutomationId; else the first that contains it).</summary>
         public static Element FindByText(Page page, string text)
         {
             var withText = Elements(page).Where(e => !string.IsNullOrWhiteSpace(TextOf(e))).ToList();
-            return withText.FirstOrDefault(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase))
+            return withText.Where(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase)).OrderBy(e => e is Button ? 0 : 1).FirstOrDefault()
+                ?? Elements(page).FirstOrDefault(e => string.Equals(e.AutomationId, text, StringComparison.OrdinalIgnoreCase))
                 ?? withText.FirstOrDefault(e => TextOf(e).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0);
         }
 

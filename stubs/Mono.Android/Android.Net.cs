@@ -109,10 +109,14 @@ namespace Android.Net
             if (!_callbacks.Remove(networkCallback)) throw new ArgumentException("NetworkCallback was not registered");
         }
 
+        /// <summary>The device's network changes (what its status bar shows). Not an Android member: the host hears it.</summary>
+        public event Action<Network> ActiveNetworkChanged;
+
         internal void SetActive(Network network)
         {
             var old = ActiveNetwork;
             ActiveNetwork = network;
+            if (old != network) ActiveNetworkChanged?.Invoke(network);
             if (old != null && old != network)
                 foreach (var cb in _callbacks.ToArray()) new Handler(Looper.MainLooper).Post(() => cb.OnLost(old));
         }

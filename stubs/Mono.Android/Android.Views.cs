@@ -25,6 +25,9 @@ namespace Android.Views
 
     public enum MotionEventActions { Down = 0, Up = 1, Move = 2, Cancel = 3, Outside = 4 }
 
+    [Flags]
+    public enum MetaKeyStates { None = 0 }
+
     public class MotionEvent : Java.Lang.Object
     {
         private readonly float _x, _y;
@@ -40,6 +43,9 @@ namespace Android.Views
         public float GetX() => _x;
         public float GetY() => _y;
 
+        /// <summary>A new touch event at screen point (x, y) (the raw coordinates are the same, as for an obtained event).</summary>
+        public static MotionEvent Obtain(long downTime, long eventTime, [GeneratedEnum] MotionEventActions action, float x, float y, [GeneratedEnum] MetaKeyStates metaState) =>
+            new MotionEvent(action, x, y, x, y);
     }
 
     public class WindowInsets : Java.Lang.Object { }
@@ -123,6 +129,9 @@ namespace Android.Views
         public bool PerformClick() { Click?.Invoke(this, EventArgs.Empty); return Click != null; }
 
 
+        /// <summary>Passes a touch event to this view (its OnTouchEvent); true when the view handles it.</summary>
+        public virtual bool DispatchTouchEvent(MotionEvent e) => OnTouchEvent(e);
+
         public virtual bool OnTouchEvent(MotionEvent e) => Click != null || LongClick != null;
 
         protected virtual void OnVisibilityChanged(View changedView, [GeneratedEnum] ViewStates visibility) { }
@@ -149,6 +158,14 @@ namespace Android.Views
 
 
         public virtual bool OnInterceptTouchEvent(MotionEvent e) => false;
+
+        /// <summary>A gesture that starts on the group is first offered to OnInterceptTouchEvent, as on Android. The host
+        /// touches a view itself, not a point among its children, so the group then handles the event in OnTouchEvent.</summary>
+        public override bool DispatchTouchEvent(MotionEvent e)
+        {
+            if (e.Action == MotionEventActions.Down) OnInterceptTouchEvent(e);
+            return OnTouchEvent(e);
+        }
     }
 }
 

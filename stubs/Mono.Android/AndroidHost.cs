@@ -171,6 +171,7 @@ namespace Android.Runtime
         {
             if (intent.ActivityType != null) new Handler(Looper.MainLooper).Post(() => LaunchActivity(intent));
             else ExternalIntentHandler?.Invoke(intent);
+            if (IsOwnAppDetails(intent)) new Handler(Looper.MainLooper).Post(() => LaunchActivity(intent, typeof(AppInfoActivity)));
         }
 
         internal static void StartActivityForResult(Activity from, Intent intent, int requestCode)
@@ -179,13 +180,18 @@ namespace Android.Runtime
             StartActivity(from, intent);
         }
 
-        /// <summary>Creates the activity the intent names and drives it to resumed (OnCreate, OnStart, OnResume); the one below is paused and stopped.</summary>
-        public static Activity LaunchActivity(Intent intent)
+        /// <summary>The Settings app's "App info" screen for this app: the device shows it (<see cref="AppInfoActivity"/>).</summary>
+        private static bool IsOwnAppDetails(Intent intent) =>
+            intent.ActivityType == null && intent.Action == AppInfoActivity.ActionApplicationDetailsSettings && intent.Data?.ToString() == "package:" + PackageName;
+
+        /// <summary>Creates the activity the intent names (or <paramref name="activityType"/>, a screen of the device's own)
+        /// and drives it to resumed (OnCreate, OnStart, OnResume); the one below is paused and stopped.</summary>
+        public static Activity LaunchActivity(Intent intent, Type activityType = null)
         {
             var below = CurrentActivity;
-            var activity = (Activity)Activator.CreateInstance(intent.ActivityType);
+            var activity = (Activity)Activator.CreateInstance(activityType ?? intent.ActivityType);
             activity.Intent = intent;
-            var declared = intent.ActivityType.GetCustomAttributes(typeof(ActivityAttribute), false).Cast<ActivityAttribute>().FirstOrDefault();
+            var declared = activity.GetType().GetCustomAttributes(typeof(ActivityAttribute), false).Cast<ActivityAttribute>().FirstOrDefault();
             if (declared != null)
             {
                 activity.RequestedOrientation = declared.ScreenOrientation;
@@ -294,7 +300,7 @@ namespace Android.Runtime
             new Handler(Looper.MainLooper).Post(() => Ask(0));
         }
 
-        private static string PermissionGroup(string permission)
+        internal static string PermissionGroup(string permission)
         {
             switch (permission)
             {
