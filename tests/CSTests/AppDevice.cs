@@ -67,7 +67,7 @@ namespace CSTests
             var errors = p.StandardError.ReadToEndAsync();
             p.StandardInput.Write(script.Replace("\r", "") + "\nquit\n");
             p.StandardInput.Close();
-            if (!p.WaitForExit(120000))
+            if (!p.WaitForExit(60000))
             {
                 p.Kill(true);
                 p.WaitForExit();
@@ -122,6 +122,12 @@ namespace CSTests
     public class Terminal2Device : LoggedInDevice
     {
         public Terminal2Device() : base("app.json", "", 2) { }
+    }
+
+    /// <summary>A device logged in once on terminal 3, whose config switches the NFC reader on and sets a settings PIN.</summary>
+    public class Terminal3Device : LoggedInDevice
+    {
+        public Terminal3Device() : base("app.json", "", 3) { }
     }
 
     /// <summary>A phone without hardware scanner (<c>--camera</c>), logged in once.</summary>

@@ -52,4 +52,35 @@ namespace CSTests
             Assert.Contains("Omar Haas", result);
         }
     }
+
+    /// <summary>Terminal 3: its config switches the NFC reader on and sets a settings PIN (4711).</summary>
+    public class Terminal3Tests : IClassFixture<Terminal3Device>
+    {
+        private readonly Terminal3Device _d;
+
+        public Terminal3Tests(Terminal3Device d) => _d = d;
+
+        [Fact]
+        public void NfcTag_ItsIdIsChecked()
+        {
+            string output = _d.Scan("nfc 04A2246B123456\nwait 200");
+            string result = After(output, "nfc 04A2246B123456");
+            Assert.Contains("Access to Hall", result);
+            Assert.Contains("Paul Stein", result);
+        }
+
+        [Fact]
+        public void Settings_BehindThePin_WrongPinRefused_ConfigurationSubpage()
+        {
+            string output = _d.Scan("tap ICON_SETTINGS\ntap Edit configuration\ntype 1 1111\ntap Ok\ntap Ok\ntype 1 4711\ntap Ok\nwait 300");
+            Assert.Contains("== SettingsView \"Settings\" ==", After(output, "tap ICON_SETTINGS"));
+            Assert.Contains("entry 1 \"Enter PIN\"", After(output, "tap Edit configuration"));
+            string wrong = After(output, "tap Ok");
+            Assert.Contains("Wrong PIN", wrong);
+            Assert.DoesNotContain("ImagerLoginConfigView", wrong);
+            string subpage = After(output, "tap Ok", 3);
+            Assert.Contains("== ImagerLoginConfigView \"Settings\" ==", subpage);
+            Assert.Contains("entry 4 \"Terminal\": 3", subpage);
+        }
+    }
 }

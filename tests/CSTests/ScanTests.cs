@@ -49,6 +49,13 @@ namespace CSTests
         }
 
         [Fact]
+        public void ConnectionInfo_ExplainsTheStatusIcons()
+        {
+            string output = _d.Scan("tap Connected\nwait 200");
+            Assert.Contains("The cloud icon shows the connection to the server", After(output, "tap Connected"));
+        }
+
+        [Fact]
         public void BackKey_AsksToQuit_NoStays_YesQuits()
         {
             string output = _d.Scan("back\ntap No\nback\ntap Yes");
@@ -67,23 +74,46 @@ namespace CSTests
         public ScanModeTests(Terminal2Device d) => _d = d;
 
         [Fact]
-        public void CheckOut_TicketLeavesTheArea()
+        public void CheckOut_TicketLeavesTheArea_AreaChange_ScansIntoTheNewArea()
         {
-            string output = _d.Scan("scan 3000000007\ntap Check-out\nscan 3000000007\ntap Check-in\nwait 200");
+            string output = _d.Scan("scan 3000000007\ntap Check-out\nscan 3000000007\ntap Check-in\n"
+                + "scan 3000000001\ntap Lena Vogel\ntap ICON_CHANGE\ntap Balcony\ntap Confirm\nscan 3000000001\n"
+                + "tap Lena Vogel\ntap ICON_CHANGE\ntap Foyer\ntap Confirm\nwait 200");
             Assert.Contains("Access to Hall", After(output, "scan 3000000007"));
             Assert.Contains("Check-out active", After(output, "tap Check-out"));
             Assert.Contains("Exit from Hall", After(output, "scan 3000000007", 2));
             Assert.DoesNotContain("Check-out active", After(output, "tap Check-in"));
+
+            Assert.Contains("Access to Hall", After(output, "scan 3000000001"));
+            string dialog = After(output, "tap ICON_CHANGE");
+            Assert.Contains("Select area change", dialog);
+            Assert.Contains("Balcony", dialog);
+            Assert.Contains("Hall\n  Balcony\n", After(output, "tap Confirm"));
+            Assert.Contains("Access to Balcony", After(output, "scan 3000000001", 2));
+            Assert.Contains("Foyer\n  Hall\n", After(output, "tap Confirm", 2));
         }
 
         [Fact]
-        public void InfoMode_ShowsTheTicketsInfoPages()
+        public void HidEntry_EmptyEntryRefused_TypedBarcodeChecked()
         {
-            string output = _d.Scan("tap Info mode\nscan 3000000002\nwait 500\nback\ntap Info mode\nwait 200");
-            Assert.Contains("Info mode active", After(output, "tap Info mode"));
-            string info = After(output, "scan 3000000002");
-            Assert.Contains("Omar Haas", info);
-            Assert.DoesNotContain("Info mode active", After(output, "tap Info mode", 2));
+            string output = _d.Scan("tap ICON_HID_SCAN\ntype 1\nenter\nwait 300\ntype 1 3000000002\nenter\ntap ICON_HID_SCAN\nwait 200");
+            Assert.Contains("entry 1 ", After(output, "tap ICON_HID_SCAN"));
+            string empty = After(output, "enter");
+            Assert.DoesNotContain("Access", empty);
+            Assert.DoesNotContain("Unknown barcode", empty);
+            string typed = After(output, "enter", 2);
+            Assert.Contains("Access to Hall", typed);
+            Assert.Contains("Omar Haas", typed);
+            Assert.DoesNotContain("entry 1 ", After(output, "tap ICON_HID_SCAN", 2));
+        }
+
+        [Fact]
+        public void SoftScanButton_ShownFromSettings_Moved_Pressed()
+        {
+            string output = _d.Scan("tap ICON_SETTINGS\ntap Move scan button\ndrag SOFT_SCAN_BUTTON 100 -200\ntap SOFT_SCAN_BUTTON\nwait 300");
+            Assert.Contains("[SOFT_SCAN_BUTTON] at 0,0 (moving on)", After(output, "tap Move scan button"));
+            Assert.Contains("[SOFT_SCAN_BUTTON] at 100,-200", After(output, "drag SOFT_SCAN_BUTTON 100 -200"));
+            Assert.Contains("ZebraScanner.StartSoftRead", System.IO.File.ReadAllText(System.IO.Path.Combine(_d.DeviceDir, "logcat.txt")));
         }
     }
 }
