@@ -31,11 +31,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
         }
 
         /// <summary>
-        /// Throws if the key is missing or the resource is another type.
+        /// Throws if the key is missing or the resource is another type. TryGetValue, unlike the
+        /// indexer, reaches the dictionaries App.xaml merges in through Source.
         /// </summary>
         private static T Resource<T>(string key)
         {
-            return (T)Application.Current.Resources[key];
+            Application.Current.Resources.TryGetValue(key, out var value);
+            return (T)value;
         }
 
         private void InitializeComponent()
@@ -85,7 +87,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.InfoModeResultPage
             var errorIcon = new FontAwesomeLabel
             {
                 AutomationId = "ICON_EXCLAMATION_TRIANGLE",
-                FontFamily = Resource<string>("FontAwesomeSolid"),
+                FontFamily = Resource<OnPlatform<string>>("FontAwesomeSolid"),
                 IconColor = Resource<Color>("TextFullLightColor"),
                 VerticalOptions = LayoutOptions.Center,
                 HorizontalOptions = LayoutOptions.Start

@@ -33,7 +33,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             // icon is fixed rather than bound, so it looks the same on every card.
             var sourceAreaIcon = new FontAwesomeLabel {
                 IconColor = (Color)FindTemplateResource("TextLightColor"),
-                FontFamily = (string)FindTemplateResource("FontAwesomeSolid"),
+                FontFamily = (OnPlatform<string>)FindTemplateResource("FontAwesomeSolid"),
                 AutomationId = "ICON_TO",
                 VerticalOptions = LayoutOptions.Center
             };
@@ -41,7 +41,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
             var resultIcon = new FontAwesomeLabel {
                 AutomationId = "ICON_INFO_MODE_SCAN_HISTORY_ITEM_RESULT",
-                FontFamily = (string)FindTemplateResource("FontAwesomeSolid"),
+                FontFamily = (OnPlatform<string>)FindTemplateResource("FontAwesomeSolid"),
                 VerticalOptions = LayoutOptions.Center
             };
             // Icon and colour are both bound from the item, so the glyph and its colour can change
