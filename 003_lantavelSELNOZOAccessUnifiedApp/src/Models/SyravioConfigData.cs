@@ -26,7 +26,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
         public string Url { get; set; }
         public string Username { get; set; }
         public string JSON { get; set; }
-        public float? ClientKey { get; set; }
+        public long? ClientKey { get; set; }
         public bool? EncryptionVersion2 { get; set; }
     }
 }

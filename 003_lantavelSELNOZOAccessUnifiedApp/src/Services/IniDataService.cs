@@ -304,7 +304,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         // 5. ClientKey
         if (oldConfig.ClientKey.HasValue)
         {
-          _data.ClientKey = (long)oldConfig.ClientKey.Value;
+          _data.ClientKey = oldConfig.ClientKey.Value;
         }
 
         // 6. Terminal

@@ -59,7 +59,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             return null;
         }
 
-        public float? GetClientKey()
+        public long? GetClientKey()
         {
             try
             {
