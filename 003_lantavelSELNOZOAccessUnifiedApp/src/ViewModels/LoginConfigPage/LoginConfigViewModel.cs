@@ -226,9 +226,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
                         Model.Restriction = "";
                     }
 
-                    // Joining Wi-Fi is started without waiting for the result. OnLogon follows
-                    // straight away, so the save dialog can appear while the connection is still
-                    // being made.
+                    // With Wi-Fi data, WiFiConnectionStateChanged starts the logon once the network
+                    // connects or the countdown runs out; otherwise OnLogon follows straight away.
                     if (!string.IsNullOrEmpty(config.WIFIssid) && _wifiSettings != null)
                     {
                         var wifiNetworkSettings = new WiFiNetworkSettingsModel
@@ -239,10 +238,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
                         );
                         _wifiSettings.SetAndConnectWifi(wifiNetworkSettings);
                     }
-
                     // OnLogon validates the filled-in form first. The save dialog appears only if
                     // validation finds no errors.
-                    OnLogon();
+                    else
+                        OnLogon();
                 }
                 else if (!string.IsNullOrEmpty(barcodeData) &&
                          ConfigBarcodeHandler.CheckWifiCode(barcodeData))
