@@ -361,20 +361,21 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                     Model.ValidationResultBgColor = StylesHelper.GetSuccessColor();
                     return result.Translate();
 
-                case EnrichmentLib.eGreenPassCheckResult.Unknown:
+                case EnrichmentLib.eGreenPassCheckResult.issuerNotAcknowledged:
                 case EnrichmentLib.eGreenPassCheckResult.RequireTicketInfo:
                 case EnrichmentLib.eGreenPassCheckResult.publicKeyError:
+                case EnrichmentLib.eGreenPassCheckResult.apiError:
+                case EnrichmentLib.eGreenPassCheckResult.testIsPositive:
                     Model.HasErrors = true;
                     Model.ValidationResultBgColor = StylesHelper.GetErrorColor();
                     return result.Translate();
 
                 case EnrichmentLib.eGreenPassCheckResult.InvalidDob:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidYetRecovery:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidYetTest:
+                case EnrichmentLib.eGreenPassCheckResult.typeOfProofNotAllowed:
+                case EnrichmentLib.eGreenPassCheckResult.vaccineNotAcknowledged:
                 case EnrichmentLib.eGreenPassCheckResult.vaccineNotValidYet:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidFurtherRecovery:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidTest:
-                case EnrichmentLib.eGreenPassCheckResult.NotValidRecovery:
+                case EnrichmentLib.eGreenPassCheckResult.amountOfVaccinationsNotMet:
+                case EnrichmentLib.eGreenPassCheckResult.expired:
                     Model.HasErrors = true;
                     Model.ValidationResultBgColor = StylesHelper.GetErrorColor();
                     return Model.DoesNotMatchCriteria;
@@ -602,7 +603,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
             // settings of 6 give (6 & 2) = 2, which is greater than 0, so override is allowed.
             var isOverwritePossible = ((int)_settings & (int)EnrichmentLib.eGreenPassSettings.IsErrorOverrideAllowed) > 0;
             var isTicketMissing = _checkResult == EnrichmentLib.eGreenPassCheckResult.RequireTicketInfo;
-            var isRequireAdditionalPocOverwriteable = isTicketMissing
+            var isRequireAdditionalPocOverwriteable = _checkResult == EnrichmentLib.eGreenPassCheckResult.additionalProofRequired
                 ? !isTicketMissing && ((int)_settings & (int)EnrichmentLib.eGreenPassSettings.UseNoPocData) > 0
                 : false;
             
