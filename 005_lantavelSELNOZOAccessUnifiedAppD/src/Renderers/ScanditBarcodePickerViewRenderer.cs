@@ -542,8 +542,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
                 IOrientationService orientationService = new OrientationService();
                 var orientation = orientationService.GetOrientation();
                 // In landscape the activity follows the sensor; otherwise it is locked to
-                // portrait.
-                activity.RequestedOrientation = orientation == DeviceOrientation.Horizontal ? ScreenOrientation.Sensor : ScreenOrientation.Portrait;
+                // portrait, or stays reverse portrait when that is the current one.
+                activity.RequestedOrientation = orientation == DeviceOrientation.Horizontal ? ScreenOrientation.Sensor
+                    : orientation == DeviceOrientation.ReversePortrait ? ScreenOrientation.ReversePortrait : ScreenOrientation.Portrait;
                 var overlay = barcodePicker.OverlayView;
                 // The picker's own beep, vibration, torch button and camera switch are turned off.
                 // Torch control goes through OnToggleFlashlightRequested instead.
