@@ -42,12 +42,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
         public ScanEngineType ScanEngineType { get; }
         public ScannerStatus ScannerStatus { get; private set; }
 
-        #region Private Fields
-        private IEnumerable<ISymbologyInfo> _symbologies = new List<ISymbologyInfo>();
-        private bool _disableAllOther = true;
-
-        #endregion Private Fields
-
         /// <summary>
         /// InitializeScanner(null) requests the EMDK manager and stores no symbology settings.
         /// Settings come later through SetSymbologies, and OnOpened reapplies them.
@@ -65,11 +59,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
 
             try
             {
-                // Repeated calls while a request is in flight or already done return at once, so
-                // only one EMDK manager request is made.
+                // Repeated calls while a request is in flight or already done only hand on their
+                // settings, so only one EMDK manager request is made.
                 if (ScannerStatus.HasFlag(ScannerStatus.Initializing) ||
                     ScannerStatus.HasFlag(ScannerStatus.Initialized))
                 {
+                    SetSymbologies(scannerSymbologySettings);
                     return;
                 }
 
@@ -91,15 +86,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
                     throw new EvacScannerException(ScanEngineType.ZebraScanner, ScannerErrorCode.ScannerNotInitialized, _results.StatusCode.ToString());
                 }
 
-                // With no settings, the previous _symbologies and _disableAllOther values are
-                // kept.
+                // With no settings, the previous settings are kept; OnOpened applies them.
                 if (scannerSymbologySettings == null)
                 {
                     return;
                 }
 
-                _symbologies = scannerSymbologySettings.Symbologies;
-                _disableAllOther = scannerSymbologySettings.DisableOthers;
+                _scannerSymbologySettings = scannerSymbologySettings;
 
                 Log.Info(LOG_CATEGORY, $"{"info".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.{nameof(InitializeScanner)} : finished");
             }
@@ -354,8 +347,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
                         config.ScanParams.DecodeAudioFeedbackUri = "";
                         config.ScanParams.DecodeHapticFeedback = false;
 
-                        // Only the listed symbologies are changed. Decoders not in the list keep
-                        // whatever state the device config already had.
+                        // With DisableOthers all decoders are switched off first, so only the listed
+                        // ones stay on. Without it, decoders not in the list keep their state.
+                        if (settings.DisableOthers) SetAllSymbologies(config, false);
                         foreach (SymbologyInfo symbology in settings.Symbologies)
                         {
                             SetSymbologyDecoder(symbology, config);
