@@ -115,5 +115,21 @@ namespace CSTests
             Assert.Contains("[SOFT_SCAN_BUTTON] at 100,-200", After(output, "drag SOFT_SCAN_BUTTON 100 -200"));
             Assert.Contains("ZebraScanner.StartSoftRead", System.IO.File.ReadAllText(System.IO.Path.Combine(_d.DeviceDir, "logcat.txt")));
         }
+
+        [Fact]
+        public void InfoMode_ShowsTheTicketsInfo_NotCheckedIn()
+        {
+            string output = _d.Scan("tap Info mode\nscan 3000000008\nback\ntap Info mode\nwait 200");
+            Assert.Contains("Info mode active", After(output, "tap Info mode"));
+            string info = After(output, "scan 3000000008");
+            Assert.Contains("== InfoModeResultsView \"3000000008\" ==", info);
+            Assert.Contains("The next scan would result in\n  Access\n", info);
+            Assert.Contains("Spring Gala", info);
+            Assert.Contains("Rosa Lind", info);
+            Assert.Contains("Door A, Row 9, Seat 3", info);
+            Assert.Contains("No scans yet", info);
+            Assert.Contains("== ScanView ==", After(output, "back"));
+            Assert.DoesNotContain("Info mode active", After(output, "tap Info mode", 2));
+        }
     }
 }
