@@ -28,6 +28,7 @@ namespace AndroidStart
                 Build.Manufacturer = "Zebra Technologies";
                 Build.Model = "TC52";
             }
+            else AndroidHost.PackageManager.SystemFeatures.Add("android.hardware.camera.flash"); // a phone's camera has a flash (the torch)
         }
 
         public bool HardwareScanner { get; }
@@ -79,6 +80,7 @@ namespace AndroidStart
                 case "type": return Type(arg);
                 case "enter":
                     if (_lastTyped is Entry entry) { ((IEntryController)entry).SendCompleted(); return null; }
+                    if (_lastTyped is SearchBar search) { ((ISearchBarController)search).OnSearchButtonPressed(); return null; }
                     return "no entry typed into";
                 case "back": AndroidHost.PressBack(); return null;
                 default: return "unknown command: " + verb;
@@ -120,6 +122,14 @@ namespace AndroidStart
             var page = VisiblePage;
             var element = page == null ? null : Screen.FindByText(page, text);
             if (element == null) return "not on screen: " + text;
+            element = Screen.ControlNamedBy(page, element) ?? element;
+            if (element is Switch || element is Picker)
+            {
+                if (!((View)element).IsEnabled) return "disabled: " + text;
+                if (element is Switch sw) sw.IsToggled = !sw.IsToggled;
+                else OpenPicker((Picker)element, text);
+                return null;
+            }
             if (element is Button b)
             {
                 if (!b.IsEnabled) return "disabled: " + text;
@@ -138,6 +148,16 @@ namespace AndroidStart
                 }
             }
             return "nothing happens on tapping: " + text;
+        }
+
+        /// <summary>As the picker's renderer does on a device: a dialog lists the items, a tap on one picks it.</summary>
+        private static void OpenPicker(Picker picker, string caption)
+        {
+            new AlertDialog.Builder(AndroidHost.CurrentActivity)
+                .SetTitle(string.IsNullOrEmpty(picker.Title) ? caption : picker.Title)
+                .SetItems(picker.Items.ToArray(), (s, e) => picker.SelectedIndex = e.Which)
+                .SetNegativeButton("Cancel", null)
+                .Show();
         }
 
         private string Type(string arg)

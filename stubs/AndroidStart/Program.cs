@@ -20,9 +20,10 @@ namespace AndroidStart
 input, one a line:
   scan <data>           the device's reader (or camera) reads a barcode
   nfc <hex id>          an NFC tag is held to the device
-  tap <text>            tap the button/label (or dialog button/item) with this text
-  type <entry> <text>   type into the entry given by its number, placeholder or label (quote names with spaces)
-  enter                 the keyboard's enter key on the entry typed into last
+  tap <text>            tap the button/label (or dialog button/item) with this text; a switch or picker by its name
+                        (a switch toggles, a picker lists its items); an image/icon shown as [AUTOMATION_ID] by that id
+  type <entry> <text>   type into the entry or search field given by its number, placeholder or label (quote names with spaces)
+  enter                 the keyboard's enter (search) key on the entry typed into last
   back                  the back key
   wait <ms>             let the app run
   quit";
@@ -72,7 +73,7 @@ input, one a line:
 
             // The main thread's loop. A command runs once the screen has been still for a moment; one that names
             // something not (yet) on screen is retried for a while, as a user waits for it to appear; nothing is done
-            // while a loading screen shows.
+            // while a loading screen shows, unless a dialog is open over it.
             string shownPage = null, shownDialogs = "", pending = null;
             long stillSince = Environment.TickCount64, waitUntil = 0, giveUpAt = 0;
             while (true)
@@ -88,7 +89,7 @@ input, one a line:
                     stillSince = Environment.TickCount64;
                 }
                 long now = Environment.TickCount64;
-                if (now < waitUntil || now - stillSince < 400 || page.StartsWith("== Loading")) continue;
+                if (now < waitUntil || now - stillSince < 400 || (page.StartsWith("== Loading") && dialogs.Length == 0)) continue;
                 if (pending == null)
                 {
                     if (!input.TryTake(out pending)) continue;

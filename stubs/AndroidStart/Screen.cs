@@ -25,7 +25,8 @@ namespace AndroidStart
                 sb.AppendLine(" ==");
                 int entry = 0;
                 var captions = new Dictionary<Element, Label>();
-                foreach (var input in Elements(page).OfType<InputView>()) if (Caption(input) is Label caption) captions[input] = caption;
+                foreach (var input in Elements(page).Where(IsControl).Cast<View>()) if (Caption(input) is Label caption) captions[input] = caption;
+                s_mark = null;
                 Walk(page, "  ", sb, ref entry, captions);
             }
             sb.Append(RenderDialogs(dialogs));
@@ -56,8 +57,11 @@ namespace AndroidStart
         private static void Walk(Element e, string indent, StringBuilder sb, ref int entry, Dictionary<Element, Label> captions)
         {
             if (!Shown(e) || (e is Label && captions.ContainsValue((Label)e))) return;
-            string line = Describe(e, ref entry, captions.TryGetValue(e, out var caption) ? TextOf(caption) : null);
-            if (line != null) sb.Append(indent).AppendLine(line.Replace("\n", "\n" + indent));
+            bool icon = IsIcon(e) || e is Image;
+            string line = icon ? DescribeIcon(e) : Describe(e, ref entry, captions.TryGetValue(e, out var caption) ? TextOf(caption) : null);
+            if (line != null && CheckMarks.ContainsValue(line)) { s_mark = line + " "; line = null; }
+            if (line != null) { sb.Append(indent).Append(s_mark).AppendLine(line.Replace("\n", "\n" + indent)); s_mark = null; }
+            if (icon && e is Layout) return;
             if (e is ItemsView || e is ListView)
             {
                 foreach (var item in ItemViews(e)) Walk(item, indent + "  ", sb, ref entry, captions);
@@ -66,13 +70,18 @@ namespace AndroidStart
             foreach (var child in ((IElementController)e).LogicalChildren) Walk(child, indent, sb, ref entry, captions);
         }
 
-        /// <summary>The label that names an entry: the one beside it in the smallest layout that holds the entry.</summary>
-        private static Label Caption(InputView input)
+        /// <summary>What the user types into, switches or picks from.</summary>
+        private static bool IsControl(Element e) => e is InputView || e is Switch || e is Picker;
+
+        /// <summary>The label that names an entry, switch or picker: the one beside it in the smallest layout that holds it
+        /// (a search field is named by its placeholder).</summary>
+        private static Label Caption(View input)
         {
+            if (input is SearchBar sb && !string.IsNullOrEmpty(sb.Placeholder)) return null;
             for (var p = input.Parent; p != null && !(p is Page); p = p.Parent)
             {
                 var inside = Elements(p).ToList();
-                if (inside.OfType<InputView>().Count() > 1) return null;
+                if (inside.Count(IsControl) > 1) return null;
                 var label = inside.OfType<Label>().FirstOrDefault(l => !string.IsNullOrWhiteSpace(TextOf(l)));
                 if (label != null) return label;
             }
@@ -94,12 +103,15 @@ namespace AndroidStart
                 case Editor ed:
                     entry++;
                     return $"entry {entry} \"{(string.IsNullOrEmpty(ed.Placeholder) ? caption : ed.Placeholder)}\": {ed.Text}";
+                case SearchBar sb:
+                    entry++;
+                    return $"search {entry} \"{sb.Placeholder}\": {sb.Text}";
                 case Switch sw:
-                    return "switch: " + (sw.IsToggled ? "on" : "off");
+                    return "switch" + (caption == null ? "" : $" \"{caption}\"") + ": " + (sw.IsToggled ? "on" : "off") + (sw.IsEnabled ? "" : " (disabled)");
                 case CheckBox cb:
                     return cb.IsChecked ? "[x]" : "[ ]";
                 case Picker p:
-                    return $"picker \"{p.Title}\": {p.SelectedItem}";
+                    return $"picker \"{(string.IsNullOrEmpty(p.Title) ? caption : p.Title)}\": {(p.SelectedIndex >= 0 && p.SelectedIndex < p.Items.Count ? p.Items[p.SelectedIndex] : null)}";
                 case ActivityIndicator ai:
                     return ai.IsRunning ? "(busy)" : null;
                 case ProgressBar pb:
@@ -111,6 +123,50 @@ namespace AndroidStart
 
         /// <summary>Icon fonts draw their glyphs from the private use area: a label with one is an icon.</summary>
         private static bool IsIconGlyph(char c) => (c >= '\uE000' && c <= '\uF8FF') || char.IsSurrogate(c);
+
+        private static string s_mark;
+
+        /// <summary>The icon font's check-mark glyphs (circle-check, circle, circle-minus) as a user reads them in a list; the
+        /// mark is put before the row's next line.</summary>
+        private static readonly Dictionary<char, string> CheckMarks = new Dictionary<char, string>
+        {
+            ['\uF058'] = "[x]", ['\uF111'] = "[ ]", ['\uF056'] = "[-]",
+        };
+
+        /// <summary>An icon: a label or button that shows glyphs, or a layout of such labels (a glyph drawn in layers).</summary>
+        private static bool IsIcon(Element e) => e is Label || e is Button
+            ? !string.IsNullOrWhiteSpace(TextOf(e)) && TextOf(e).Any(IsIconGlyph)
+            : e is Layout && ((IElementController)e).LogicalChildren.Count > 0 && ((IElementController)e).LogicalChildren.All(c => c is Label && IsIcon(c));
+
+        /// <summary>An image or icon: a check mark in a list as its mark; one that reacts to a tap by its AutomationId, e.g. [IMAGE_TORCH].</summary>
+        private static string DescribeIcon(Element e)
+        {
+            var labels = e is Label || e is Button ? new[] { e } : ((IElementController)e).LogicalChildren.ToArray();
+            foreach (var glyph in labels.Select(TextOf).Where(t => t != null).SelectMany(t => t))
+                if (CheckMarks.TryGetValue(glyph, out var mark) && InList(e)) return mark;
+            return Tappable(e) && !string.IsNullOrEmpty(e.AutomationId) ? "[" + e.AutomationId + "]" : null;
+        }
+
+        /// <summary>Whether the element is part of a list's item (the items of a bindable layout, or of a list the screen
+        /// builds from its template, which have no parent).</summary>
+        private static bool InList(Element e)
+        {
+            for (var p = e.Parent; p != null; p = p.Parent)
+                if (p is Page) return false;
+                else if (BindableLayout.GetItemsSource(p) != null) return true;
+            return true;
+        }
+
+        /// <summary>An image or icon reacts to a tap when it is a button, or it (or the view around it that holds no text) has
+        /// a tap gesture.</summary>
+        private static bool Tappable(Element e)
+        {
+            if (e is Button) return true;
+            for (var p = e; p != null && !(p is Page); p = p.Parent)
+                if (p is View v && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any())
+                    return !Elements(p).Any(x => !IsIcon(x) && !string.IsNullOrWhiteSpace(TextOf(x)));
+            return false;
+        }
 
         /// <summary>A list's items as its item template builds them (on a device the list's renderer does this).</summary>
         private static IEnumerable<Element> ItemViews(Element list)
@@ -148,22 +204,30 @@ namespace AndroidStart
             _ => null,
         };
 
-        /// <summary>The element whose text is <paramref name="text"/> (case-insensitive; else the first that contains it).</summary>
+        /// <summary>The element whose text is <paramref name="text"/> (case-insensitive; a button before a label), else the
+        /// image or icon that reacts to a tap with this AutomationId, else the first whose text contains it.</summary>
         public static Element FindByText(Page page, string text)
         {
             var withText = Elements(page).Where(e => !string.IsNullOrWhiteSpace(TextOf(e))).ToList();
-            return withText.FirstOrDefault(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase))
+            var exact = withText.Where(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase)).ToList();
+            return exact.OfType<Button>().FirstOrDefault() ?? exact.FirstOrDefault()
+                ?? Elements(page).FirstOrDefault(e => (IsIcon(e) || e is Image) && Tappable(e)
+                    && string.Equals(e.AutomationId, text, StringComparison.OrdinalIgnoreCase))
                 ?? withText.FirstOrDefault(e => TextOf(e).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0);
         }
+
+        /// <summary>The switch or picker that <paramref name="label"/> names on screen, or null.</summary>
+        public static View ControlNamedBy(Page page, Element label) =>
+            label is Label ? Elements(page).OfType<View>().FirstOrDefault(v => (v is Switch || v is Picker) && Caption(v) == label) : null;
 
         /// <summary>An entry by its number on screen, its placeholder, or the label that names it.</summary>
         public static InputView FindEntry(Page page, string name)
         {
             var all = Elements(page).ToList();
-            var entries = all.OfType<InputView>().Where(v => v is Entry || v is Editor).ToList();
+            var entries = all.OfType<InputView>().Where(v => v is Entry || v is Editor || v is SearchBar).ToList();
             if (int.TryParse(name, out int n)) return n >= 1 && n <= entries.Count ? entries[n - 1] : null;
             bool Matches(string s) => s != null && s.IndexOf(name, StringComparison.OrdinalIgnoreCase) >= 0;
-            return entries.FirstOrDefault(v => Matches((v as Entry)?.Placeholder ?? (v as Editor)?.Placeholder))
+            return entries.FirstOrDefault(v => Matches((v as Entry)?.Placeholder ?? (v as Editor)?.Placeholder ?? (v as SearchBar)?.Placeholder))
                 ?? entries.FirstOrDefault(v => Caption(v) is Label l && Matches(TextOf(l)));
         }
     }
