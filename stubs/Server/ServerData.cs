@@ -1,11 +1,15 @@
 // Stand-in for the access server's database: the plain data file (JSON) the server stub
 // answers from. Users, terminals with their terminal config, areas, area changes, events,
-// tickets with validity and entry rules, green pass keys, the client update package and the
-// administration items (see AdminStore).
+// tickets with validity and entry rules and their on-site checks (confirmation, green pass,
+// personalization), the domain's green pass settings and personalization key, green pass keys,
+// the client update package and the administration items (see AdminStore).
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Text.Json;
+using System.Text.Json.Serialization;
+using lantavel.selnozo.access.TransObjects;
+using HC = lantavel.selnozo.access.TransObjects.HealthCheck;
 
 namespace AccessServerStub
 {
@@ -35,8 +39,10 @@ namespace AccessServerStub
             PropertyNamingPolicy = JsonNamingPolicy.CamelCase,
             ReadCommentHandling = JsonCommentHandling.Skip,
             AllowTrailingCommas = true,
-            DefaultIgnoreCondition = System.Text.Json.Serialization.JsonIgnoreCondition.WhenWritingDefault,
-            WriteIndented = false
+            DefaultIgnoreCondition = JsonIgnoreCondition.WhenWritingDefault,
+            WriteIndented = false,
+            // Settings, statuses and the scan engine by their names ("A, B" for flags) or numbers.
+            Converters = { new JsonStringEnumConverter() }
         };
 
         public static ServerData Load(string path)
@@ -53,6 +59,46 @@ namespace AccessServerStub
         public string WelcomeMessage { get; set; } = "";
         public string ServerNodeName { get; set; } = "";
         public int MaxActiveEvents { get; set; }
+        /// <summary>The domain's green pass settings (terminal config), the issuers acknowledged among them.</summary>
+        public HC.eGreenPassSettings GreenPassSettings { get; set; }
+        /// <summary>The domain's green pass details (terminal config); tickets without own details take these.</summary>
+        public GreenPassDetailsData GreenPassDetails { get; set; }
+        /// <summary>PEM public key that checks the phone signature of personalization barcodes (login answer).</summary>
+        public string PersonalizationKey { get; set; } = "";
+        public string PersonalizationKeyId { get; set; } = "";
+    }
+
+    /// <summary>Plain form of HealthCheck.GreenPassDetails.</summary>
+    public sealed class GreenPassDetailsData
+    {
+        public int PcrTestAge_h { get; set; }
+        public int AntigenTestAge_h { get; set; }
+        public int AntibodyTestAge_d { get; set; }
+        public List<VaccineData> Vaccines { get; set; } = new List<VaccineData>();
+
+        public HC.GreenPassDetails ToDetails()
+        {
+            var d = new HC.GreenPassDetails();
+            d.SetPCRTestAge(HC.GreenPassDetails.eGreenPassUnit.Hour, PcrTestAge_h);
+            d.SetAntigenTestAge(HC.GreenPassDetails.eGreenPassUnit.Hour, AntigenTestAge_h);
+            d.SetAntibodyTestAge(HC.GreenPassDetails.eGreenPassUnit.Day, AntibodyTestAge_d);
+            var list = new List<HC.GreenPassDetails.VaccineSetting>();
+            foreach (var v in Vaccines)
+            {
+                var vs = new HC.GreenPassDetails.VaccineSetting { VaccineIdentifier = v.Vaccine, VaccineAllowed = true, TwoVaccinationsMandatory = v.TwoShots };
+                vs.SetMinVaxAgeAfterFirstVaccination(HC.GreenPassDetails.eGreenPassUnit.Day, v.MinDaysAfterFirstShot);
+                list.Add(vs);
+            }
+            d.StoredVaccineList = list;
+            return d;
+        }
+    }
+
+    public sealed class VaccineData
+    {
+        public HC.eVaccineIdentifier Vaccine { get; set; }
+        public int MinDaysAfterFirstShot { get; set; }
+        public bool TwoShots { get; set; }
     }
 
     public sealed class UserData
@@ -63,6 +109,8 @@ namespace AccessServerStub
         /// <summary>eUserRights bits (2 = areas switchable, 32 = sync mode choosable).</summary>
         public int Rights { get; set; } = 1;
         public bool Blocked { get; set; }
+        /// <summary>The logon is refused with Password_Expired until the password is changed.</summary>
+        public bool PasswordExpired { get; set; }
         /// <summary>Terminal numbers the user may log on to; empty = all.</summary>
         public List<int> Terminals { get; set; } = new List<int>();
     }
@@ -99,8 +147,13 @@ namespace AccessServerStub
         public bool WaitForCommit { get; set; }
         public int ResultFadeout_s { get; set; } = 3;
         public int FlickerDuration_ms { get; set; } = 500;
+        /// <summary>PIN the app asks before its settings open (0 = none).</summary>
         public int SettingPIN { get; set; }
         public string EventUUID { get; set; } = "";
+        /// <summary>Barcode the +/- counting buttons scan (with flag 64, CountingModeEnabled).</summary>
+        public string CountingBarcode { get; set; } = "";
+        /// <summary>Camera scan engine: Default (ZXing) or Scandit.</summary>
+        public TransDef.eScanEngine ScanEngine { get; set; }
     }
 
     public sealed class SymbologyData
@@ -161,8 +214,15 @@ namespace AccessServerStub
         /// <summary>Validity ends this many minutes after the first entry (0 = no limit).</summary>
         public int ValidAfterFirstScan_min { get; set; }
         public bool Cancelled { get; set; }
-        /// <summary>Entry needs a commit (scan answered as pending).</summary>
+        /// <summary>An OK scan asks for confirmation and stays pending until committed.</summary>
         public bool DemandConfirmation { get; set; }
+        public TransDef.ePersonalizationSettings PersonalizationSettings { get; set; }
+        public TransDef.ePersonalizationStatus PersonalizationStatus { get; set; }
+        /// <summary>GreenPass_Required asks for a green pass at entry.</summary>
+        public HC.eGreenPassSettings GreenPassSettings { get; set; }
+        public HC.eGreenPassStatus GreenPassStatus { get; set; }
+        /// <summary>Null = the domain's details.</summary>
+        public GreenPassDetailsData GreenPassDetails { get; set; }
         public string FirstName { get; set; } = "";
         public string LastName { get; set; } = "";
         public string SeatInfo { get; set; } = "";

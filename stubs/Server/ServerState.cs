@@ -125,7 +125,11 @@ namespace AccessServerStub
                     break;
                 case "password":
                     var user = Data.Users.FirstOrDefault(u => u.Name == r.User);
-                    if (user != null) user.Password = r.Password;
+                    if (user != null)
+                    {
+                        user.Password = r.Password;
+                        user.PasswordExpired = false;
+                    }
                     break;
             }
             if (!_replaying && !string.IsNullOrEmpty(_stateFile))
@@ -200,8 +204,9 @@ namespace AccessServerStub
 
         /// <summary>
         /// The scan rules, first failing rule wins: cancelled, event inactive, event filter,
-        /// pending commit, double scan, already inside, not in the source area, entries used up,
-        /// expired after first entry, outside the validity window.
+        /// pending commit, double scan (not for the terminal's counting barcode), already inside,
+        /// not in the source area, entries used up, expired after first entry, outside the
+        /// validity window.
         /// </summary>
         public Verdict Evaluate(TicketData t, AreaChangeData ac, int sourceAreaId, int targetAreaId, int terminalNo, string eventFilter, DateTime nowUtc)
         {
@@ -210,6 +215,8 @@ namespace AccessServerStub
             var ev = EventOf(t);
             var term = Data.Terminals.FirstOrDefault(x => x.No == terminalNo);
             bool intoArea2 = targetAreaId == ac.TargetAreaId;
+            // The terminal's counting barcode counts every +/- press, so no double scan for it.
+            bool counting = term != null && !string.IsNullOrEmpty(term.Config.CountingBarcode) && term.Config.CountingBarcode == t.Barcode;
             if (t.Cancelled)
             {
                 v.Result = TransDef.eScanResult.NOKCancelled;
@@ -231,7 +238,7 @@ namespace AccessServerStub
             {
                 v.Result = TransDef.eScanResult.NOKCommitmentPending;
             }
-            else if (LastOKScanBy(ts, terminalNo, nowUtc, term?.Config.DoubleScanTrapTime_s ?? 0) is ScanRecord last)
+            else if (!counting && LastOKScanBy(ts, terminalNo, nowUtc, term?.Config.DoubleScanTrapTime_s ?? 0) is ScanRecord last)
             {
                 v.Result = TransDef.eScanResult.NOKDoubleScan;
                 v.From = last.DateUtc;

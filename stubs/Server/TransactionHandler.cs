@@ -98,6 +98,8 @@ namespace AccessServerStub
                 var tx = req.findFirstPayloadType<loginTX>();
                 if (held && holder != key && tx.SoftLogon != 0)
                     throw new EVACException(EVACException.eErrorCode.Terminal_In_Use_Send_Hard_Logon);
+                if (c.User.PasswordExpired)
+                    throw new EVACException(EVACException.eErrorCode.Password_Expired);
                 _s.Sessions[c.Terminal.No] = key;
                 return true;
             }
@@ -168,6 +170,8 @@ namespace AccessServerStub
             if (next != null) rx.NextEventStartsAtUTC = next.DateUtc;
             bool update = UpdateOffered(c.Header.ClientVersion);
             rx.ClientUpdateURL = update ? _s.Data.ClientUpdate.File.Replace('\\', '/') : "";
+            rx.PersonalizationBarcodeEncryptionKey = d.PersonalizationKey;
+            rx.PersonalizationBarcodeEncryptionKeyID = d.PersonalizationKeyId;
             reply.addPayLoad(eTransType.login, rx);
 
             var tc = new TerminalConfigRX();
@@ -191,6 +195,10 @@ namespace AccessServerStub
             tc.ScanCommitTimeout_s = cfg.ScanCommitTimeout_s;
             tc.SettingPIN = cfg.SettingPIN;
             tc.Flags = (eTerminalConfigFlags)cfg.Flags;
+            tc.CountingBarcode = cfg.CountingBarcode;
+            tc.ScanEngine = cfg.ScanEngine;
+            tc.DomainGreenPassSettings = d.GreenPassSettings;
+            tc.DomainGreenPassDetails = d.GreenPassDetails?.ToDetails();
             reply.addPayLoad(eTransType.terminalConfig, tc);
 
             foreach (var sym in _s.Data.Symbologies)
@@ -404,6 +412,11 @@ namespace AccessServerStub
             r.LastEntryToArea2 = ts.LastEntryUtc;
             r.TicketUpdateDateUTC = DateTime.UtcNow;
             r.CustomerData = Customer(t);
+            r.PersonalizationSettings = t.PersonalizationSettings;
+            r.PersonalizationStatus = t.PersonalizationStatus;
+            r.GreenPassSettings = t.GreenPassSettings;
+            r.GreenPassStatus = t.GreenPassStatus;
+            r.GreenPassDetails = GreenPassDetails(t);
             return r;
         }
 
@@ -458,10 +471,36 @@ namespace AccessServerStub
             var ticket = tickets[0];
             var verdict = _s.Evaluate(ticket, ac, tx.sourceAreaID, tx.targetAreaID, c.Terminal.No, filter, now);
             bool ok = scanIsOK(verdict.Result);
-            bool pending = ok && ((tx.ScanAction & eScanAction.CommitmentNecessary) != 0 || ticket.DemandConfirmation);
+            var checks = ok ? EntryChecks(ticket) : eScanFlags.none;
+            bool pending = ok && ((tx.ScanAction & eScanAction.CommitmentNecessary) != 0 || checks != eScanFlags.none);
             var scan = Record(c, tx, ac, ticket, (int)verdict.Result, pending ? "pending" : "done", "online", now);
-            reply.addPayLoad(eTransType.scan, MakeScanRX(ticket, verdict, scan.ScanId, pending, c.Terminal.Config.ScanCommitTimeout_s));
+            var rx = MakeScanRX(ticket, verdict, scan.ScanId, pending, c.Terminal.Config.ScanCommitTimeout_s);
+            rx.scanFlags |= checks;
+            reply.addPayLoad(eTransType.scan, rx);
         }
+
+        /// <summary>
+        /// What an OK entry still needs on site, as the local store decides it offline: a
+        /// confirmation, a personalization (unless done and not asked again), a green pass
+        /// (unless passed and not to be confirmed).
+        /// </summary>
+        private static eScanFlags EntryChecks(TicketData t)
+        {
+            var f = eScanFlags.none;
+            if (t.DemandConfirmation) f |= eScanFlags.DiscountConfirmationNeeded;
+            var ps = t.PersonalizationSettings;
+            var st = t.PersonalizationStatus;
+            if ((ps & ePersonalizationSettings.PersonalizationChecksEnabled) != 0
+                && ((st & ePersonalizationStatus.OnSitePersonalized) == 0 || (ps & ePersonalizationSettings.OnSitePersonalizationMandatoryWhenAlreadyPersonalized) != 0)
+                && ((st & ePersonalizationStatus.PrePersonalized) == 0 || (ps & ePersonalizationSettings.OnSitePersonalizationMandatoryWhenPrePersonalized) != 0))
+                f |= eScanFlags.PersonalizationNeeded;
+            if ((t.GreenPassSettings & HC.eGreenPassSettings.GreenPass_Required) != 0
+                && ((t.GreenPassStatus & HC.eGreenPassStatus.OnSiteGreenPassed) == 0 || (t.GreenPassSettings & HC.eGreenPassSettings.ConfirmScan) != 0))
+                f |= eScanFlags.GreenPassNeeded;
+            return f;
+        }
+
+        private HC.GreenPassDetails GreenPassDetails(TicketData t) => (t.GreenPassDetails ?? _s.Data.Domain.GreenPassDetails)?.ToDetails();
 
         private ScanRecord Record(Caller c, ScanTX tx, AreaChangeData ac, TicketData t, int result, string state, string source, DateTime now)
         {
@@ -504,6 +543,9 @@ namespace AccessServerStub
                 rx.EventID = t.EventId;
                 rx.ServerTicketID = t.Id;
                 rx.CustomerData = Customer(t);
+                rx.PersonalizationSettings = t.PersonalizationSettings;
+                rx.GreenPassSettings = t.GreenPassSettings;
+                rx.GreenPassDetails = GreenPassDetails(t);
             }
             return rx;
         }

@@ -41,6 +41,28 @@ Public Class ServerJobsTests
 
         Dim ex As EVACException = Assert.Throws(Of EVACException)(Sub() Logon("gate", "wrong", 1))
         Assert.Equal(EVACException.eErrorCode.Username_or_password_incorrect, ex.errorCode)
+        ex = Assert.Throws(Of EVACException)(Sub() Logon("expired", "expired1", 1))
+        Assert.Equal(EVACException.eErrorCode.Password_Expired, ex.errorCode)
+    End Sub
+
+    <Fact>
+    Public Sub ServerScan_OnlineTicketChecks_AskedAndPendingUntilCommitted()
+        Dim session As ClientSession = Logon("gate", "secret", 1)
+
+        Dim confirm As ClientSession.ScanResult = session.CheckID("1000000008")
+        Assert.True(confirm.DiscountConfirmationNeeded)
+        Assert.Equal("pending", _server.State.FindScan(confirm.ServerScanID).State)
+        session.CommitTurnstileScan(confirm, "", TransDef.ePersonalizationStatus.unset)
+        Assert.Equal(2, _server.State.Tickets(110).CurAreaId)
+
+        Dim greenPass As ClientSession.ScanResult = session.CheckID("1000000010")
+        Assert.True(greenPass.GreenPassNeeded)
+        Assert.True(greenPass.GreenPassSettings.HasFlag(HealthCheck.eGreenPassSettings.IsEUDGCAllowed))
+        Assert.Equal(72, greenPass.GreenPassDetails.PCRTestAge)
+        Dim perso As ClientSession.ScanResult = session.CheckID("1000000011")
+        Assert.True(perso.PersonalizationNeeded)
+        Assert.False(perso.GreenPassNeeded)
+        Assert.False(session.CheckID("1000000001").PersonalizationNeeded)
     End Sub
 
     <Fact>
