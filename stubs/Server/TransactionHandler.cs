@@ -15,6 +15,8 @@ namespace AccessServerStub
     {
         private readonly ServerState _s;
         private readonly Func<string, bool> _packageExists;
+        /// <summary>The server's identity key, made at start; clients encrypt the green pass data they commit with its public part.</summary>
+        private readonly RSA _identity = RSA.Create(2048);
 
         public TransactionHandler(ServerState state, Func<string, bool> packageExists)
         {
@@ -172,6 +174,7 @@ namespace AccessServerStub
             rx.ClientUpdateURL = update ? _s.Data.ClientUpdate.File.Replace('\\', '/') : "";
             rx.PersonalizationBarcodeEncryptionKey = d.PersonalizationKey;
             rx.PersonalizationBarcodeEncryptionKeyID = d.PersonalizationKeyId;
+            rx.ServerIdentifierPublicKey = Convert.ToBase64String(_identity.ExportSubjectPublicKeyInfo());
             reply.addPayLoad(eTransType.login, rx);
 
             var tc = new TerminalConfigRX();
