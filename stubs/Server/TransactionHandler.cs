@@ -46,6 +46,8 @@ namespace AccessServerStub
                     var c = Authenticate(req.Header);
                     bool known = CheckSession(c, req);
                     Dispatch(req, reply, c);
+                    // Every answer tells a client with a lower version that an update is there (the app's reminder).
+                    if (UpdateOffered(req.Header.ClientVersion)) reply.addPayLoad(eTransType.UpdateAvailable, new UpdateAvailableRX());
                     if (!known)
                     {
                         // The server does not know this device's logon (e.g. after a restart).
@@ -230,10 +232,6 @@ namespace AccessServerStub
                 arx.TotalCapacity = area.Capacity;
                 arx.CurrentlyIn = _s.Tickets.Values.Count(t => t.CurAreaId == area.Id);
                 reply.addPayLoad(eTransType.domainAreaListElement, arx);
-            }
-            if (update)
-            {
-                reply.addPayLoad(eTransType.UpdateAvailable, new UpdateAvailableRX());
             }
         }
 
