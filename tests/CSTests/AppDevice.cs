@@ -124,7 +124,8 @@ namespace CSTests
         public Terminal2Device() : base("app.json", "", 2) { }
     }
 
-    /// <summary>A device logged in once on terminal 3, whose config switches the NFC reader on and sets a settings PIN.</summary>
+    /// <summary>A device logged in once on terminal 3, whose config switches the NFC reader and manual counting on and sets
+    /// a settings PIN.</summary>
     public class Terminal3Device : LoggedInDevice
     {
         public Terminal3Device() : base("app.json", "", 3) { }

@@ -1,3 +1,5 @@
+using System.IO;
+using AccessServerStub;
 using Xunit;
 using static CSTests.AppDevice;
 
@@ -53,7 +55,7 @@ namespace CSTests
         }
     }
 
-    /// <summary>Terminal 3: its config switches the NFC reader on and sets a settings PIN (4711).</summary>
+    /// <summary>Terminal 3: its config switches the NFC reader and manual counting on and sets a settings PIN (4711).</summary>
     public class Terminal3Tests : IClassFixture<Terminal3Device>
     {
         private readonly Terminal3Device _d;
@@ -70,10 +72,20 @@ namespace CSTests
         }
 
         [Fact]
-        public void Settings_BehindThePin_WrongPinRefused_ConfigurationSubpage()
+        public void ManualCounting_PlusAndMinusChangeTheCount()
         {
-            string output = _d.Scan("tap ICON_SETTINGS\ntap Edit configuration\ntype 1 1111\ntap Ok\ntap Ok\ntype 1 4711\ntap Ok\nwait 300");
-            Assert.Contains("== SettingsView \"Settings\" ==", After(output, "tap ICON_SETTINGS"));
+            string output = _d.Scan("tap +\ntap Counted\ntap +\ntap Counted\ntap -\nwait 300");
+            Assert.Matches(@"\(\d+%, 1/\d+\)", After(output, "tap +"));
+            Assert.Matches(@"\(\d+%, 2/\d+\)", After(output, "tap +", 2));
+            Assert.Matches(@"\(\d+%, 1/\d+\)", After(output, "tap -"));
+        }
+
+        [Fact]
+        public void Settings_BehindThePin_WrongPinRefused_ConfigurationSubpage_SettingKeptAfterRestart()
+        {
+            string output = _d.Scan("tap ICON_SETTINGS\ntap Energy saving\ntap Edit configuration\ntype 1 1111\ntap Ok\ntap Ok\ntype 1 4711\ntap Ok\nwait 300");
+            Assert.Contains("switch \"Energy saving\": off", After(output, "tap ICON_SETTINGS"));
+            Assert.Contains("switch \"Energy saving\": on", After(output, "tap Energy saving"));
             Assert.Contains("entry 1 \"Enter PIN\"", After(output, "tap Edit configuration"));
             string wrong = After(output, "tap Ok");
             Assert.Contains("Wrong PIN", wrong);
@@ -81,6 +93,34 @@ namespace CSTests
             string subpage = After(output, "tap Ok", 3);
             Assert.Contains("== ImagerLoginConfigView \"Settings\" ==", subpage);
             Assert.Contains("entry 4 \"Terminal\": 3", subpage);
+
+            output = _d.Scan("tap ICON_SETTINGS\ntap Energy saving\nwait 200");
+            Assert.Contains("switch \"Energy saving\": on", After(output, "tap ICON_SETTINGS"));
+            Assert.Contains("switch \"Energy saving\": off", After(output, "tap Energy saving"));
+        }
+    }
+
+    /// <summary>The server offers an update (a package beside its data file) at login.</summary>
+    public class UpdateTests : IClassFixture<AppDevice>
+    {
+        private readonly AppDevice _d;
+
+        public UpdateTests(AppDevice d) => _d = d;
+
+        [Fact]
+        public void UpdateOffered_Install_DownloadHandedToTheInstaller()
+        {
+            Directory.CreateDirectory(Path.Combine(_d.Dir, "update"));
+            File.WriteAllBytes(Path.Combine(_d.Dir, "update", "1.1_2.apk"), new byte[] { 0x50, 0x4B, 3, 4, 1, 2, 3 });
+            _d.Server.State.Data.ClientUpdate = new ClientUpdateData { Version = 2000000, File = "update/1.1_2.apk" };
+
+            string output = _d.Run(FirstStart + _d.LoginForm() + "tap Install\nwait 2000", "--fresh");
+            Assert.Contains("A new version of the app is available. Install it now?", After(output, "tap Yes"));
+            string install = output.Substring(output.IndexOf("> tap Install\n")); // the download runs on while the user waits
+            Assert.Contains("(the app starts another app: Intent { act=android.intent.action.INSTALL_PACKAGE", install);
+            Assert.Contains("1.1_2.apk typ=application/vnd.android.package-archive", install);
+            Assert.Contains("== DownloadUpdateView ==", install);
+            Assert.Contains("progress: 100 %", install);
         }
     }
 }

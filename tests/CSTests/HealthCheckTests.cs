@@ -222,7 +222,7 @@ namespace CSTests
         /// <summary>
         /// EU certificate with one PCR test ("HC1:", claim -260).
         /// </summary>
-        private static string EUTestPass(ECDsa key, string kid, DateTime sampled)
+        internal static string EUTestPass(ECDsa key, string kid, DateTime sampled)
         {
             byte[] cwt = Cbor(w =>
             {
