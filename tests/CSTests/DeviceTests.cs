@@ -105,15 +105,17 @@ namespace CSTests
     {
         private readonly AppDevice _d;
 
-        public UpdateTests(AppDevice d) => _d = d;
+        public UpdateTests(AppDevice d)
+        {
+            _d = d;
+            Directory.CreateDirectory(Path.Combine(_d.Dir, "update"));
+            File.WriteAllBytes(Path.Combine(_d.Dir, "update", "1.1_2.apk"), new byte[] { 0x50, 0x4B, 3, 4, 1, 2, 3 });
+            _d.Server.State.Data.ClientUpdate = new ClientUpdateData { Version = 2000000, File = "update/1.1_2.apk" };
+        }
 
         [Fact]
         public void UpdateOffered_Install_DownloadHandedToTheInstaller()
         {
-            Directory.CreateDirectory(Path.Combine(_d.Dir, "update"));
-            File.WriteAllBytes(Path.Combine(_d.Dir, "update", "1.1_2.apk"), new byte[] { 0x50, 0x4B, 3, 4, 1, 2, 3 });
-            _d.Server.State.Data.ClientUpdate = new ClientUpdateData { Version = 2000000, File = "update/1.1_2.apk" };
-
             string output = _d.Run(FirstStart + _d.LoginForm() + "tap Install\nwait 2000", "--fresh");
             Assert.Contains("A new version of the app is available. Install it now?", After(output, "tap Yes"));
             string install = output.Substring(output.IndexOf("> tap Install\n")); // the download runs on while the user waits
@@ -121,6 +123,18 @@ namespace CSTests
             Assert.Contains("1.1_2.apk typ=application/vnd.android.package-archive", install);
             Assert.Contains("== DownloadUpdateView ==", install);
             Assert.Contains("progress: 100 %", install);
+        }
+
+        [Fact]
+        public void UpdateDeclined_ScanPageShowsTheUpdateReminder_Closed()
+        {
+            // the reminder comes with the server's next answer: closing it waits for it, as a user would
+            string output = _d.Run(FirstStart + _d.LoginForm(terminal: 2) + "tap Cancel\ntap Scan tickets\ntap ICON_CLOSE\nwait 200", "--fresh", "reminder");
+            Assert.Contains("2 events synchronized", After(output, "tap Cancel"));
+            string scanPage = After(output, "tap Scan tickets");
+            Assert.Contains("== ScanView ==", scanPage);
+            Assert.Contains("Update available\n  Please restart the app.", scanPage);
+            Assert.DoesNotContain("Update available", After(output, "tap ICON_CLOSE"));
         }
     }
 }
