@@ -39,11 +39,14 @@ namespace CSTests
 
         /// <summary>A fresh install on this device's folder: permissions, tutorial, manual login; then the sync page.</summary>
         public string Install(string options = "", string device = "device", int terminal = 1) =>
-            Run((options.Contains("--camera") ? CameraFirstStart + "tap Manual configuration\n" : FirstStart) + LoginForm(terminal: terminal) + "wait 300",
+            Run((options.Contains("--camera") ? CameraFirstStart + "tap Manual configuration\n" : FirstStart) + LoginForm(terminal: terminal) + SyncDone,
                 "--fresh " + options, device);
 
         /// <summary>A fresh install's first screens answered: permissions granted, the tutorial closed.</summary>
         public const string FirstStart = "tap Grant permissions\ntap Allow\ntap Start\n";
+
+        /// <summary>Waits for the sync page's end (its event list button shows then) and opens the event list.</summary>
+        public const string SyncDone = "tap Show event list\n";
 
         /// <summary>The same on a phone that reads with its camera: camera and storage allowed, the tutorial skipped.</summary>
         public const string CameraFirstStart = "tap Grant permissions\ntap Allow\ntap Allow\ntap Skip\n";

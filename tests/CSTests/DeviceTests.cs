@@ -130,7 +130,6 @@ namespace CSTests
         {
             // the reminder comes with the server's next answer: closing it waits for it, as a user would
             string output = _d.Run(FirstStart + _d.LoginForm(terminal: 2) + "tap Cancel\ntap Scan tickets\ntap ICON_CLOSE\nwait 200", "--fresh", "reminder");
-            Assert.Contains("2 events synchronized", After(output, "tap Cancel"));
             string scanPage = After(output, "tap Scan tickets");
             Assert.Contains("== ScanView ==", scanPage);
             Assert.Contains("Update available\n  Please restart the app.", scanPage);

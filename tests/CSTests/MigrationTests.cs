@@ -29,7 +29,7 @@ namespace CSTests
                 new Dictionary<string, string> { ["CURRENT_CONFIGURATION"] = config, ["CLIENT_KEY"] = OldClientKey.ToString(), ["ONBOARDING_ALREADY_SHOWN"] = "true" }));
             lock (_d.Server.State.Lock) _d.Server.State.Sessions[1] = OldClientKey;
 
-            string output = _d.Run("tap Grant permissions\ntap Allow\nwait 300", "", "old");
+            string output = _d.Run("tap Grant permissions\ntap Allow\n" + SyncDone, "", "old");
             string start = After(output, "tap Allow");
             Assert.DoesNotContain("TutorialView", start);
             Assert.DoesNotContain("in use on another device", start);

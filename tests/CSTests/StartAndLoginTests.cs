@@ -40,7 +40,7 @@ namespace CSTests
         [Fact]
         public void LoginByConfigBarcode_SyncsEvents_ExpiredCodeShowsErrorPage()
         {
-            string output = _d.Run(FirstStart + "scan " + ConfigBarcode() + "\ntap Yes\nwait 300", "--fresh", "barcode");
+            string output = _d.Run(FirstStart + "scan " + ConfigBarcode() + "\ntap Yes\n" + SyncDone, "--fresh", "barcode");
             Assert.Contains("-- dialog: Save the login data?", output);
             Assert.Contains("2 events synchronized", After(output, "tap Yes"));
 
