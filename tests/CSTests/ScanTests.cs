@@ -36,16 +36,22 @@ namespace CSTests
         }
 
         [Fact]
-        public void SharedMedium_ConfirmCommits_CancelCommitsNothing()
+        public void SharedMedium_ChosenTicketsCommitted_CancelCommitsNothing()
         {
-            string output = _d.Scan("scan 3000000005\ntap Cancel\nscan 3000000003\ntap Confirm\nscan 3000000005");
+            string output = _d.Scan("scan 3000000005\ntap Cancel\nscan 3000000003\ntap Jan Roth\ntap Confirm\nscan 3000000005");
             string choice = After(output, "scan 3000000005");
             Assert.Contains("Select tickets", choice);
-            Assert.Contains("Eva Kurz", choice);
-            Assert.Contains("Tom Kurz", choice);
+            Assert.Contains("[x] Eva Kurz", choice);
+            Assert.Contains("[x] Tom Kurz", choice);
             Assert.DoesNotContain("Access to", After(output, "tap Cancel"));
-            Assert.Contains("Access to Hall", After(output, "tap Confirm"));
-            Assert.Contains("Eva Kurz", After(output, "scan 3000000005", 2));
+            Assert.Contains("[ ] Jan Roth", After(output, "tap Jan Roth"));
+            string committed = After(output, "tap Confirm");
+            Assert.Contains("Access to Hall", committed);
+            Assert.Contains("1 person(s) committed", committed);
+            // the cancelled medium's tickets are still to be had, both of them
+            string again = After(output, "scan 3000000005", 2);
+            Assert.Contains("[x] Eva Kurz", again);
+            Assert.Contains("[x] Tom Kurz", again);
         }
 
         [Fact]
