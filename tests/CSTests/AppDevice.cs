@@ -1,8 +1,6 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.Linq;
-using System.Text;
 using System.Threading.Tasks;
 using AccessServerStub;
 using Xunit;
@@ -11,7 +9,7 @@ namespace CSTests
 {
     /// <summary>
     /// A device folder and the server stand-in (stubs/Server) on a free loopback port with a copy of a data file of the
-    /// tests (data/). <see cref="Run"/> starts the app as README's start does: the start program (stubs/AndroidStart) as
+    /// tests (data/app.json). <see cref="Run"/> starts the app as README's start does: the start program (stubs/AndroidStart) as
     /// a process of its own, the session script on its standard input, what the user sees read from its output.
     /// </summary>
     public class AppDevice : IDisposable
@@ -22,13 +20,11 @@ namespace CSTests
         public string DeviceDirOf(string device) => Path.Combine(Dir, device);
         public string Url => Server.ServiceUrl;
 
-        public AppDevice() : this("app.json") { }
-
-        protected AppDevice(string dataFile)
+        public AppDevice()
         {
             Directory.CreateDirectory(Dir);
             string data = Path.Combine(Dir, "data.json");
-            File.Copy(Path.Combine(AppContext.BaseDirectory, "data", dataFile), data);
+            File.Copy(Path.Combine(AppContext.BaseDirectory, "data", "app.json"), data);
             Server = new AccessServer(data);
             Server.Start(AccessServer.FreePort());
         }
@@ -76,7 +72,7 @@ namespace CSTests
                 p.WaitForExit();
             }
             Task.WaitAll(output, errors);
-            var dbg = Environment.GetEnvironmentVariable("APPJOBS_DEBUG");
+            var dbg = Environment.GetEnvironmentVariable("APPJOBS_DEBUG"); // a folder to keep each session's script and screens in
             if (dbg != null) File.WriteAllText(Path.Combine(dbg, DateTime.Now.ToString("HHmmss.fff") + "-" + device + ".txt"), script + "\n=====\n" + output.Result + errors.Result);
             return output.Result + errors.Result;
         }
@@ -106,9 +102,9 @@ namespace CSTests
     /// <summary>A device with the app installed and logged in to the server stand-in once, for a test class to share.</summary>
     public class LoggedInDevice : AppDevice
     {
-        public LoggedInDevice() : this("app.json", "") { }
+        public LoggedInDevice() : this("", 1) { }
 
-        protected LoggedInDevice(string dataFile, string options, int terminal = 1) : base(dataFile)
+        protected LoggedInDevice(string options, int terminal)
         {
             Options = options;
             string output = Install(options, terminal: terminal);
@@ -124,19 +120,19 @@ namespace CSTests
     /// <summary>A device logged in once on terminal 2, which has no double-scan trap (a ticket may be read again at once).</summary>
     public class Terminal2Device : LoggedInDevice
     {
-        public Terminal2Device() : base("app.json", "", 2) { }
+        public Terminal2Device() : base("", 2) { }
     }
 
     /// <summary>A device logged in once on terminal 3, whose config switches the NFC reader and manual counting on and sets
     /// a settings PIN.</summary>
     public class Terminal3Device : LoggedInDevice
     {
-        public Terminal3Device() : base("app.json", "", 3) { }
+        public Terminal3Device() : base("", 3) { }
     }
 
     /// <summary>A phone without hardware scanner (<c>--camera</c>), logged in once.</summary>
     public class CameraDevice : LoggedInDevice
     {
-        public CameraDevice() : base("app.json", "--camera") { }
+        public CameraDevice() : base("--camera", 1) { }
     }
 }
