@@ -74,10 +74,19 @@ namespace CSTests
         [Fact]
         public void ManualCounting_PlusAndMinusChangeTheCount()
         {
-            string output = _d.Scan("tap +\ntap Counted\ntap +\ntap Counted\ntap -\nwait 300");
-            Assert.Matches(@"\(\d+%, 1/\d+\)", After(output, "tap +"));
-            Assert.Matches(@"\(\d+%, 2/\d+\)", After(output, "tap +", 2));
-            Assert.Matches(@"\(\d+%, 1/\d+\)", After(output, "tap -"));
+            string output = _d.Scan("wait 2500\ntap +\ntap Counted\ntap +\ntap Counted\ntap -\nwait 300"); // the header's count is refreshed by a sync first
+            int start = InArea(output.Substring(0, output.IndexOf("> tap +\n")));
+            Assert.Equal(start + 1, InArea(After(output, "tap +")));
+            Assert.Equal(start + 2, InArea(After(output, "tap +", 2)));
+            Assert.Equal(start + 1, InArea(After(output, "tap -")));
+        }
+
+        /// <summary>How many are in the area, as the scan page's header shows it last: "(p%, in/total)".</summary>
+        private static int InArea(string screens)
+        {
+            var shown = System.Text.RegularExpressions.Regex.Matches(screens, @"\(\d+%, (\d+)/\d+\)");
+            Assert.NotEmpty(shown);
+            return int.Parse(shown[shown.Count - 1].Groups[1].Value);
         }
 
         [Fact]
