@@ -61,6 +61,7 @@ input, one a line:
             };
             AndroidHost.ToastShown += t => Console.WriteLine("(toast: " + t.Text + ")");
             AndroidHost.ExternalIntentHandler = intent => Console.WriteLine("(the app starts another app: " + intent + ")");
+            ZXing.Mobile.DeviceCamera.TorchSwitched = on => Console.WriteLine(on ? "(torch: on)" : "(torch: off)");
             AndroidHost.Connectivity.ActiveNetworkChanged += n => Console.WriteLine(n == null ? "(network: disconnected)" : "(network: connected to " + n + ")");
 
             var device = new AndroidDevice(data, hardwareScanner: !camera);

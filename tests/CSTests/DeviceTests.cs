@@ -53,6 +53,13 @@ namespace CSTests
             Assert.Contains("Access to Hall", result);
             Assert.Contains("Omar Haas", result);
         }
+
+        [Fact]
+        public void Torch_TappedOnAndOff()
+        {
+            string output = _d.Scan("tap IMAGE_TORCH\ntap IMAGE_TORCH");
+            Assert.Contains("(torch: on)\n> tap IMAGE_TORCH\n(torch: off)\n> tap IMAGE_TORCH", output);
+        }
     }
 
     /// <summary>Terminal 3: its config switches the NFC reader and manual counting on and sets a settings PIN (4711).</summary>
