@@ -41,5 +41,17 @@ namespace CSTests
             Assert.Contains("Jo\n  Weber", After(output, "scan " + personalization));
             Assert.Contains("Access to Hall\n  Adult, personalized", After(output, "tap Accept", 3));
         }
+
+        [Fact]
+        public void GreenPass_TestTooOld_ShownAsFailureWithoutAccept()
+        {
+            var key = ECDsa.Create();
+            key.ImportPkcs8PrivateKey(Convert.FromBase64String(PassKey), out _);
+            string pass = HealthCheckTests.EUTestPass(key, "apptest1", DateTime.UtcNow.AddHours(-80));
+            string output = _d.Scan($"scan 3000000013\nscan {pass}\ntap Cancel");
+            string checkedPass = After(output, "scan " + pass);
+            Assert.Contains("DOES NOT MATCH CRITERIA", checkedPass);
+            Assert.DoesNotContain("[Accept]", checkedPass);
+        }
     }
 }
