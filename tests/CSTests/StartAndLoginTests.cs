@@ -1,5 +1,8 @@
 using System;
 using lantavel.selnozo.access.TransObjects;
+using lantavel.SELNOZO.Access.UnifiedApp.Services;
+using WifiAuth = lantavel.selnozo.access.TransObjects.ConfigBarcode.eWIFIAuthType;
+using CodeVersion = lantavel.selnozo.access.TransObjects.ConfigBarcode.eVersion;
 using Xunit;
 using static CSTests.AppDevice;
 
@@ -48,6 +51,17 @@ namespace CSTests
             Assert.Contains("== ErrorView ==", output);
             Assert.Contains("The configuration code has expired", output);
             Assert.DoesNotContain("Save the login data?", output);
+        }
+
+        [Fact]
+        public void LoginByConfigBarcodeWithWifi_JoinsTheNetwork_LogsOnOnce()
+        {
+            var code = new lantavel.selnozo.access.TransObjects.ConfigBarcode(CodeVersion.C2, "gate", "secret", 1, _d.Url, CryptoService.Sha25,
+                "GateNet", "", WifiAuth.nopass, false);
+            string output = _d.Run(FirstStart + "scan " + code.GetUnsignedJson(true) + "\ntap Yes\n" + SyncDone, "--fresh --wifi GateNet", "wifi");
+            Assert.Contains("(network: connected to Wifi GateNet)", output);
+            Assert.Single(System.Text.RegularExpressions.Regex.Matches(output, "Save the login data\\?"));
+            Assert.Contains("2 events synchronized", After(output, "tap Yes"));
         }
 
         [Fact]
