@@ -56,7 +56,7 @@ namespace CSTests
         [Fact]
         public void LoginByConfigBarcodeWithWifi_JoinsTheNetwork_LogsOnOnce()
         {
-            var code = new lantavel.selnozo.access.TransObjects.ConfigBarcode(CodeVersion.C2, "gate", "secret", 1, _d.Url, CryptoService.Sha25,
+            var code = new lantavel.selnozo.access.TransObjects.ConfigBarcode(CodeVersion.C2, "gate", "secret", 2, _d.Url, CryptoService.Sha25,
                 "GateNet", "", WifiAuth.nopass, false);
             string output = _d.Run(FirstStart + "scan " + code.GetUnsignedJson(true) + "\ntap Yes\n" + SyncDone, "--fresh --wifi GateNet", "wifi");
             Assert.Contains("(network: connected to Wifi GateNet)", output);
