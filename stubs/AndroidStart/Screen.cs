@@ -29,7 +29,7 @@ namespace AndroidStart
             {
                 sb.Append("== ").Append(page.GetType().Name);
                 if (!string.IsNullOrEmpty(page.Title)) sb.Append(" \"").Append(page.Title).Append('"');
-                sb.AppendLine(" ==");
+                sb.AppendLine(" ==" + (AndroidHost.CurrentActivity?.RequestedOrientation == Android.Content.PM.ScreenOrientation.ReversePortrait ? " (upside down)" : ""));
                 int entry = 0;
                 var captions = new Dictionary<Element, Label>();
                 foreach (var input in Elements(page).Where(IsControl).Cast<View>()) if (Caption(input) is Label caption) captions[input] = caption;
