@@ -470,7 +470,8 @@ Friend Class ConnectionDecider
         EnsureFlag(ClientSession.eConnectionFlags.primaryConnectionChecked)
         _PrimaryNodeResults.RegisterResult(result_ms, _ScanTimeout_ms)
 
-        If _connChecker_Primary.OnlyRelayReachable Then
+        ' The first result can come in before the checker's constructor (which starts its thread) has returned.
+        If _connChecker_Primary?.OnlyRelayReachable Then
             EnsureFlag(ClientSession.eConnectionFlags.primaryNodeIsRelayOnly)
         Else
             RemoveFlag(ClientSession.eConnectionFlags.primaryNodeIsRelayOnly)
@@ -529,7 +530,8 @@ Friend Class ConnectionDecider
         EnsureFlag(ClientSession.eConnectionFlags.secondaryConnectionChecked)
         _SecondaryNodeResults.RegisterResult(result_ms, _ScanTimeout_ms)
 
-        If _connChecker_Secondary.OnlyRelayReachable Then
+        ' The first result can come in before the checker's constructor (which starts its thread) has returned.
+        If _connChecker_Secondary?.OnlyRelayReachable Then
             EnsureFlag(ClientSession.eConnectionFlags.secondaryNodeIsRelayOnly)
         Else
             RemoveFlag(ClientSession.eConnectionFlags.secondaryNodeIsRelayOnly)
