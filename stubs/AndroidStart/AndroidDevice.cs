@@ -84,6 +84,7 @@ namespace AndroidStart
                 case "nfc": return Nfc(arg);
                 case "tap": return Tap(arg);
                 case "drag": return Drag(arg);
+                case "swipe": return Swipe(arg.ToLowerInvariant());
                 case "type": return Type(arg);
                 case "enter":
                     if (_lastTyped != null && (VisiblePage == null || !Screen.Elements(VisiblePage).Contains(_lastTyped))) return "no entry typed into on this screen";
@@ -204,6 +205,19 @@ namespace AndroidStart
                 .SetItems(picker.Items.ToArray(), (s, e) => picker.SelectedIndex = e.Which)
                 .SetNegativeButton("Cancel", null)
                 .Show();
+        }
+
+        /// <summary>swipe left|right: the finger moves across the page's carousel, which shows its next (left) or previous (right) page.</summary>
+        private string Swipe(string direction)
+        {
+            int step = direction == "left" ? 1 : direction == "right" ? -1 : 0;
+            if (step == 0) return "swipe left|right";
+            var carousel = VisiblePage == null ? null : Screen.Elements(VisiblePage).OfType<CarouselView.FormsPlugin.Abstractions.CarouselViewControl>().FirstOrDefault();
+            if (carousel == null) return "nothing to swipe on screen";
+            int pages = carousel.ItemsSource?.Cast<object>().Count() ?? 0;
+            if (!carousel.IsSwipeEnabled || carousel.Position + step < 0 || carousel.Position + step >= pages) return "nothing happens on swiping " + direction;
+            carousel.Position += step;
+            return null;
         }
 
         private string Type(string arg)

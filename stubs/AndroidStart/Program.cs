@@ -24,6 +24,7 @@ input, one a line:
   tap <text>            tap the button/label (or dialog button/item) with this text; a switch or picker by its name
                         (a switch toggles, a picker lists its items); an image/icon shown as [AUTOMATION_ID] by that id
   drag <element> <dx> <dy>  press the element (text or AutomationId) and move it by dx, dy pixels
+  swipe left|right      swipe the page's carousel to its next (left) or previous (right) page
   type <entry> <text>   type into the entry or search field given by its number, placeholder or label (quote names with spaces)
   enter                 the keyboard's enter (search) key on the entry typed into last
   back                  the back key

@@ -125,7 +125,7 @@ namespace CSTests
         [Fact]
         public void InfoMode_ShowsTheTicketsInfo_NotCheckedIn()
         {
-            string output = _d.Scan("tap Info mode\nscan 3000000008\nback\ntap Info mode\nwait 200");
+            string output = _d.Scan("tap Info mode\nscan 3000000008\nback\nscan 3000000005\nswipe left\nback\ntap Info mode\nwait 200");
             Assert.Contains("Info mode active", After(output, "tap Info mode"));
             string info = After(output, "scan 3000000008");
             Assert.Contains("== InfoModeResultsView \"3000000008\" ==", info);
@@ -135,6 +135,10 @@ namespace CSTests
             Assert.Contains("Door A, Row 9, Seat 3", info);
             Assert.Contains("No scans yet", info);
             Assert.Contains("== ScanView ==", After(output, "back"));
+            // a shared medium's tickets, a page each
+            Assert.Contains("Eva Kurz", After(output, "scan 3000000005"));
+            Assert.DoesNotContain("Tom Kurz", After(output, "scan 3000000005"));
+            Assert.Contains("Tom Kurz", After(output, "swipe left"));
             Assert.DoesNotContain("Info mode active", After(output, "tap Info mode", 2));
         }
     }
