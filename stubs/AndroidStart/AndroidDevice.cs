@@ -71,8 +71,9 @@ namespace AndroidStart
         public string DialogText => Screen.RenderDialogs(AndroidHost.Dialogs);
 
         /// <summary>Carries out one user action (see Program's usage). Returns null when done, otherwise why it could not
-        /// be done (yet), e.g. the element is not on screen.</summary>
-        public string Execute(string line)
+        /// be done (yet), e.g. the element is not on screen. An element named by a part of its text is taken only on the
+        /// <paramref name="lastTry"/>, once the user has waited for one named exactly.</summary>
+        public string Execute(string line, bool lastTry)
         {
             line = line.Trim();
             int sp = line.IndexOf(' ');
@@ -82,8 +83,8 @@ namespace AndroidStart
             {
                 case "scan": return Scan(arg);
                 case "nfc": return Nfc(arg);
-                case "tap": return Tap(arg);
-                case "drag": return Drag(arg);
+                case "tap": return Tap(arg, lastTry);
+                case "drag": return Drag(arg, lastTry);
                 case "swipe": return Swipe(arg.ToLowerInvariant());
                 case "type": return Type(arg);
                 case "enter":
@@ -115,7 +116,7 @@ namespace AndroidStart
             return AndroidHost.Nfc.DeliverTag(new Android.Nfc.Tag(id, new Android.Nfc.NdefMessage())) ? null : "no app listens for NFC tags";
         }
 
-        private string Tap(string text)
+        private string Tap(string text, bool anyPart)
         {
             if (text.Length == 0) return "tap what?";
             if (AndroidHost.CurrentActivity is AppInfoActivity info && AndroidHost.Dialogs.Count == 0)
@@ -131,7 +132,7 @@ namespace AndroidStart
                 return "not in the dialog: " + text;
             }
             var page = VisiblePage;
-            var element = page == null ? null : Screen.FindByText(page, text);
+            var element = page == null ? null : Screen.FindByText(page, text, anyPart);
             if (element == null) return "not on screen: " + text;
             element = Screen.ControlNamedBy(page, element) ?? element;
             if (element is Switch || element is Picker)
@@ -183,7 +184,7 @@ namespace AndroidStart
         }
 
         /// <summary>drag &lt;element&gt; &lt;dx&gt; &lt;dy&gt;: the element (by text or AutomationId) is pressed and moved by dx, dy pixels.</summary>
-        private string Drag(string arg)
+        private string Drag(string arg, bool anyPart)
         {
             var parts = arg.Split(' ', StringSplitOptions.RemoveEmptyEntries);
             if (parts.Length < 3 || !float.TryParse(parts[parts.Length - 2], NumberStyles.Float, CultureInfo.InvariantCulture, out float dx)
@@ -191,7 +192,7 @@ namespace AndroidStart
                 return "drag <element> <dx> <dy>";
             string name = string.Join(" ", parts.Take(parts.Length - 2)).Trim('"');
             var page = VisiblePage;
-            var element = page == null ? null : Screen.FindByText(page, name) as VisualElement;
+            var element = page == null ? null : Screen.FindByText(page, name, anyPart) as VisualElement;
             if (element == null) return "not on screen: " + name;
             if (!element.IsEnabled) return "disabled: " + name;
             return Touch(element, dx, dy) ? null : "does not move: " + name;

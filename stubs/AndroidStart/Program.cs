@@ -62,7 +62,7 @@ input, one a line:
             };
             AndroidHost.ToastShown += t => Console.WriteLine("(toast: " + t.Text + ")");
             AndroidHost.ExternalIntentHandler = intent => Console.WriteLine("(the app starts another app: " + intent + ")");
-            ZXing.Mobile.DeviceCamera.TorchSwitched = on => Console.WriteLine(on ? "(torch: on)" : "(torch: off)");
+            AndroidHost.TorchSwitched = on => Console.WriteLine(on ? "(torch: on)" : "(torch: off)");
             AndroidHost.Connectivity.ActiveNetworkChanged += n => Console.WriteLine(n == null ? "(network: disconnected)" : "(network: connected to " + n + ")");
 
             var device = new AndroidDevice(data, hardwareScanner: !camera);
@@ -117,7 +117,7 @@ input, one a line:
                     continue;
                 }
                 s_running = pending;
-                string failed = device.Execute(pending);
+                string failed = device.Execute(pending, now >= giveUpAt);
                 s_running = null;
                 if (failed == null || now >= giveUpAt || failed.StartsWith("unknown"))
                 {

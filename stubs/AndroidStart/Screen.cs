@@ -273,15 +273,16 @@ namespace AndroidStart
         };
 
         /// <summary>The element whose text is <paramref name="text"/> (case-insensitive; a button before a label), else the
-        /// element with this AutomationId (an image or icon that reacts to a tap first), else the first whose text contains it.</summary>
-        public static Element FindByText(Page page, string text)
+        /// element with this AutomationId (an image or icon that reacts to a tap first), else, with <paramref name="anyPart"/>,
+        /// the first whose text contains it.</summary>
+        public static Element FindByText(Page page, string text, bool anyPart)
         {
             var withText = Elements(page).Where(e => !string.IsNullOrWhiteSpace(TextOf(e))).ToList();
             var exact = withText.Where(e => string.Equals(TextOf(e).Trim(), text, StringComparison.OrdinalIgnoreCase)).ToList();
             return exact.OfType<Button>().FirstOrDefault() ?? exact.FirstOrDefault()
                 ?? Elements(page).Where(e => string.Equals(e.AutomationId, text, StringComparison.OrdinalIgnoreCase))
                     .OrderBy(e => (IsIcon(e) || e is Image) && Tappable(e) ? 0 : 1).FirstOrDefault()
-                ?? withText.FirstOrDefault(e => TextOf(e).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0);
+                ?? (anyPart ? withText.FirstOrDefault(e => TextOf(e).IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0) : null);
         }
 
         /// <summary>The switch or picker that <paramref name="label"/> names on screen, or null.</summary>

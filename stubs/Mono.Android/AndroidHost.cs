@@ -137,6 +137,9 @@ namespace Android.Runtime
 
         public static event Action<Android.Widget.Toast> ToastShown;
 
+        /// <summary>The camera's flash was switched on (true) or off.</summary>
+        public static Action<bool> TorchSwitched { get; set; }
+
         public static Application Application { get; private set; }
 
         /// <summary>The activity on top of the stack.</summary>

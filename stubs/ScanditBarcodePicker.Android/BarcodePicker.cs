@@ -94,7 +94,8 @@ namespace ScanditBarcodePicker.Android
         public void PauseScanning() { if (IsScanning) IsPaused = true; }
         public void ResumeScanning() { if (IsScanning) IsPaused = false; }
         public void StopScanning() { IsScanning = false; IsPaused = false; ScanditCamera.Detach(this); }
-        public void SwitchTorchOn(bool on) { }
+        /// <summary>Switches the camera's flash, where the device has one.</summary>
+        public void SwitchTorchOn(bool on) { if (Context?.PackageManager.HasSystemFeature("android.hardware.camera.flash") ?? false) global::Android.Runtime.AndroidHost.TorchSwitched?.Invoke(on); }
         public void ApplyScanSettings(ScanSettings settings) => _settings = settings.Copy();
 
         /// <summary>Recognises a code in view when scanning runs, the app is licensed and its symbology is on.</summary>

@@ -68,9 +68,9 @@ namespace ZXing.Mobile
 
         public void ResumeAnalysis() { if (IsScanning) IsAnalyzing = true; }
 
-        // The host's frames need no torch and no focusing.
+        // The host's frames need no focusing.
         /// <summary>Switches the camera's flash, where the device has one.</summary>
-        public void Torch(bool on) { if (HasTorch) DeviceCamera.TorchSwitched?.Invoke(on); }
+        public void Torch(bool on) { if (HasTorch) global::Android.Runtime.AndroidHost.TorchSwitched?.Invoke(on); }
 
         public void AutoFocus() { }
 
@@ -102,9 +102,6 @@ namespace ZXing.Mobile
 
         /// <summary>Preview sizes the camera offers.</summary>
         public static List<(int Width, int Height)> Resolutions { get; } = new List<(int, int)> { (640, 480), (1280, 720), (1920, 1080) };
-
-        /// <summary>The flash was switched on (true) or off.</summary>
-        public static Action<bool> TorchSwitched { get; set; }
 
 
         internal static void Attach(ZXingSurfaceView view) { lock (s_views) if (!s_views.Contains(view)) s_views.Add(view); }

@@ -14,6 +14,9 @@ namespace CSTests
     /// </summary>
     public class AppDevice : IDisposable
     {
+        /// <summary>The collection of the app job test classes: they run one after another, one app process at a time.</summary>
+        public const string OneAtATime = "app jobs";
+
         public readonly string Dir = Path.Combine(Path.GetTempPath(), "appjobs-" + Guid.NewGuid().ToString("N"));
         public AccessServer Server { get; }
         public string DeviceDir => Path.Combine(Dir, "device");
@@ -66,11 +69,7 @@ namespace CSTests
             var errors = p.StandardError.ReadToEndAsync();
             p.StandardInput.Write(script.Replace("\r", "") + "\nquit\n");
             p.StandardInput.Close();
-            if (!p.WaitForExit(60000))
-            {
-                p.Kill(true);
-                p.WaitForExit();
-            }
+            p.WaitForExit(); // the script ends with quit; each action waits for what it names (stubs/AndroidStart)
             Task.WaitAll(output, errors);
             var dbg = Environment.GetEnvironmentVariable("APPJOBS_DEBUG"); // a folder to keep each session's script and screens in
             if (dbg != null) File.WriteAllText(Path.Combine(dbg, DateTime.Now.ToString("HHmmss.fff") + "-" + device + ".txt"), script + "\n=====\n" + output.Result + errors.Result);

@@ -5,7 +5,8 @@ using static CSTests.AppDevice;
 
 namespace CSTests
 {
-    /// <summary>Scans while the server is away: checked from the local store, uploaded once it is back.</summary>
+    /// <summary>Scans while the server is away: checked from the local store (info mode too), uploaded once it is back.</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class OfflineScanTests : IClassFixture<Terminal2Device>
     {
         private readonly Terminal2Device _d;
@@ -13,14 +14,14 @@ namespace CSTests
         public OfflineScanTests(Terminal2Device d) => _d = d;
 
         [Fact]
-        public void OfflineScan_CheckedFromLocalStore_UploadedWhenServerIsBack()
+        public void OfflineScan_CheckedFromLocalStore_InfoModeToo_UploadedWhenServerIsBack()
         {
             int port = _d.Server.Port;
             _d.Server.Stop();
             string offline;
             try
             {
-                offline = _d.Scan("scan 3000000007\nwait 200");
+                offline = _d.Scan("scan 3000000007\ntap Info mode\nscan 3000000008\nback\ntap Info mode\nwait 200");
             }
             finally
             {
@@ -30,6 +31,10 @@ namespace CSTests
             string local = After(offline, "scan 3000000007");
             Assert.Contains("Access to Hall", local);
             Assert.Contains("Door C, Row 2, Seat 5", local);
+            // a ticket that is in no area yet
+            string info = After(offline, "scan 3000000008");
+            Assert.Contains("== InfoModeResultsView \"3000000008\" ==", info);
+            Assert.Contains("The next scan would result in\n  Access\n", info);
 
             // back online, the app uploads the offline scan: the server knows the ticket is inside already
             string online = _d.Scan("wait 2000\nscan 3000000007");
@@ -39,6 +44,7 @@ namespace CSTests
     }
 
     /// <summary>A phone that reads barcodes with its camera (<c>--camera</c>).</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class CameraTests : IClassFixture<CameraDevice>
     {
         private readonly CameraDevice _d;
@@ -63,6 +69,7 @@ namespace CSTests
     }
 
     /// <summary>Terminal 3: its config switches the NFC reader and manual counting on and sets a settings PIN (4711).</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class Terminal3Tests : IClassFixture<Terminal3Device>
     {
         private readonly Terminal3Device _d;
@@ -117,6 +124,7 @@ namespace CSTests
     }
 
     /// <summary>The server offers an update (a package beside its data file) at login.</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class UpdateTests : IClassFixture<AppDevice>
     {
         private readonly AppDevice _d;

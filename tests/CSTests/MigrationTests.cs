@@ -8,6 +8,7 @@ using static CSTests.AppDevice;
 namespace CSTests
 {
     /// <summary>An update over an old installation: the app takes over the old app's configuration from its preferences.</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class MigrationTests : IClassFixture<AppDevice>
     {
         private const long OldClientKey = 987654321;

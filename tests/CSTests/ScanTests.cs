@@ -4,6 +4,7 @@ using static CSTests.AppDevice;
 namespace CSTests
 {
     /// <summary>The sync page and the scan page's checks on a device logged in once (a Zebra device: its scanner reads).</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class ScanTests : IClassFixture<LoggedInDevice>
     {
         private readonly LoggedInDevice _d;
@@ -38,13 +39,13 @@ namespace CSTests
         [Fact]
         public void SharedMedium_ChosenTicketsCommitted_CancelCommitsNothing()
         {
-            string output = _d.Scan("scan 3000000005\ntap Cancel\nscan 3000000003\ntap Jan Roth\ntap Confirm\nscan 3000000005");
+            string output = _d.Scan("scan 3000000005\ntap Cancel\nscan 3000000003\ntap Jan Roth || PL 4 (Child)\ntap Confirm\nscan 3000000005");
             string choice = After(output, "scan 3000000005");
             Assert.Contains("Select tickets", choice);
             Assert.Contains("[x] Eva Kurz", choice);
             Assert.Contains("[x] Tom Kurz", choice);
             Assert.DoesNotContain("Access to", After(output, "tap Cancel"));
-            Assert.Contains("[ ] Jan Roth", After(output, "tap Jan Roth"));
+            Assert.Contains("[ ] Jan Roth", After(output, "tap Jan Roth || PL 4 (Child)"));
             string committed = After(output, "tap Confirm");
             Assert.Contains("Access to Hall", committed);
             Assert.Contains("1 person(s) committed", committed);
@@ -73,6 +74,7 @@ namespace CSTests
 
     /// <summary>The scan page's modes (check-out, area change, info mode), which the app keeps: a device of their own, on a
     /// terminal without double-scan trap.</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class ScanModeTests : IClassFixture<Terminal2Device>
     {
         private readonly Terminal2Device _d;

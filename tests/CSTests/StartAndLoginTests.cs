@@ -12,6 +12,7 @@ namespace CSTests
     /// A fresh install's start and the two ways to log in (config barcode, manual form), each on a device of its own
     /// against one server stand-in.
     /// </summary>
+    [Collection(AppDevice.OneAtATime)]
     public class StartAndLoginTests : IClassFixture<AppDevice>
     {
         private readonly AppDevice _d;

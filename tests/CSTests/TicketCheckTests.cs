@@ -7,6 +7,7 @@ namespace CSTests
 {
     /// <summary>The further checks a ticket of the test data asks for when scanned: discount confirmation, green pass,
     /// personalization.</summary>
+    [Collection(AppDevice.OneAtATime)]
     public class TicketCheckTests : IClassFixture<LoggedInDevice>
     {
         /// <summary>The private half of the green pass key in data/app.json (keyId "apptest1").</summary>

@@ -238,10 +238,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
                         );
                         _wifiSettings.SetAndConnectWifi(wifiNetworkSettings);
                     }
-                    // OnLogon validates the filled-in form first. The save dialog appears only if
-                    // validation finds no errors.
                     else
+                    {
+                        // OnLogon validates the filled-in form first. The save dialog appears only if
+                        // validation finds no errors.
                         OnLogon();
+                    }
                 }
                 else if (!string.IsNullOrEmpty(barcodeData) &&
                          ConfigBarcodeHandler.CheckWifiCode(barcodeData))
