@@ -12,12 +12,13 @@ namespace AndroidStart
     public static class Program
     {
         private const string Usage =
-@"usage: AndroidStart [--data DIR] [--fresh] [--camera] [--wifi NETWORKS] [--log FILE]
+@"usage: AndroidStart [--data DIR] [--fresh] [--camera] [--wifi NETWORKS] [--log FILE] [--patience SECONDS]
   --data DIR   the device's storage (default: $ANDROID_STUB_DATA or ~/.android-stub)
   --fresh      wipe the device's storage first (a fresh install)
   --camera     a phone without hardware scanner: barcodes are read by the camera view (default: Zebra with scanner)
   --wifi SSID[=PASSPHRASE][,SSID…]  Wi-Fi networks in range (without passphrase: an open network)
   --log FILE   write the device log there (default: DIR/logcat.txt)
+  --patience SECONDS  how long the user waits for what an action names (default: 15)
 input, one a line:
   scan <data>           the device's reader (or camera) reads a barcode
   nfc <hex id>          an NFC tag is held to the device
@@ -37,6 +38,7 @@ input, one a line:
         {
             string data = null, log = null, wifi = null;
             bool fresh = false, camera = false;
+            int patience = 15000;
             for (int i = 0; i < args.Length; i++)
             {
                 switch (args[i])
@@ -44,6 +46,7 @@ input, one a line:
                     case "--data" when i + 1 < args.Length: data = args[++i]; break;
                     case "--log" when i + 1 < args.Length: log = args[++i]; break;
                     case "--wifi" when i + 1 < args.Length: wifi = args[++i]; break;
+                    case "--patience" when i + 1 < args.Length && int.TryParse(args[i + 1], out int s): patience = s * 1000; i++; break;
                     case "--fresh": fresh = true; break;
                     case "--camera": camera = true; break;
                     default: Console.Error.WriteLine(Usage); return 2;
@@ -106,7 +109,7 @@ input, one a line:
                     if (!input.TryTake(out pending)) continue;
                     pending = pending.Trim();
                     if (pending.Length == 0 || pending.StartsWith("#")) { pending = null; continue; }
-                    giveUpAt = now + 15000;
+                    giveUpAt = now + patience;
                 }
                 if (pending == "quit" || pending.StartsWith("wait")) Console.WriteLine("> " + pending);
                 if (pending == "quit") return 0;

@@ -1,7 +1,8 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.Threading.Tasks;
+using System.Text;
+using System.Threading;
 using AccessServerStub;
 using Xunit;
 
@@ -50,7 +51,12 @@ namespace CSTests
         /// <summary>The same on a phone that reads with its camera: camera and storage allowed, the tutorial skipped.</summary>
         public const string CameraFirstStart = "tap Grant permissions\ntap Allow\ntap Allow\ntap Skip\n";
 
-        /// <summary>Starts the app on this device with <paramref name="script"/> as what the user does; returns the screens.</summary>
+        /// <summary>How long a test's user waits for what it needs to see, in seconds: a busy machine may be slow to show it.</summary>
+        public const int Patience = 600;
+
+        /// <summary>Starts the app on this device with <paramref name="script"/> as what the user does; returns the screens.
+        /// A line "@until TEXT" sends nothing further until the screens show TEXT.</summary>
+        /// <remarks>What an action names, and TEXT, are waited for up to <see cref="Patience"/> s: only a broken job takes that long.</remarks>
         public string Run(string script, string options = "", string device = "device")
         {
             var psi = new ProcessStartInfo("dotnet")
@@ -63,17 +69,28 @@ namespace CSTests
             psi.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "AndroidStart.dll"));
             psi.ArgumentList.Add("--data");
             psi.ArgumentList.Add(DeviceDirOf(device));
+            psi.ArgumentList.Add("--patience");
+            psi.ArgumentList.Add(Patience.ToString());
             foreach (var o in options.Split(' ', StringSplitOptions.RemoveEmptyEntries)) psi.ArgumentList.Add(o);
             using var p = Process.Start(psi);
-            var output = p.StandardOutput.ReadToEndAsync();
+            var output = new StringBuilder();
+            p.OutputDataReceived += (_, e) => { if (e.Data != null) lock (output) { output.Append(e.Data).Append('\n'); Monitor.PulseAll(output); } };
+            p.BeginOutputReadLine();
             var errors = p.StandardError.ReadToEndAsync();
-            p.StandardInput.Write(script.Replace("\r", "") + "\nquit\n");
+            foreach (var line in (script.Replace("\r", "") + "\nquit").Split('\n'))
+            {
+                if (!line.StartsWith("@until ")) { p.StandardInput.WriteLine(line); p.StandardInput.Flush(); continue; }
+                var giveUpAt = DateTime.UtcNow.AddSeconds(Patience);
+                lock (output)
+                    while (!output.ToString().Contains(line.Substring(7)) && !p.HasExited && DateTime.UtcNow < giveUpAt) Monitor.Wait(output, 100);
+            }
             p.StandardInput.Close();
             p.WaitForExit(); // the script ends with quit; each action waits for what it names (stubs/AndroidStart)
-            Task.WaitAll(output, errors);
+            errors.Wait();
+            string screens = output + errors.Result;
             var dbg = Environment.GetEnvironmentVariable("APPJOBS_DEBUG"); // a folder to keep each session's script and screens in
-            if (dbg != null) File.WriteAllText(Path.Combine(dbg, DateTime.Now.ToString("HHmmss.fff") + "-" + device + ".txt"), script + "\n=====\n" + output.Result + errors.Result);
-            return output.Result + errors.Result;
+            if (dbg != null) File.WriteAllText(Path.Combine(dbg, DateTime.Now.ToString("HHmmss.fff") + "-" + device + ".txt"), script + "\n=====\n" + screens);
+            return screens;
         }
 
         /// <summary>What the screen shows after the <paramref name="n"/>th time the user did <paramref name="action"/>:

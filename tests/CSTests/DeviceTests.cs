@@ -37,8 +37,8 @@ namespace CSTests
             Assert.Contains("The next scan would result in\n  Access\n", info);
 
             // back online, the app uploads the offline scan: the server knows the ticket is inside already
-            string online = _d.Scan("wait 2000\nscan 3000000007");
-            Assert.Contains("Connected", After(online, "tap Scan tickets"));
+            string online = _d.Scan("scan 3000000007");
+            Assert.Contains("  Connected\n", After(online, "tap Scan tickets"));
             Assert.Contains("already in target area", After(online, "scan 3000000007"));
         }
     }
@@ -88,7 +88,7 @@ namespace CSTests
         [Fact]
         public void ManualCounting_PlusAndMinusChangeTheCount()
         {
-            string output = _d.Scan("wait 2500\ntap +\ntap Counted\ntap +\ntap Counted\ntap -\nwait 300"); // the header's count is refreshed by a sync first
+            string output = _d.Scan("tap +\ntap Counted\ntap +\ntap Counted\ntap -\nwait 300");
             int start = InArea(output.Substring(0, output.IndexOf("> tap +\n")));
             Assert.Equal(start + 1, InArea(After(output, "tap +")));
             Assert.Equal(start + 2, InArea(After(output, "tap +", 2)));
@@ -140,7 +140,7 @@ namespace CSTests
         [Fact]
         public void UpdateOffered_Install_DownloadHandedToTheInstaller()
         {
-            string output = _d.Run(FirstStart + _d.LoginForm() + "tap Install\nwait 2000", "--fresh");
+            string output = _d.Run(FirstStart + _d.LoginForm() + "tap Install\n@until act=android.intent.action.INSTALL_PACKAGE", "--fresh");
             Assert.Contains("A new version of the app is available. Install it now?", After(output, "tap Yes"));
             string install = output.Substring(output.IndexOf("> tap Install\n")); // the download runs on while the user waits
             Assert.Contains("(the app starts another app: Intent { act=android.intent.action.INSTALL_PACKAGE", install);
