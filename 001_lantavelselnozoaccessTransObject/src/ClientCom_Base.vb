@@ -104,7 +104,7 @@ Public MustInherit Class ClientCom_Base
                 Try
                     Dim httpWebResponse As System.Net.HttpWebResponse = CType(ex.[Response], System.Net.HttpWebResponse)
                     Throw New System.Net.WebException("Server call failed: " & CInt(httpWebResponse.StatusCode) & ", " & httpWebResponse.StatusDescription)
-                Catch innerEx As Exception
+                Catch innerEx As Exception When Not TypeOf innerEx Is System.Net.WebException
                     Throw ex
                 End Try
             End If
