@@ -121,6 +121,7 @@ Public Class ClientCom_HTTP
 
     Private Sub PlainBinaryCom(TrO As Transaction, serverAddress As String)
         Dim WReq As System.Net.HttpWebRequest
+        Interlocked.Increment(_ConnCtr)
         Try
             Dim buff() As Byte = TrO.serializeAndCompress()
             WReq = DirectCast(System.Net.WebRequest.Create(serverAddress & "/" & _BINARYMETHODNAME), HttpWebRequest)
@@ -135,7 +136,6 @@ Public Class ClientCom_HTTP
             ' Otherwise the request cannot be sent.
             WReq.AllowWriteStreamBuffering = False
             'write transaction to requeststream
-            Interlocked.Increment(_ConnCtr)
             Using RS As Stream = WReq.GetRequestStream()
                 'convert TrO into byteStream
                 RS.Write(buff, 0, buff.Length)
@@ -159,6 +159,7 @@ Public Class ClientCom_HTTP
 
     Private Sub B64Com(TrO As Transaction, serverAddress As String)
         Dim WReq As System.Net.HttpWebRequest
+        Interlocked.Increment(_ConnCtr)
         Try
             Dim buff() As Byte = TrO.serializeAndCompress()
             WReq = DirectCast(System.Net.WebRequest.Create(serverAddress & "/" & _SERVERMETHODNAME), HttpWebRequest)
@@ -171,7 +172,6 @@ Public Class ClientCom_HTTP
             ' up front.
             WReq.AllowWriteStreamBuffering = True
             'write transaction to requeststream
-            Interlocked.Increment(_ConnCtr)
             Using RS As Stream = WReq.GetRequestStream()
                 'convert TrO into byteStream
                 Dim tmpBuff() As Byte = _encoder.GetBytes("serTrans=" & Convert.ToBase64String(buff).Replace("+", "-"))
@@ -199,16 +199,20 @@ Public Class ClientCom_HTTP
 
     Private Property IsSupportingBinaryTransactions(serveraddress As String) As Boolean
         Get
-            If _NodesSupportingBinaryTransactions.Contains(serveraddress) Then
-                Return True
-            Else
-                Return False
-            End If
+            SyncLock _NodesSupportingBinaryTransactions
+                If _NodesSupportingBinaryTransactions.Contains(serveraddress) Then
+                    Return True
+                Else
+                    Return False
+                End If
+            End SyncLock
         End Get
         Set(value As Boolean)
-            If Not _NodesSupportingBinaryTransactions.Contains(serveraddress) Then
-                _NodesSupportingBinaryTransactions.Add(serveraddress)
-            End If
+            SyncLock _NodesSupportingBinaryTransactions
+                If Not _NodesSupportingBinaryTransactions.Contains(serveraddress) Then
+                    _NodesSupportingBinaryTransactions.Add(serveraddress)
+                End If
+            End SyncLock
         End Set
     End Property
 
