@@ -52,6 +52,7 @@ Public Class ClientDataPersistor
                 Try
                     _curLogonData = CType(_serializer.Deserialize(filePtr), LogonData)
                 Catch ex As Exception
+                    _curLogonData = New LogonData
                 End Try
             End Using
         End SyncLock
