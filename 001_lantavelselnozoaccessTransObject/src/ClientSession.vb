@@ -341,7 +341,7 @@ Partial Public Class ClientSession
             _ClientSettings.InternalUpdateDelegate = New Action(AddressOf InternalUpdateNotification)
             _ClientSettings.CapacityCheckSettings = _CapacityCheckSettings
             'init BL objects
-            _CapacityCache = New CapacityCache
+            If _CapacityCache Is Nothing Then _CapacityCache = New CapacityCache
             ' The persistor is created or renewed only while PersistLogonData is set. Otherwise an
             ' existing persistor stays as it was.
             If _ClientSettings.PersistLogonData Then
@@ -925,7 +925,8 @@ Partial Public Class ClientSession
     ''' overlap.
     ''' </summary>
     Public Function GetTicketInfo(bc As String, ByRef outEncNonce As Integer, sourceAreaID As Integer, targetAreaID As Integer) As List(Of TicketInfoTicketRX)
-        If _LocalStore IsNot Nothing AndAlso UseLocalDBForScanning Then
+        Dim useLocalDB As Boolean = UseLocalDBForScanning
+        If _LocalStore IsNot Nothing AndAlso useLocalDB Then
             ' Sync is blocked only on the local path, and the matching PriorityDBActionFinished is
             ' in the Finally below.
             _LocalStore.PrepareForPriorityDBAction() 'block sync
@@ -941,7 +942,7 @@ Partial Public Class ClientSession
         _scanTX.EncNonce = outEncNonce
         _InfoTX.scanTX = _scanTX
         _InfoTrO.changePayLoad(eTransType.ticketInfo, _InfoTX)
-        If Not UseLocalDBForScanning Then
+        If Not useLocalDB Then
             _clientCom.Communicate(_InfoTrO)
         Else 'do local ticketinfo
             _LocalStore.StartScanTransaction()
@@ -1873,9 +1874,9 @@ Partial Public Class ClientSession
                     End If
                 End If
             End If
-            _LocalStore.PriorityDBActionFinished(True)
+            If _LocalStore IsNot Nothing Then _LocalStore.PriorityDBActionFinished(True)
         Catch ex As Exception
-            _LocalStore.PriorityDBActionFinished(True)
+            If _LocalStore IsNot Nothing Then _LocalStore.PriorityDBActionFinished(True)
         Finally
             _ToWriteBack = Nothing
             LastScanBench.FinishScanFinishedTicks = DateTime.UtcNow.Ticks
@@ -2079,9 +2080,9 @@ Partial Public Class ClientSession
     End Enum
     Function GetCurrentEntryDirection() As eEntryDirection
         If _AreasCurrentlyReverted Then
-            Return GetEntryDirection(_curAreaChange.Area1ID, _curAreaChange.Area1ID)
+            Return GetEntryDirection(_curAreaChange.Area1ID, _curAreaChange.TargetAreaID)
         Else
-            Return GetEntryDirection(_curAreaChange.Area2ID, _curAreaChange.Area2ID)
+            Return GetEntryDirection(_curAreaChange.Area2ID, _curAreaChange.TargetAreaID)
         End If
     End Function
     ''' <summary>
@@ -2605,13 +2606,15 @@ Partial Public Class ClientSession
         Else
             _ConnectionDecider.ReInit(syncFrontend, _ClientSettings, If(LocallyLoggedOn, eConnectionFlags.none, eConnectionFlags.primaryNodeAvailable Or eConnectionFlags.primaryConnectionChecked), Me)
         End If
-        ' The syncer and its communication object are created once. Later calls only re-initialise
-        ' the communication object.
+        ' The communication object is created once. Later calls re-initialise it and replace the
+        ' syncer so that it works on the current store and frontend.
         If _syncer Is Nothing Then
             _syncerComm = New ClientCom_HTTP(_ClientSettings, _CapacityCache, Me, Nothing, False, False, False)
             _syncer = New Synchronization(_ClientSettings, syncFrontend, _ConnectionDecider, _LocalStore, _syncerComm)
         Else
+            _syncer.Shutdown(Nothing)
             _syncerComm.ReInit()
+            _syncer = New Synchronization(_ClientSettings, syncFrontend, _ConnectionDecider, _LocalStore, _syncerComm)
         End If
     End Sub
 
