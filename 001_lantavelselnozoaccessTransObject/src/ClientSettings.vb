@@ -601,6 +601,7 @@ Public Class ClientSettings
         Me.SyncInterval_s = settings.SyncInterval_s
         Me.Timeout_ms = settings.Timeout_ms
         Me.PreferredScanAction = settings.PreferredScanAction
+        Me.ShowScanHistory = settings.ShowScanHistory
         Me.StandardMessageDelegate = settings.StandardMessageDelegate
         Me.PersistorFilePath = settings.PersistorFilePath
         Me.PersistLogonData = settings.PersistLogonData
