@@ -28,7 +28,8 @@ Public Class ClientSettingsPersistor
                 Try
                     _clientSettings = CType(_serializer.Deserialize(inStream), PersistableClientSettings)
                 Catch ex As Exception
-                    'cannot read file
+                    'cannot read file, fall back to default settings
+                    _clientSettings = New PersistableClientSettings
                 End Try
             End Using
         End SyncLock
