@@ -40,6 +40,7 @@ Public Class ClientUpdaterTools
                 End Try
             End If
         Next
+        md5Hasher.Dispose()
         subDirs = baseDirectory.GetDirectories()
         If (Not subDirs Is Nothing) Then
             'RECURSIVE!!!
