@@ -266,6 +266,13 @@ Public Class ConfigBarcode
         Dim rcvFingerprint = GetFingerprint(jsonString)
         Dim payloadString As String
         payloadString = GetPayloadString(jsonString)
+        Dim rcvSsid As String = ""
+        Dim wsIdx As Integer = payloadString.IndexOf("," + Chr(34) + "WS" + Chr(34) + ":")
+        If wsIdx > -1 Then
+          rcvSsid = payloadString.Substring(wsIdx, payloadString.IndexOf(Chr(34), wsIdx + 8) - wsIdx).Replace("," + Chr(34) + "WS" + Chr(34) + ":", "").Replace(Chr(34), "")
+        End If
+        payloadString = RemoveWhiteSpace(payloadString)
+        If RemoveWhiteSpace(rcvSsid) <> "" Then payloadString = payloadString.Replace(RemoveWhiteSpace(rcvSsid), rcvSsid)
 
         Dim sha1 As New SHA1CryptoServiceProvider
         Dim hash As Byte() = sha1.ComputeHash(System.Text.Encoding.UTF8.GetBytes(payloadString + _fps))
