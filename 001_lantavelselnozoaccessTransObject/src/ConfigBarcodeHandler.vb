@@ -50,8 +50,9 @@ Public Class ConfigBarcodeHandler
     If bc.Length <> 200 Then Return False
     Try
       Dim key = Convert.FromBase64String(bc)
-      Dim csp As New RSACryptoServiceProvider
-      csp.ImportCspBlob((key))
+      Using csp As New RSACryptoServiceProvider
+        csp.ImportCspBlob((key))
+      End Using
     Catch ex As Exception
       Return False
     End Try
@@ -98,7 +99,7 @@ Public Class ConfigBarcodeHandler
     xd.XmlResolver = Nothing
     xd.LoadXml(signedString)
     Dim nl As XmlNodeList = xd.GetElementsByTagName("Signature")
-    xd.DocumentElement.RemoveChild(DirectCast(nl(0), XmlElement))
+    If nl.Count > 0 Then xd.DocumentElement.RemoveChild(DirectCast(nl(0), XmlElement))
     Return xd.InnerXml
   End Function
 
