@@ -26,6 +26,7 @@ Friend Class ConnectionChecker
     Private _LastTimeSetUTC As New Date(2000, 1, 1, 0, 0, 0, DateTimeKind.Utc)
     Private _onlyRelay As Boolean = False
     Private _connStatsProvider As New ConnStatsProvider(60, 60)
+    Private ReadOnly _checkLock As New Object
 
     ''' <summary>
     ''' Non-STA checker for connections to the server
@@ -64,6 +65,7 @@ Friend Class ConnectionChecker
             Next
             If _checkThread IsNot Nothing Then Throw New ApplicationException("ConnectionChecker wasn't shut down correctly, please fully re-start the app")
         End If
+        _Shutdown = False
 
         _PiggyBackDataProvider = piggyBackData
 
@@ -151,6 +153,7 @@ Friend Class ConnectionChecker
     Friend Function checkConnectionAndRespondLatency_ms() As Integer
 
         Dim success As Boolean = False
+        SyncLock _checkLock
         Try
 
             If _Shutdown Then Return 0
@@ -219,6 +222,7 @@ Friend Class ConnectionChecker
             Return -1
 
         End Try
+        End SyncLock
 
     End Function
 
@@ -254,6 +258,7 @@ Friend Class ConnectionDecider
     Private _iCapFE As ICapacityFrontend
     Private _ScanTimeout_ms As Integer = 5000
     Private _changeNotificationPending As Boolean = False
+    Private ReadOnly _flagLock As New Object
 
     Friend Sub ReInit(ByVal iConnStateChanged As IConnectionStateChanged, ByVal clientSettings As ClientSettings, _
                       ByVal startupConnState As ClientSession.eConnectionFlags, ByVal piggyBackData As IPiggyBackDataProvider)
@@ -370,8 +375,11 @@ Friend Class ConnectionDecider
     Private Sub EnsureFlag(ByVal flag As ClientSession.eConnectionFlags)
         If _ClientSettings.BlockNodeSwitch Then Return
 
-        Dim tempFlags As ClientSession.eConnectionFlags = _CurConnectionState
-        _CurConnectionState = _CurConnectionState Or flag
+        Dim tempFlags As ClientSession.eConnectionFlags
+        SyncLock _flagLock
+            tempFlags = _CurConnectionState
+            _CurConnectionState = _CurConnectionState Or flag
+        End SyncLock
 
         If flag = ClientSession.eConnectionFlags.runningOnSecondaryNode Then
             _ClientSettings.RunningOnSecondaryNode = ((_CurConnectionState And ClientSession.eConnectionFlags.runningOnSecondaryNode) = ClientSession.eConnectionFlags.runningOnSecondaryNode)
@@ -393,8 +401,11 @@ Friend Class ConnectionDecider
     Private Sub RemoveFlag(ByVal flag As ClientSession.eConnectionFlags)
         If _ClientSettings.BlockNodeSwitch Then Return
 
-        Dim tempFlags As ClientSession.eConnectionFlags = _CurConnectionState
-        _CurConnectionState = _CurConnectionState And (Not flag)
+        Dim tempFlags As ClientSession.eConnectionFlags
+        SyncLock _flagLock
+            tempFlags = _CurConnectionState
+            _CurConnectionState = _CurConnectionState And (Not flag)
+        End SyncLock
 
         If flag = ClientSession.eConnectionFlags.runningOnSecondaryNode Then
             _ClientSettings.RunningOnSecondaryNode = ((_CurConnectionState And ClientSession.eConnectionFlags.runningOnSecondaryNode) = ClientSession.eConnectionFlags.runningOnSecondaryNode)
