@@ -218,7 +218,8 @@
             .UpdateDateUTC = UpdateDateUTC,
             .DS_PK = DS_PK.ToArray(),
             .DS_AK = DS_AK.ToArray(),
-            .EvacWFKey = EvacWFKey
+            .EvacWFKey = EvacWFKey,
+            .EvacWFPIN = EvacWFPIN
         }
     End Function
 
