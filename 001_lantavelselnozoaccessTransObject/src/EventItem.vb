@@ -523,6 +523,7 @@ Public Class EventItem
         sb.AppendLine("EventInfo: " & Me.EventInfo)
         sb.AppendLine("Genre: " & Me.Genre)
         sb.AppendLine("Nr: " & CStr(Me.Nr))
+        sb.AppendLine("OrganizerFiscalCode: " & Me.OrganizerFiscalCode)
         sb.AppendLine("PromoterName: " & Me.PromoterName)
         sb.AppendLine("PromoterNr: " & CStr(Me.PromoterNr))
         sb.AppendLine("SearchTerm: " & Me.SearchTerm)
@@ -833,6 +834,8 @@ Public Class EventItem
         Set(value As HealthCheck.GreenPassDetails)
             If value IsNot Nothing Then
                 _GreenPassDetails = value.ToBlob
+            Else
+                _GreenPassDetails = Nothing
             End If
         End Set
     End Property
