@@ -311,7 +311,7 @@ Partial Public Class TransDef
                     sb.AppendLine("diffvalue is " & diffvalue)
                 ElseIf (Me._ScanDateDiffAndScanResult.Rightshort And &H4000) = &H4000 Then
                     sb.AppendLine("ScanDateUnit is ten seconds")
-                    Dim diffvalue As Long = SCON_AREA_LENGTH * CType(CType(Me._ScanDateDiffAndScanResult.Rightshort - &H4000, UInt16), Long)
+                    Dim diffvalue As Long = 10 * CType(CType(Me._ScanDateDiffAndScanResult.Rightshort - &H4000, UInt16), Long)
                     sb.AppendLine("diffvalue is " & diffvalue)
                 Else
                     Dim diffvalue As Long = CType(Me._ScanDateDiffAndScanResult.Rightshort, Long)
@@ -460,7 +460,7 @@ Partial Public Class TransDef
                     Dim diffvalue As Long = 100 * CType(CType(Me._ScanDateDiffAndScanResult.Rightshort - &H8000, UInt16), Long)
                     Return referenceDateUTC.AddSeconds(diffvalue)
                 ElseIf (Me._ScanDateDiffAndScanResult.Rightshort And &H4000) = &H4000 Then
-                    Dim diffvalue As Long = SCON_AREA_LENGTH * CType(CType(Me._ScanDateDiffAndScanResult.Rightshort - &H4000, UInt16), Long)
+                    Dim diffvalue As Long = 10 * CType(CType(Me._ScanDateDiffAndScanResult.Rightshort - &H4000, UInt16), Long)
                     Return referenceDateUTC.AddSeconds(diffvalue)
                 Else
                     Dim diffvalue As Long = CType(Me._ScanDateDiffAndScanResult.Rightshort, Long)
