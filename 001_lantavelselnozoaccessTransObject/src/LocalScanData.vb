@@ -53,8 +53,8 @@ Public Class LocalScanData
     ''' <summary>
     ''' Resets all per-scan state so a reused instance keeps nothing from the previous scan.
     ''' ScanResult goes back to NotSet, ServerScanID to 0, TicketData is replaced and the validity
-    ''' times return to their default. PermissionList is cleared in place, and a copy made by
-    ''' DeepCopy holds that same list. CommitmentTimeout_ms and LocalScanID keep their earlier
+    ''' times return to their default. PermissionList is replaced by a new empty list, so a copy made
+    ''' by DeepCopy keeps the previous one. CommitmentTimeout_ms and LocalScanID keep their earlier
     ''' values.
     ''' </summary>
     Public Sub Renew(ByVal TX As TransDef.ScanTX, ByVal curAreachange As ClientSession.AreaChange,
@@ -68,7 +68,7 @@ Public Class LocalScanData
         Barcode = SerDes.deSerStr(TX.Barcode_142)
         _CreationDateUTC = DateTime.UtcNow
         InstanceName = curInstanceName
-        PermissionList.Clear()
+        PermissionList = New List(Of LocalTicketInfo)
         RelayDomainID = curRelayDomainID
         ScanAction = TX.ScanAction
         ServerScanID = 0
