@@ -63,10 +63,11 @@ Public Class LogonDataPersistor
                 ' 0.
                 logonFile.Position = 0
                 Try
-                    ' If the XML does not deserialize, _curLogonData keeps whatever it held
-                    ' before this call.
+                    ' If the XML does not deserialize, _curLogonData is reset to an empty
+                    ' LogonData, which rejects local logon.
                     _curLogonData = DirectCast(_serializer.Deserialize(logonFile), LogonData)
                 Catch ex As Exception
+                    _curLogonData = New LogonData
                 End Try
             End Using
         End SyncLock
