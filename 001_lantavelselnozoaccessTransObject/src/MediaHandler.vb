@@ -100,8 +100,8 @@ Public Class MediaHandler
             Using outs = File.Create(mediaPath & _MEDIAFILEPREFIX & _MEDIATIMESTAMPFILENAME)
                 Using wr As New StreamWriter(outs)
                     wr.WriteLine(Convert.ToBase64String(value.DomainData))
-                    ' Milliseconds are not zero-padded, so 8 ms is written as ".8".
-                    wr.WriteLine(value.MediaTimestampUTC.ToString("s") & "." & value.MediaTimestampUTC.Millisecond)
+                    ' Milliseconds are zero-padded to three digits, so 8 ms is written as ".008".
+                    wr.WriteLine(value.MediaTimestampUTC.ToString("s") & "." & value.MediaTimestampUTC.Millisecond.ToString("000"))
                 End Using
             End Using
         End Set
