@@ -110,7 +110,7 @@ Partial Public Class RuleSetItem
                 ' update date match.
                 Return True
             ElseIf rsi.Rules Is Nothing OrElse Me._rules Is Nothing Then
-                Return True
+                Return False
             ElseIf rsi.Rules.Count <> Me._rules.Count Then
                 Return False
             Else
