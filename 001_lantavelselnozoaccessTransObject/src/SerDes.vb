@@ -8,7 +8,7 @@ Public Class SerDes
     Public Shared Function Compressbuffer(ByVal inBuffer() As Byte) As Byte()
         'compress a byte array
         Dim outBuffer() As Byte
-        ReDim outBuffer(inBuffer.Length * 2)
+        ReDim outBuffer(inBuffer.Length * 2 + 4)
         Dim outBufferPtr As Integer = 0
         Array.Copy(BitConverter.GetBytes(inBuffer.Length), 0, outBuffer, outBufferPtr, 4)
         outBufferPtr = outBufferPtr + 4
@@ -162,12 +162,14 @@ Public Class SerDes
             structBuff = DeCompressBuffer(structBuff)
         End If
         Dim ptr As IntPtr = Marshal.AllocHGlobal(txNetwork_len)
-
-        Marshal.Copy(New Byte(txNetwork_len - 1) {}, 0, ptr, txNetwork_len)
-        Marshal.Copy(structBuff, 0, ptr, Math.Min(structBuff.Length, txNetwork_len))
-        payload.tType = tType
-        payload.obj = Marshal.PtrToStructure(ptr, TransDef.getObjectType(dir, tType, rxContainsOriginalTX))
-        Marshal.FreeHGlobal(ptr)
+        Try
+            Marshal.Copy(New Byte(txNetwork_len - 1) {}, 0, ptr, txNetwork_len)
+            Marshal.Copy(structBuff, 0, ptr, Math.Min(structBuff.Length, txNetwork_len))
+            payload.tType = tType
+            payload.obj = Marshal.PtrToStructure(ptr, TransDef.getObjectType(dir, tType, rxContainsOriginalTX))
+        Finally
+            Marshal.FreeHGlobal(ptr)
+        End Try
 
         deSerializePayloadStructure = payload
     End Function
@@ -183,7 +185,7 @@ Public Class SerDes
 
         Dim firstCharColumn As Integer = firstHexColumn +
                                          bytesPerLine * 3 +
-                                         (bytesPerLine - 1) / 8 + 2
+                                         (bytesPerLine - 1) \ 8 + 2
         ' -1 because that's the last hex byte character
         ' / 8 for every 8 chars a space
         ' + 2 to separate hex values from chars
