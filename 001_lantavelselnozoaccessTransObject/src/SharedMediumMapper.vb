@@ -58,7 +58,8 @@ Public Class SharedMediumMapper
         For Each row As ClientSession.ClientEnrichedSharedMediumPermission In smElementents
             ' The VB string <> operator treats Nothing and "" as equal, so a missing ticket
             ' type or customer name groups with an empty one.
-            If row.OrigSMP.ScanResult.Result <> lastScanResult _
+            If cg Is Nothing _
+                Or row.OrigSMP.ScanResult.Result <> lastScanResult _
                 Or row.OrigSMP.TicketType <> lastTTxt _
                 Or row.CleartextCustomerName <> lastCustomerName Then
 
