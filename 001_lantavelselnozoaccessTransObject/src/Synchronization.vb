@@ -352,7 +352,7 @@ Friend Class Synchronization
                     If _settings.LogDelegate IsNot Nothing Then
                         _settings.LogDelegate.Invoke(TransDef.eTransType.notset, Nothing, ex, "")
                     End If
-                    _lastError = ex.Message
+                    _lastError = ExMsg
                 Finally
                     ' The sync time is stamped even when the sync failed.
                     _lastSyncDateUTC = Date.UtcNow
