@@ -568,7 +568,7 @@ Partial Public Class TransDef
                 EncryptionVersion = 3
                 ' The buffer is reallocated zero-filled, so bytes past the payload stay zero. A
                 ' payload longer than the buffer makes Array.Copy throw.
-                ReDim FirstOrFullName_Internal(100)
+                ReDim FirstOrFullName_Internal(99)
                 Array.Copy(value.PayloadBytes, FirstOrFullName_Internal, value.PayloadBytes.Length)
             End Set
         End Property
