@@ -378,7 +378,11 @@ Public Class Transaction
 				End If
 			End While
 		End Using
-		Dim strBigArr As Byte() = New Byte(0 To ((SingleByteList.Count - 1) * _StringBufferSize + SingleByteListlastMessageLength - 1)) {}
+		Dim totalLength As Int32 = 0
+		For Each blockArr In SingleByteList
+			totalLength += blockArr.Length
+		Next
+		Dim strBigArr As Byte() = New Byte(0 To totalLength - 1) {}
 
 		Dim offset As Int32 = 0
 		For Each tmpArr In SingleByteList
