@@ -432,6 +432,7 @@ Partial Public Class TransDef
             Dim adata As Byte() = Blobs.BlobsToArray(ticdata.BlobListID, blobCollection)
 
             scanRX.AdditionalData = Util.Dp5(adata)
+            scanRX.AdditionalDataLength = scanRX.AdditionalData.Length
 
         End If
 
