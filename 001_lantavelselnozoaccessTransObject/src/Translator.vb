@@ -233,6 +233,9 @@ Public Class Translator
     Private Sub ParseAndBuildDictionaryNew(path As String)
         _messageDict.Clear()
         _columnDict.Clear()
+        _messageDict2.Clear()
+        _messageDict3.Clear()
+        _supportedLanguages.Clear()
 
         Using source As New System.IO.StreamReader(path)
             Dim counter As Integer = 0
@@ -248,6 +251,9 @@ Public Class Translator
     Private Sub ParseAndBuildDictionaryNew(content As List(Of String))
         _messageDict.Clear()
         _columnDict.Clear()
+        _messageDict2.Clear()
+        _messageDict3.Clear()
+        _supportedLanguages.Clear()
 
         Dim counter As Integer = 0
         For Each s As String In content
