@@ -47,13 +47,13 @@ Public Class TwoFactorKey
         ' Whitespace and line breaks are stripped so a key that was wrapped or padded on input
         ' still parses.
         Dim saneKey As String = readKey.Replace(vbCr, "").Replace(vbLf, "").Replace(vbTab, "").Replace(" ", "")
-        If String.IsNullOrEmpty(readKey) Then Exit Sub
+        If String.IsNullOrEmpty(saneKey) Then Exit Sub
         If Not saneKey.StartsWith(KEYHEADER) Then
             Throw New ArgumentException("No valid key")
         End If
         Dim payloadPos As Integer = saneKey.LastIndexOf("-"c)
         ' A dash directly after the header means there is no identifier segment.
-        If payloadPos = KEYHEADER.Length Then
+        If payloadPos <= KEYHEADER.Length Then
             Throw New ArgumentException("No valid key")
         End If
         _Identifier = ToNumeric(saneKey.Substring(KEYHEADER.Length + 1, payloadPos - (KEYHEADER.Length + 1)))
