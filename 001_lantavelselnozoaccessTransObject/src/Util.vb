@@ -190,11 +190,12 @@ Public Class Util
                                           ByRef dwProcTotal As UInteger, _
                                           ByRef dwProcAvail As UInteger)
         Try
-            GlobalMemoryStatus(_curStatus)
-            dwTotal = _curStatus.dwTotalPhys
-            dwAvail = _curStatus.dwAvailPhys
-            dwProcTotal = _curStatus.dwTotalVirtual
-            dwProcAvail = _curStatus.dwAvailVirtual
+            Dim curStatus As MEMORYSTATUS = New MEMORYSTATUS()
+            GlobalMemoryStatus(curStatus)
+            dwTotal = curStatus.dwTotalPhys
+            dwAvail = curStatus.dwAvailPhys
+            dwProcTotal = curStatus.dwTotalVirtual
+            dwProcAvail = curStatus.dwAvailVirtual
         Catch ex As Exception
         End Try
     End Sub
@@ -464,7 +465,8 @@ Public Class Util
             Else
                 _V2Failed = True
             End If
-        Else
+        End If
+        If (_V2Failed = True) Then
             Dim result = System.Convert.ToInt32(Util.GetSystemPowerStatusEx(_SysPowerStatus, False))
             If result = 1 Then
                 lifePercent = _SysPowerStatus.BatteryLifePercent
