@@ -13,6 +13,7 @@ Partial Public Class EntryStatsCache
     Public Sub EventListChanged()
         ' The active list is read once and applied to every element.
         Dim eventIDs As List(Of Integer) = _db.GetCurrentActiveLocalEventIDs
+        SyncLock _MainLock
         For Each cacheElement As EntryStatsCacheElement In _EntryStatsCache.Values
             ReInitEventsForCacheElement(cacheElement, eventIDs)
         Next
@@ -28,6 +29,7 @@ Partial Public Class EntryStatsCache
             Next
         Catch ex As Exception
         End Try
+        End SyncLock
 
     End Sub
 
@@ -35,9 +37,11 @@ Partial Public Class EntryStatsCache
 
         ' Creates the element on first request and leaves an existing one untouched, so the lookup
         ' below always finds the key.
-        InitializeCacheElement(areaChangeID, False)
+        SyncLock _MainLock
+            InitializeCacheElement(areaChangeID, False)
 
-        Return _EntryStatsCache(areaChangeID)
+            Return _EntryStatsCache(areaChangeID)
+        End SyncLock
     End Function
 
     Public Sub ClearEntryStatsCache()
