@@ -3,30 +3,38 @@ Public Class EntryStatsCacheElement
     Public Function GetTotalTickets() As Integer
         Dim ret As Integer = 0
         ' Sum over all events, e.g. totals {1: 120, 2: 80} give 200.
-        For Each val As Integer In _TotalTicketsPerEvent.Values
-            ret += val
-        Next
+        SyncLock _TicketCountCacheLock
+            For Each val As Integer In _TotalTicketsPerEvent.Values
+                ret += val
+            Next
+        End SyncLock
         Return ret
     End Function
 
     Public Function GetTicketsInArea(areaID As Integer) As Integer
         Dim ret As Integer = 0
         ' An event with no entry for the area adds nothing; a missing area gives 0.
-        For Each eventDict As Dictionary(Of Integer, Integer) In _TicketsPerEventIDAndAreaID.Values
-            If eventDict.ContainsKey(areaID) Then
-                ret += eventDict(areaID)
-            End If
-        Next
+        SyncLock _TicketCountCacheLock
+            For Each eventDict As Dictionary(Of Integer, Integer) In _TicketsPerEventIDAndAreaID.Values
+                If eventDict.ContainsKey(areaID) Then
+                    ret += eventDict(areaID)
+                End If
+            Next
+        End SyncLock
         Return ret
     End Function
     Public Sub AddNewSyncTicket(localEventID As Integer, areaID As Integer)
-        Call IncrementTotalTickets(localEventID)
-        Call IncrementTicketsInArea(areaID, localEventID)
+        SyncLock _TicketCountCacheLock
+            Call IncrementTotalTickets(localEventID)
+            Call IncrementTicketsInArea(areaID, localEventID)
+        End SyncLock
 
     End Sub
     Public Sub RemoveSyncTicket(localEventID As Integer, areaID As Integer)
-        Call DecrementTotalTickets(localEventID)
-        Call DecrementTicketsInArea(areaID, localEventID)
+        SyncLock _TicketCountCacheLock
+            Call DecrementTotalTickets(localEventID)
+            Call DecrementTicketsInArea(areaID, localEventID)
+        End SyncLock
     End Sub
     Public Sub TicketAreaUpdatedBySync(localEventID As Integer, serverTicketID As Integer, oldAreaID As Integer, newAreaID As Integer)
         ' A sync reporting the area a scan already recorded is skipped, so the same move is not
@@ -35,16 +43,20 @@ Public Class EntryStatsCacheElement
             Return
         End If
         ' Only area counts move; the event total is unchanged by an area change.
-        call DecrementTicketsInArea(oldAreaID, localEventID)
-        call IncrementTicketsInArea(newAreaID, localEventID)
+        SyncLock _TicketCountCacheLock
+            call DecrementTicketsInArea(oldAreaID, localEventID)
+            call IncrementTicketsInArea(newAreaID, localEventID)
+        End SyncLock
     End Sub
     Public Sub TicketAreaUpdatedByScan(localEventID As Integer, serverTicketID As Integer, oldAreaID As Integer, newAreaID As Integer)
         ' Non-positive event IDs are ignored entirely: no counts change and no area is recorded.
         If localEventID <= 0
             Return
         End If
-        call DecrementTicketsInArea(oldAreaID,localEventID)
-        call IncrementTicketsInArea(newAreaID,localEventID)
+        SyncLock _TicketCountCacheLock
+            call DecrementTicketsInArea(oldAreaID,localEventID)
+            call IncrementTicketsInArea(newAreaID,localEventID)
+        End SyncLock
         ' Recorded so a later sync reporting this same area is not applied again.
         call SetLastKnownAreaID(localEventID,serverTicketID,newAreaID)
     End Sub
@@ -90,11 +102,13 @@ Public Class EntryStatsCacheElement
                     ret.add(val)
                 End If
             Next
-            For each val as Integer in _LastRegisteredArea.keys
-                If Not ret.contains(val) then
-                    ret.add(val)
-                End If
-            Next
+            SyncLock _AreaRegisterLock
+                For each val as Integer in _LastRegisteredArea.keys
+                    If Not ret.contains(val) then
+                        ret.add(val)
+                    End If
+                Next
+            End SyncLock
         End SyncLock
         Return ret
     End Function
@@ -113,9 +127,11 @@ Public Class EntryStatsCacheElement
 
     Friend Sub InvalidateEvent(localEventID as Integer)
         SyncLock _TicketCountCacheLock
-            If _LastRegisteredArea.ContainsKey(localEventID)
-                _LastRegisteredArea.Remove(localEventID)
-        End If
+            SyncLock _AreaRegisterLock
+                If _LastRegisteredArea.ContainsKey(localEventID)
+                    _LastRegisteredArea.Remove(localEventID)
+                End If
+            End SyncLock
             If _TotalTicketsPerEvent.ContainsKey(localEventID)
                 _TotalTicketsPerEvent.Remove(localEventID)
             End If
