@@ -286,12 +286,12 @@ Partial Public Class LocalDB_SQLite
 
         If (_GetScanStatistics1 Is Nothing) Then
             _GetScanStatistics1 = _conn.CreateCommand
-            _GetScanStatistics1.CommandText = "SELECT convert(int, SUM(CASE WHEN s.scanresult<1000 THEN 0 ELSE 1 END)) AS GoodScans, convert(int, SUM(CASE WHEN s.scanresult<1000 THEN 1 ELSE 0 END)) AS BadScans, convert(int, SUM(CASE WHEN s.scanresult=3 THEN 1 ELSE 0 END)) AS UnknownBarcodes FROM Scan s WITH(LANTAVEL);"
+            _GetScanStatistics1.CommandText = "SELECT CAST(SUM(CASE WHEN s.scanresult<1000 THEN 0 ELSE 1 END) AS INTEGER) AS GoodScans, CAST(SUM(CASE WHEN s.scanresult<1000 THEN 1 ELSE 0 END) AS INTEGER) AS BadScans, CAST(SUM(CASE WHEN s.scanresult=3 THEN 1 ELSE 0 END) AS INTEGER) AS UnknownBarcodes FROM Scan s;"
         End If
 
         If (_GetScanStatistics2 Is Nothing) Then
             _GetScanStatistics2 = _conn.CreateCommand
-            _GetScanStatistics2.CommandText = "SELECT convert(int, Count(ts.ServerTicketID)) AS DistinctEntries FROM (SELECT DISTINCT s.ServerTicketID FROM Scan s WITH(LANTAVEL) WHERE s.ScanResult=1000) ts;"
+            _GetScanStatistics2.CommandText = "SELECT CAST(Count(ts.ServerTicketID) AS INTEGER) AS DistinctEntries FROM (SELECT DISTINCT s.ServerTicketID FROM Scan s WHERE s.ScanResult=1000) ts;"
         End If
 
         If (_AdditionalDataByServerTicketID Is Nothing) Then
