@@ -110,6 +110,13 @@ Public Class LocalDB_SQLite
             _UpdateTicketWithOKScanToArea1Cmd = Nothing
             _UpdateTicketWithOKScanToArea2Cmd = Nothing
 
+            _UpdateTicketWhenOnSitePersonalizedCmd?.Dispose()
+            _UpdateTicketWhenGreenPassCheckedCmd?.Dispose()
+            _Deleter_BarcodesCmd?.Dispose()
+            _Deleter_AdvancedRulesCmd?.Dispose()
+            _Deleter_TicketsCmd?.Dispose()
+            _Deleter_AdditionalDataCmd?.Dispose()
+
             _UpdateTicketWhenOnSitePersonalizedCmd = Nothing
             _UpdateTicketWhenGreenPassCheckedCmd = Nothing
 
@@ -255,7 +262,7 @@ Public Class LocalDB_SQLite
                         ' Keeps the larger of incoming and stored MinSyncElementID. For
                         ' example, stored 800 and incoming 500 give 800, while stored 0 and
                         ' incoming 500 give 500.
-                        _EventUpdateCmd.Parameters("@MinSyncElementID").Value = System.Math.Max(el.MinSyncElementID, sdr.GetInt32(1))
+                        _EventUpdateCmd.Parameters("@MinSyncElementID").Value = System.Math.Max(el.MinSyncElementID, If(sdr.IsDBNull(1), 0, sdr.GetInt32(1)))
                         _EventUpdateCmd.Parameters("@IsActive").Value = (el.ActiveFlag <> 0)
                         _EventUpdateCmd.Parameters("@EventUUID").Value = SerDes.deSerStr(el.EventUUID)
 
