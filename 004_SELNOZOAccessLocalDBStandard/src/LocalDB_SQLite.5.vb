@@ -97,7 +97,7 @@ Partial Public Class LocalDB_SQLite
                     ' The counter also counts elements that are filtered out or skipped for a
                     ' missing event, so it is the number of elements visited, not the number
                     ' of rows written. It falls short of fullList.Count only when Shutdown
-                    ' ends the loop before the last element.
+                    ' ends the loop, as the element left unprocessed is not counted.
                     insertCount += 1
 
                     If ShouldWriteSyncDownload(sElem) Then
@@ -174,8 +174,9 @@ Partial Public Class LocalDB_SQLite
 
                         'Check for 'shutdown' event or server not accessible 
                         If Shutdown Then
-                            ' Leaving the loop here still reaches the commit below and still
-                            ' stores newSyncElementID as LastSyncID.
+                            ' Leaving the loop here still reaches the commit below but does
+                            ' not store newSyncElementID as LastSyncID.
+                            insertCount -= 1
                             Exit For
                         End If
 
@@ -270,12 +271,11 @@ Partial Public Class LocalDB_SQLite
                                 If Me.EnableEntryStatsCache Then
 
                                     'Takeout once per specific areachange-id
-                                    If lastArea <> sElem.AreaChangeID Then
+                                    If cache Is Nothing OrElse lastArea <> sElem.AreaChangeID Then
                                         ' The cache is fetched once per run of equal
-                                        ' AreaChangeIDs. Because lastArea starts at 0, a first
-                                        ' AreaChangeID of 0 fetches nothing and cache stays
-                                        ' Nothing. An exception while fetching is swallowed
-                                        ' and cache keeps its previous value.
+                                        ' AreaChangeIDs, and whenever none is held yet. An
+                                        ' exception while fetching is rethrown and rolls
+                                        ' back the batch.
                                         cache = Me.EntryStatsCache(sElem.AreaChangeID)
                                         lastArea = sElem.AreaChangeID
                                     End If
@@ -283,6 +283,7 @@ Partial Public Class LocalDB_SQLite
                                 End If
 
                             Catch ex As Exception
+                                Throw
                             End Try
                             'Check if there is a need to delete possible advanced rule data 
                             Dim needToDeleteAdvancedRuleInfos As Boolean = False
@@ -499,7 +500,9 @@ Partial Public Class LocalDB_SQLite
             End Try
 
             'Reflect new ID in db when successful
-            Me(eDBParameter.LastSyncID) = newSyncElementID
+            If insertCount = fullList.Count Then
+                Me(eDBParameter.LastSyncID) = newSyncElementID
+            End If
         Finally
             'Ownership ends here
             Me.GiveBackOwnership(LocalDB_Base.eDBContextOwner.Synchronization)
