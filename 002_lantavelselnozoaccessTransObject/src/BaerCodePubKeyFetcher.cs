@@ -50,7 +50,11 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
             byte[] signatureBytes;
             using (MemoryStream st = new MemoryStream())
             {
-                WebRequest.Create(bundleURL).GetResponse().GetResponseStream().CopyTo(st);
+                using (WebResponse bundleResponse = WebRequest.Create(bundleURL).GetResponse())
+                using (Stream bundleStream = bundleResponse.GetResponseStream())
+                {
+                    bundleStream.CopyTo(st);
+                }
                 bundleItem = new CborDecoder(st.ToArray()).Decode();
                 bundleItem = bundleItem.GetInner();
                 bundleParts = bundleItem.AsArray();
