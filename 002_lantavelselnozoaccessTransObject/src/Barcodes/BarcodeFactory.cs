@@ -34,12 +34,13 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
             {
                 if (_TypeCheckers != null)
                     return;
-                _TypeCheckers = new Dictionary<eGreenPassIssuer, BarcodeBase>();
-                _TypeCheckers.Add(eGreenPassIssuer.LifeBrain, new LifebrainBarcode("", _pubKeyProvider));
-                _TypeCheckers.Add(eGreenPassIssuer.RockDoc, new RockDocBarcode("", _pubKeyProvider));
-                _TypeCheckers.Add(eGreenPassIssuer.BaerCode, new BaerCodeBarcode("", _pubKeyProvider));
-                _TypeCheckers.Add(eGreenPassIssuer.EUDGC, new EUDGCBarcode("", _pubKeyProvider));
-                _TypeCheckers.Add(eGreenPassIssuer.CHLight, new CHLightBarcode("", _pubKeyProvider));
+                var checkers = new Dictionary<eGreenPassIssuer, BarcodeBase>();
+                checkers.Add(eGreenPassIssuer.LifeBrain, new LifebrainBarcode("", _pubKeyProvider));
+                checkers.Add(eGreenPassIssuer.RockDoc, new RockDocBarcode("", _pubKeyProvider));
+                checkers.Add(eGreenPassIssuer.BaerCode, new BaerCodeBarcode("", _pubKeyProvider));
+                checkers.Add(eGreenPassIssuer.EUDGC, new EUDGCBarcode("", _pubKeyProvider));
+                checkers.Add(eGreenPassIssuer.CHLight, new CHLightBarcode("", _pubKeyProvider));
+                System.Threading.Volatile.Write(ref _TypeCheckers, checkers);
 
             }
 
