@@ -412,7 +412,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
             /// This constructor creates a clean structure
             /// </summary>
             public RecoverySetting()
-            { _vs = new VaccineSetting(); }
+            { _vs = new VaccineSetting() { VaccineIdentifier = eVaccineIdentifier.INTERNAL_Recovery }; }
 
             /// <summary>
             /// This constructor initiates the class with an already existing VaccineSetting
