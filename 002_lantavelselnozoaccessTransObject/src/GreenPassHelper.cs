@@ -127,7 +127,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
             // equality check below can match.
             if (newGreenPass.FirstName.Contains(" ") || oldGreenPass.FirstName.Contains(" "))
             {
-                if (newGreenPass.FirstName != oldGreenPass.FirstName)
+                if (newGreenPass.FirstName != oldGreenPass.FirstName && newGreenPass.LastName == oldGreenPass.LastName && newGreenPass.DateOfBirth == oldGreenPass.DateOfBirth)
                 {
                     if (newGreenPass.FirstName.StartsWith(oldGreenPass.FirstName) || oldGreenPass.FirstName.StartsWith(newGreenPass.FirstName))
                     {
