@@ -14,10 +14,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
     {
         public static readonly BindableProperty IsRotatingProperty = BindableProperty.Create("IsRotatingProperty", typeof(bool), typeof(AnimatedImage), false, BindingMode.TwoWay, propertyChanged: IsRotatingPropertyChanged);
         public static readonly BindableProperty RotateMilisecondProperty = BindableProperty.Create("RotateMilisecondProperty", typeof(uint), typeof(AnimatedImage), 0u, BindingMode.TwoWay, propertyChanged: RotateMilisecondsChanged);
-        public static readonly BindableProperty LetAnimationFinishProperty = BindableProperty.Create("LetAnimationFinishProperty", typeof(bool), typeof(AnimatedLabel), false);
+        public static readonly BindableProperty LetAnimationFinishProperty = BindableProperty.Create("LetAnimationFinishProperty", typeof(bool), typeof(AnimatedImage), false);
         public static readonly BindableProperty FadeMilisecondProperty = BindableProperty.Create("FadeMilisecondProperty", typeof(uint), typeof(AnimatedImage), 0u, BindingMode.TwoWay, propertyChanged: FadeMilisecondsChanged);
 
         bool _isRunning;
+        Task _fadeOutTask = Task.CompletedTask;
 
         private static void RotateMilisecondsChanged(BindableObject bindable, object oldValue, object newValue)
         {
@@ -83,12 +84,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
         private void FadeIn()
         {
+            var fadeOut = _fadeOutTask;
             Task.Run(async () =>
             {
                 try
                 {
-                    // Snaps to transparent first so the fade-in always starts from 0, wherever a
-                    // still-running fade-out had reached.
+                    // Waits for the pending fade-out, then snaps to transparent so the fade-in
+                    // always starts from 0.
+                    await fadeOut;
                     await this.FadeTo(0, 0);
                     await this.FadeTo(1, FadeMilisecond);
                 }
@@ -100,7 +103,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
         }
         private void FadeOut()
         {
-            Task.Run(async () =>
+            _fadeOutTask = Task.Run(async () =>
             {
                 try
                 {
@@ -136,10 +139,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
         private async Task OnStopAnimation()
         {
             Singleton<Logger>.Instance.Info($"AnimatedImage.OnStopAnimation : IsRotating: {IsRotating}");
-            // With LetAnimationFinish set, waits one full turn before aborting. For example, with
-            // RotateMilisecond = 1000 the stop lands about 1000 ms later.
+            // With LetAnimationFinish set, waits one full turn, then aborts unless IsRotating was
+            // turned back on. For example, with RotateMilisecond = 1000 the stop lands about
+            // 1000 ms later.
             if (LetAnimationFinish)
                 await Task.Delay((int)RotateMilisecond);
+
+            if (IsRotating)
+                return;
 
             this.AbortAnimation("rotate");
             _isRunning = false;
