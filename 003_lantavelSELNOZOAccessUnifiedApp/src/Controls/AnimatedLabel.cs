@@ -79,9 +79,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             return Task.Run(async () =>
             {
                 // With LetAnimationFinish set, waits one RotateMilisecond period before aborting
-                // "rotate".
+                // "rotate", and keeps it running if IsRotating is true again by then.
                 if (LetAnimationFinish)
+                {
                     await Task.Delay((int)RotateMilisecond);
+                    if (IsRotating)
+                        return;
+                }
 
                 this.AbortAnimation("rotate");
             });
