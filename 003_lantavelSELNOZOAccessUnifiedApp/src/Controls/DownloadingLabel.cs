@@ -78,7 +78,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
                 // One 0-to-50 slide every 1000 ms at 16 ms per frame. It repeats until "scrollD"
                 // is aborted, and Opacity is set to 100 at the end of each pass.
-                downloading.Commit(this, "scrollD", 16, 1000, Easing.Linear, (v, c) => Opacity = 100, () => true);
+                downloading.Commit(this, "scrollD", 16, 1000, Easing.Linear, (v, c) => Opacity = 100, () => IsDownloading);
             });
         }
     }
