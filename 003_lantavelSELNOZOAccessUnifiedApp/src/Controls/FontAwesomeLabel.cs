@@ -1,5 +1,6 @@
 using System;
 using System.Globalization;
+using System.Collections.Specialized;
 using System.Linq;
 using System.Threading.Tasks;
 using Xamarin.Forms;
@@ -284,6 +285,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             recognizer.Command = command;
 
             UpdateGestureRecognizer();
+
+            // A tap recognizer added later (e.g. in XAML) also fades the icon; the icon gets none of
+            // its own, so a tap on it still reaches a tappable layout around it.
+            ((INotifyCollectionChanged)GestureRecognizers).CollectionChanged += (s, e) =>
+            {
+                foreach (var tap in e.NewItems?.OfType<TapGestureRecognizer>() ?? Enumerable.Empty<TapGestureRecognizer>())
+                    tap.Tapped += (o, a) => Animate();
+            };
         }
 
         /// <summary>
