@@ -118,6 +118,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
         private bool _shouldInvokeEnter;
 
+        private Action<bool> _resumeAction;
+        private Action<bool> _previousResumeAction;
+
         ///####################################################################
         ///PROPERTIES
         public ScanEngineType ScanEngineType { get; set; }
@@ -144,7 +147,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             CreateMainView();
             CreateTimer();
 
-            (Xamarin.Forms.Application.Current as App).OnResumeAction = new Action<bool>((o) => OnAppResumed(o));
+            var app = Xamarin.Forms.Application.Current as App;
+            _previousResumeAction = app.OnResumeAction;
+            _resumeAction = new Action<bool>((o) => OnAppResumed(o));
+            app.OnResumeAction = _resumeAction;
 
             // The static actions are bound only by the ScanView instance. Another instance would
             // otherwise overwrite them with callbacks into itself, which is why a later ScanView
@@ -162,8 +168,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             if (SessionService.NfcService != null)
             {
                 // NFC callbacks are plain assignments, not subscriptions, so the newest Scanner
-                // takes over NFC delivery. Dispose clears them even if another instance set them
-                // later.
+                // takes over NFC delivery. Dispose clears them only while this instance still
+                // holds them.
                 SessionService.NfcService.MessageReceived = NfcMessageReceived;
                 SessionService.NfcService.ErrorReceived = NfcErrorReceived;
             }
@@ -174,13 +180,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             Singleton<Logger>.Instance.Info($"ScannerViewModel.OnSettingsPopped : launched ");
 
             // Showing the soft button also needs HID mode off. A movable button forces HID mode
-            // off as well, so its visibility is evaluated before that happens.
-            IsSoftScanButtonVisible = _settings.ShouldShowSoftButton && !IsHIDModeActive;
+            // off as well, so its visibility is evaluated after that happens.
             if (_settings.IsSoftButtonMovable)
             {
                 IsHIDModeActive = false;
                 IsSoftScanButtonMovable = true;
             }
+            IsSoftScanButtonVisible = _settings.ShouldShowSoftButton && !IsHIDModeActive;
 
             if (!IsScanningAllowed)
             {
@@ -1147,10 +1153,22 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             _settings = null;
             _scanner = null;
 
+            var currentApp = Xamarin.Forms.Application.Current as App;
+            if (currentApp != null && currentApp.OnResumeAction == _resumeAction)
+            {
+                currentApp.OnResumeAction = _previousResumeAction;
+            }
+
             if (SessionService.NfcService != null)
             {
-                SessionService.NfcService.MessageReceived = null;
-                SessionService.NfcService.ErrorReceived = null;
+                if (SessionService.NfcService.MessageReceived?.Target == this)
+                {
+                    SessionService.NfcService.MessageReceived = null;
+                }
+                if (SessionService.NfcService.ErrorReceived?.Target == this)
+                {
+                    SessionService.NfcService.ErrorReceived = null;
+                }
             }
             if (disposing)
             {
