@@ -62,16 +62,19 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
         }
 
         /// <summary>
-        /// Loops by recursing after each pulse; the loop only ends when a fade is cancelled or
-        /// throws.
+        /// Loops by recursing after each pulse; the loop ends once IsAnimationRunning is false or
+        /// a fade throws.
         /// </summary>
         private async System.Threading.Tasks.Task StartAnimation()
         {
             // Resets to full opacity so every pulse starts from the same point.
             Opacity = 1;
-            await this.FadeTo(0.5, DurationMilisecond / 2, Easing.Linear).ConfigureAwait(false);
-            await this.FadeTo(1, DurationMilisecond / 2, Easing.Linear).ConfigureAwait(false);
-            await StartAnimation().ConfigureAwait(false);
+            await this.FadeTo(0.5, DurationMilisecond / 2, Easing.Linear);
+            await this.FadeTo(1, DurationMilisecond / 2, Easing.Linear);
+            if (IsAnimationRunning)
+            {
+                await StartAnimation();
+            }
         }
     }
 }
