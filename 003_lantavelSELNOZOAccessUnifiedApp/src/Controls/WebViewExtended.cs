@@ -20,9 +20,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
         public WebViewExtended()
         {
-            // Only Navigating is subscribed here, so NavigatedCommand is not called from this
-            // class.
+            // Navigating and Navigated are both subscribed here, so each bound command is called
+            // from this class.
             base.Navigating += OnNavigating;
+            base.Navigated += OnNavigated;
         }
 
         private void OnSourceChanged(object sender, EventArgs e)
