@@ -51,10 +51,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp
         /// <returns></returns>
         public string GetTranslatedMessage()
         {
-            // GetBaseException returns the innermost exception, so with the inner-exception
-            // constructor this is the original cause's message, not the translated text; otherwise
-            // it is the translated text.
-            return _evacException.GetBaseException().Message;
+            // With the inner-exception constructor the translated text lives on the wrapping
+            // exception directly inside the EVACException; otherwise it is the EVACException's own
+            // message.
+            return _evacException.InnerException?.Message ?? ((Exception)_evacException).Message;
         }
 
         #endregion
