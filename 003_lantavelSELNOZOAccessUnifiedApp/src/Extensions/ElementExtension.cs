@@ -56,13 +56,20 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
                 CancellationToken cancellationToken = CancellationToken.None;
                 // Blocks on the async stream. This needs a stream whose Length is known, which
                 // rules out network streams.
-                Stream stream = img.Stream(cancellationToken).Result;
-                var bytes = new byte[stream.Length];
-                // A single Read call can return fewer bytes than asked for, and the result is not
-                // checked.
-                stream.Read(bytes, 0, bytes.Length);
+                using (Stream stream = img.Stream(cancellationToken).Result)
+                {
+                    var bytes = new byte[stream.Length];
+                    // A single Read call can return fewer bytes than asked for, so reading repeats
+                    // until the array is full or the stream ends.
+                    int offset = 0;
+                    int read;
+                    while (offset < bytes.Length && (read = stream.Read(bytes, offset, bytes.Length - offset)) > 0)
+                    {
+                        offset += read;
+                    }
 
-                return bytes;
+                    return bytes;
+                }
             }
             catch (Exception ex)
             {
