@@ -99,13 +99,27 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
             {
                 // This needs the current MainPage to support PushAsync, for example a
                 // NavigationPage. The push is not animated.
-                await Application.Current.MainPage.Navigation.PushAsync(page, false);
+                try
+                {
+                    await Application.Current.MainPage.Navigation.PushAsync(page, false);
+                }
+                catch (System.Exception ex)
+                {
+                    MessageBoxService.DisplayMessage("Error".Translate(), ex.Message);
+                }
                 return;
             }
 
             Device.BeginInvokeOnMainThread(async () =>
             {
-                await Application.Current.MainPage.Navigation.PushAsync(page, false);
+                try
+                {
+                    await Application.Current.MainPage.Navigation.PushAsync(page, false);
+                }
+                catch (System.Exception ex)
+                {
+                    MessageBoxService.DisplayMessage("Error".Translate(), ex.Message);
+                }
             });
         }
 
