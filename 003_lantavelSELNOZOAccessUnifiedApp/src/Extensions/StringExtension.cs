@@ -119,9 +119,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
                     return url;
                 }
 
-                // The endings are checked case-insensitively, but the replacement below matches
-                // "mobileservice.svc" case-sensitively, so a different casing keeps the .svc
-                // ending.
+                // The endings are checked case-insensitively, and the replacement below swaps the
+                // "mobileservice.svc" ending in any casing.
                 if (url.ToLower().EndsWith("service.asmx"))
                 {
                     return new Uri(url).ToString();
@@ -129,7 +128,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
 
                 if (url.ToLower().EndsWith("mobileservice.svc"))
                 {
-                    return new Uri(url.Replace("mobileservice.svc", "service.asmx")).ToString();
+                    return new Uri(url.Substring(0, url.Length - "mobileservice.svc".Length) + "service.asmx").ToString();
                 }
 
                 if (url.ToLower().EndsWith("/"))
