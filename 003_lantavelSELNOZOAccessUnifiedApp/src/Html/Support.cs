@@ -1,5 +1,6 @@
 using System;
 using System.Net.Http;
+using System.Globalization;
 using System.Threading.Tasks;
 using System.Collections.Generic;
 using Xamarin.Forms;
@@ -25,8 +26,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Html
                 string query = "http://www.google." + country + "/?hl=" + languageCode;
 
                 // A new client is created on every call.
-                HttpClient client = new HttpClient();
-                return await client.GetStringAsync(query);
+                using (HttpClient client = new HttpClient())
+                {
+                    return await client.GetStringAsync(query);
+                }
             }
             catch (Exception)
             {
@@ -94,7 +97,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Html
                                "}" +
                                "body {" +
                                " font-family: Arial !important;" +
-                               " font-size: " + normalFont + "px;" +
+                               " font-size: " + normalFont.ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  margin: 0;" +
                                "  padding-top: 0px;" +
                                "  padding-right: 0px;" +
@@ -102,7 +105,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Html
                                "  padding-bottom: 0px" +
                                "}" +
                                "h1 {" +
-                               "  font-size: " + (normalFont + 2) + "px;" +
+                               "  font-size: " + (normalFont + 2).ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  font-weight: 500;" +
                                "  margin-top: 15px;" +
                                "  margin-bottom: 30px;" +
@@ -110,7 +113,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Html
                                "  color: #522583;" +
                                "}" +
                                "h2 {" +
-                               "  font-size: " + (normalFont + 1) + "px;" +
+                               "  font-size: " + (normalFont + 1).ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  line-height: 20px;" +
                                "  font-weight: bold;" +
                                "  color: #3b3b3a;" +
@@ -118,17 +121,17 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Html
                                "  margin-bottom: 20px;" +
                                "}" +
                                "p {" +
-                               "  font-size: " + normalFont + "px;" +
+                               "  font-size: " + normalFont.ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  line-height: 20px;" +
                                "  color: #3b3b3a;" +
                                "}" +
                                "ul {" +
-                               "  font-size: " + normalFont + "px;" +
+                               "  font-size: " + normalFont.ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  line-height: 20px;" +
                                "  color: #3b3b3a;" +
                                "}" +
                                "ol {" +
-                               "  font-size: " + normalFont + "px;" +
+                               "  font-size: " + normalFont.ToString(CultureInfo.InvariantCulture) + "px;" +
                                "  line-height: 20px;" +
                                "  color: #3b3b3a;" +
                                "}" +
