@@ -347,10 +347,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             // Parsing depends on the current session held by SessionService.
             GreenPassData personalData = GreenPassHelper.ParseGreenPass(originalString, Singleton<SessionService>.Instance.Session);
 
-            Singleton<Logger>.Instance.Info($"AdditionalTicketData.SetGreenPassData - launched. " +
-                $"Issuer: {personalData.Issuer}, Name: {personalData.FirstName}, LastName: {personalData.LastName}, Image: {personalData.Image}, DateOfBirth: {personalData.DateOfBirth}, Negative: {personalData.Negative}, " +
-                $"NoOfVaccines: {personalData.NoOfVaccinations}, TotalNoOfVaccines: {personalData.TotalNoOfVaccinations} TypeOfProof: {personalData.TypeOfProof}, VaccineName: {personalData.VaccineNameText}, " +
-                $"OriginalString: {originalString}");
+            Singleton<Logger>.Instance.Info($"AdditionalTicketData.SetGreenPassData - launched.");
 
             // Assigned only after the parse and the log succeed, so an exception in either leaves
             // the previous GreenPass in place.
