@@ -172,8 +172,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _hasErrors = value;
-                // This overload always raises the name "sender", not "HasErrors".
-                OnPropertyChanged(HasErrors);
+                // Raises the change under the name "HasErrors".
+                OnPropertyChanged(nameof(HasErrors));
                 if (_hasErrors)
                 {
                     ResultBgColor = Color.FromHex("#FC4141");
@@ -258,7 +258,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isUnset = value;
-                OnPropertyChanged(IsUnset);
+                OnPropertyChanged(nameof(IsUnset));
             }
         }
         private bool _isUnset;
@@ -272,7 +272,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isGreenPassScanEnabled = value;
-                OnPropertyChanged(IsGreenPassScanEnabled);
+                OnPropertyChanged(nameof(IsGreenPassScanEnabled));
             }
         }
         private bool _isGreenPassScanEnabled;
@@ -286,7 +286,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isGreenPassScanDisabled = value;
-                OnPropertyChanged(IsGreenPassScanDisabled);
+                OnPropertyChanged(nameof(IsGreenPassScanDisabled));
             }
         }
         private bool _isGreenPassScanDisabled;
@@ -300,7 +300,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isOverrideEnabled = value;
-                OnPropertyChanged(IsOverrideEnabled);
+                OnPropertyChanged(nameof(IsOverrideEnabled));
             }
         }
         private bool _isOverrideEnabled;
@@ -314,7 +314,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isExternalApiUsed = value;
-                OnPropertyChanged(IsExternalApiUsed);
+                OnPropertyChanged(nameof(IsExternalApiUsed));
             }
         }
         private bool _isExternalApiUsed;
@@ -328,7 +328,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isApiFailureOverrideEnabled = value;
-                OnPropertyChanged(IsApiFailureOverrideEnabled);
+                OnPropertyChanged(nameof(IsApiFailureOverrideEnabled));
             }
         }
         private bool _isApiFailureOverrideEnabled;
@@ -342,7 +342,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isMissingTestCriteriaOverrideEnabled = value;
-                OnPropertyChanged(IsMissingTestCriteriaOverrideEnabled);
+                OnPropertyChanged(nameof(IsMissingTestCriteriaOverrideEnabled));
             }
         }
         private bool _isMissingTestCriteriaOverrideEnabled;
@@ -356,7 +356,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isLifeBrainAllowed = value;
-                OnPropertyChanged(IsLifeBrainAllowed);
+                OnPropertyChanged(nameof(IsLifeBrainAllowed));
             }
         }
         private bool _isLifeBrainAllowed;
@@ -370,7 +370,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             set
             {
                 _isAllProvidersAllowed = value;
-                OnPropertyChanged(IsAllProvidersAllowed);
+                OnPropertyChanged(nameof(IsAllProvidersAllowed));
             }
         }
         private bool _isAllProvidersAllowed;
