@@ -21,14 +21,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             {
                 lock (instanceLock)
                 {
+                    bool wasLocked = IsLocked;
                     IsLocked = true;
 
                     if (_instance == null)
                     {
                         _instance = new Lazy<T>(() => new T());
                     }
+                    IsLocked = wasLocked;
                 }
-                IsLocked = false;
                 // Value is read outside the lock; Lazy's default thread-safe mode still builds T
                 // only once.
                 return _instance.Value;
@@ -69,8 +70,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 
         internal void UnlockInstance()
         {
-            Monitor.Exit(instanceLock);
             IsLocked = false;
+            Monitor.Exit(instanceLock);
         }
     }
 }
