@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using System.Threading.Tasks;
 using System.Linq;
 using System.Collections.Generic;
@@ -19,6 +20,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
         bool _isLoading = true;
         bool _isNoResultVisible;
         string _noResultsDescription;
+        int _searchVersion;
+        readonly object _filterLock = new object();
 
         /// <summary>
         /// Must be set before SearchText changes. Setting FilteredFaqs to a null AllFaqs throws
@@ -120,13 +123,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
         /// </summary>
         private async void OnSearchTextChanged(string searchText)
         {
+            var version = Interlocked.Increment(ref _searchVersion);
             await Task.Factory.StartNew(() =>
             {
                 if (searchText.IsNulEmptyOrWhiteSpace())
                 {
                     // Empty or blank text shows every FAQ with no filtering and leaves IsLoading
                     // as it was.
-                    FilteredFaqs = AllFaqs;
+                    SetFilteredFaqs(version, AllFaqs);
                 }
                 else
                 {
@@ -135,21 +139,30 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
                     // Resetting to the full list first means each search starts from all FAQs and
                     // not from the previous result. It also briefly raises the visibility for the
                     // full list.
-                    FilteredFaqs = AllFaqs;
+                    SetFilteredFaqs(version, AllFaqs);
 
                     // Matching uses Contains on Search after lowering the text, so Search entries
                     // must already be lowercase to match, for example "wifi" matches "connect
                     // wifi".
                     searchText = searchText.ToLowerInvariant();
 
-                    var query = FilteredFaqs.Where(item => item.Search != null);
+                    var query = AllFaqs.Where(item => item.Search != null);
                     query = query.Where(item => item.Search.Contains(searchText));
 
-                    FilteredFaqs = query.ToList();
+                    SetFilteredFaqs(version, query.ToList());
 
                     IsLoading = false;
                 }
             }).ConfigureAwait(false);
+        }
+
+        private void SetFilteredFaqs(int version, List<FaqModel> faqs)
+        {
+            lock (_filterLock)
+            {
+                if (version == Volatile.Read(ref _searchVersion))
+                    FilteredFaqs = faqs;
+            }
         }
 
         /// <summary>
