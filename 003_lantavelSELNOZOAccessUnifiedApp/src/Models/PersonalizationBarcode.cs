@@ -15,7 +15,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
     public class PersonalizationBarcode : PersonalData, INotifyPropertyChanged
     {
 		/// <summary>
-		/// Copies the fields one by one. PhoneSignature is not copied from personalData.
+		/// Copies the fields one by one.
 		/// </summary>
 		public PersonalizationBarcode(PersonalData personalData, string originalString)
         {
@@ -27,6 +27,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             City = personalData.City;
             EMail = personalData.EMail;
             Phone = personalData.Phone;
+            PhoneSignature = personalData.PhoneSignature;
             OriginalString = originalString;
         }
 
