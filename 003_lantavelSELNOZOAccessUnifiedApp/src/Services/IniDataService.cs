@@ -163,6 +163,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
 
           Logger.Instance.Info("IniDataService.Read : Reading Ini File");
           ParseIniFile(iniInBytes);
+          if (_data == null)
+          { // if the ini file could not be parsed, rebuild it from defaults
+            WriteIniFromDefaults();
+          }
           MigrateOldConfigs();
           Logger.Instance.Info("IniDataService.Read : finished successful");
         }
@@ -469,7 +473,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
       var result = new byte[0];
       try
       {
-        // Any read failure yields an empty array, which Read then handles like a missing file.
+        // A missing file yields an empty array; a read failure is passed on to the caller.
         if (_iniExists)
         {
           result = File.ReadAllBytes(filename);
@@ -479,7 +483,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
       }
       catch (Exception)
       {
-        return result;
+        throw;
       }
     }
 
