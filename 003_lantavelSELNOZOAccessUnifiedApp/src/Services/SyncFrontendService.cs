@@ -85,6 +85,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             if (!_isSyncFrontendSet)
             {
                 Singleton<SessionService>.Instance.Session.SetSyncFrontend(this);
+                _isSyncFrontendSet = true;
             }
 
             // The delegates are registered on every start, including the first one, where the
