@@ -41,7 +41,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ErrorPage
 
         private Task SetModelValuesAsync(Exception exception)
         {
-            return Task.Run(() =>
+            return Device.InvokeOnMainThreadAsync(() =>
             {
                 try
                 {
