@@ -238,8 +238,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
         }
 
         /// <summary>
-        /// Returns true only when the update dialog was requested, even if showing it threw; in
-        /// that case nothing loads the next page.
+        /// Returns true only when the update dialog was shown; if showing it threw, false lets
+        /// Login load the next page.
         /// </summary>
         private bool CheckForNewVersion()
         {
@@ -265,6 +265,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoadingPage
             catch (Exception ex)
             {
                 Singleton<Logger>.Instance.Error($"LoadingViewModel.CheckForNewVersion : Error - {ex.Message}");
+                return false;
             }
 
             return true;
