@@ -233,7 +233,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.PermissionsPage
             // wait on it.
             Task.Run(async () =>
             {
-                await CheckPermissionsTask();
+                try
+                {
+                    await CheckPermissionsTask();
+                }
+                catch (Exception ex)
+                {
+                    Singleton<Logger>.Instance.Error("PermissionViewModel.CheckPermissions - Error: " + ex.Message);
+                }
             });
         }
 
