@@ -66,12 +66,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
         void OnAreaSelected(int areaChangeId)
         { 
+            // Cancel restores to the session's current value, not to the last tapped item, so
+            // several picks in a row still revert to what was committed.
+            _previousSelected = Singleton<SessionService>.Instance.Session.CurrentAreaChangeID;
+            _selected = areaChangeId;
+
             Task.Run(() =>
             {
-                // Cancel restores to the session's current value, not to the last tapped item, so
-                // several picks in a row still revert to what was committed.
-                _previousSelected = Singleton<SessionService>.Instance.Session.CurrentAreaChangeID;
-                _selected = areaChangeId;
 
                 Model.AreaChanges.ForEach(x => x.IsSelected = (x.SessionAreaChange.AreachangeID == areaChangeId));
             }).ConfigureAwait(false);
@@ -80,6 +81,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         void OnAreaConfirm()
         {
             Model.IsFormVisible = false;
+            _previousSelected = _selected;
             Task.Run(() =>
             {
                 ScanViewModel.SetStatus?.Invoke(ScanState.Main);
@@ -99,6 +101,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         void OnAreaCancel()
         {
             Model.IsFormVisible = false;
+            _selected = _previousSelected;
             Task.Run(() =>
             {
                 ScanViewModel.SetStatus?.Invoke(ScanState.Main);
