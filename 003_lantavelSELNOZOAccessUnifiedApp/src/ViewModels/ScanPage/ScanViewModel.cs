@@ -210,13 +210,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             Task.Run(async () => { await ShowFlickerAsync().ConfigureAwait(false); });
         }
         /// <summary>
-        /// SendCountingBarcode is not cleared here and keeps pointing at this instance after the
-        /// page disappears.
+        /// Clears the static actions, including SendCountingBarcode, so none of them points at this
+        /// instance after the page disappears.
         /// </summary>
         private void DisposeActions()
         {
             Singleton<Services.Logger>.Instance.Info("ScanViewModel.DisposeActions : launched");
             SetStatus = null;
+            SendCountingBarcode = null;
             ShowSettings = null;
             SetHidMode = null;
             Relogon = null;
@@ -357,8 +358,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         /// <summary>
         /// Single entry for every scan, from camera, hardware scanner or counting. Order matters:
         /// the double-scan trap runs before anything else, so a repeat is dropped without touching
-        /// _lastScanned or the scanning flag. The finally block always re-enables scanning, even
-        /// after an early return or an exception.
+        /// _lastScanned or the scanning flag. The finally block re-enables scanning unless the
+        /// current state blocks it, even after an early return or an exception.
         /// </summary>
         public async void BarcodeReceived(IBarcodeModel bc, int areaID = -1, int sourceID = -1, int targetID = -1)
         {
@@ -425,7 +426,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             }
             finally
             {
-                Model.IsScanningAllowed = true;
+                if (!IsScanningBlockedState(ScanStatus))
+                {
+                    Model.IsScanningAllowed = true;
+                }
             }
         }
         /// <summary>
@@ -614,8 +618,18 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             }
             finally
             {
-                Model.IsScanningAllowed = true;
+                if (!IsScanningBlockedState(ScanStatus))
+                {
+                    Model.IsScanningAllowed = true;
+                }
             }
+        }
+
+        private static bool IsScanningBlockedState(ScanState s)
+        {
+            return s == ScanState.DiscountConfirmationOnly || s == ScanState.MultiPermissionStandard
+                || s == ScanState.MultiPermissionWithConfirmation || s == ScanState.AreaChanges
+                || s == ScanState.ConnectionInfo;
         }
 
 
