@@ -612,8 +612,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             catch (Exception ex)
             {
                 Logger.Instance.Error($"TicketEnrichmentViewModel.CancelScan : {ex.Message}");
-                OnDropData();
-                ScanResultMediator.HandleErrors(ex);
+                // Rethrown so that CommitScan's handler drops the data and deletes the scan result.
+                throw;
             }
         }
 
