@@ -400,8 +400,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
 
         private void OnCancelPINTapped()
         {
-            // Cancelling does not reset _fromDelete. If deletion was requested, a later correct
-            // PIN still resumes deletion.
+            // Cancelling resets _fromDelete, so a later correct PIN opens the configuration page
+            // unless deletion is requested again.
+            _fromDelete = false;
             Model.IsPinViewVisible = false;
         }
 
