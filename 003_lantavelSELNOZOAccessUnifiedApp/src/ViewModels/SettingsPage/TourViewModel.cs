@@ -78,14 +78,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                     Label descript = new Label();
                     HtmlWebViewSource descriptWb = new HtmlWebViewSource();
                     bool isHtmlWebView = false;
-                    // Only page 6 renders its description as HTML in a web view, using the Faq_3_2
+                    // Only page 6 renders its description as HTML in a web view, using the tour_6
                     // text with the inline icons. Every other page builds a native Label from
                     // tour_{num}.
                     if (num == 6)
                     {
                         descriptWb = new HtmlWebViewSource
                         {
-                            Html =descpF 
+                            Html =html 
                         };
                         isHtmlWebView = true;
                     }
