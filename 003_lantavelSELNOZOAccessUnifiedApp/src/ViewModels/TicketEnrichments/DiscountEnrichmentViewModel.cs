@@ -43,8 +43,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
         public DiscountEnrichmentViewModel()
         {
-            // The info background colour is set only here; Reset replaces Model with a new DTO
-            // that does not set it.
+            // The info background colour is set here and again when Reset replaces Model with a
+            // new DTO.
             Model = new DiscountConfirmationDto
             {
                 ResultBgColor = StylesHelper.GetInfoColor()
@@ -144,7 +144,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 
                 // Model is replaced before the state is set, so the state change writes its flags
                 // onto the new DTO.
-                Model = new DiscountConfirmationDto();
+                Model = new DiscountConfirmationDto { ResultBgColor = StylesHelper.GetInfoColor() };
                 EnrichmentState = TicketEnrichmentState.NotSet;
                 EnrichmentResult = EnrichmentResult.NoErrors;
                 OriginalString = "";
