@@ -235,7 +235,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.Base
 				else
 				{
 					// Moves the caret to the end when focusing a field that already holds text.
-					EntryField.CursorPosition = EntryField.Text.Length;
+					Device.BeginInvokeOnMainThread(() => EntryField.CursorPosition = EntryField.Text.Length);
 				}
 			});
 		}
@@ -322,10 +322,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.Base
 				// jointly and intermediate frames can show hues between neither endpoint; only the
 				// two end colours are exact.
 				var animation = new Animation(c => label.TextColor = DoubleToColor(c), ColorToDouble(fromColor), ColorToDouble(toColor), easing);
-				// The finished callback sets the label back to fromColor, so after the animation
-				// ends the label shows the starting colour rather than toColor. The returned task
+				// The finished callback sets the label to toColor, so after the animation ends the
+				// label shows the target colour exactly. The returned task
 				// completes at once and does not wait for the animation.
-				animation.Commit(this, "ColorTransition", 10, length, easing, (v, a) => label.TextColor = fromColor);
+				animation.Commit(this, "ColorTransition", 10, length, easing, (v, a) => label.TextColor = toColor);
 				return Task.FromResult(true);
 			}
 			catch
@@ -337,9 +337,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.Base
 		double ColorToDouble(Color color)
 		{
 			// Packs each channel as written into its own byte: A in bits 24-31, R in 16-23, G in
-			// 8-15, B in 0-7. Color channels are doubles from 0 to 1, so each cast to int yields 0
-			// or 1 per channel; for example opaque white gives 0x01010101.
-			return (int)color.A << 24 | (int)color.R << 16 | (int)color.G << 8 | (int)color.B;
+			// 8-15, B in 0-7. Color channels are doubles from 0 to 1, so each is scaled to 0-255
+			// before packing; for example opaque white gives 0xFFFFFFFF.
+			return (int)(color.A * 255) << 24 | (int)(color.R * 255) << 16 | (int)(color.G * 255) << 8 | (int)(color.B * 255);
 		}
 
 		Color DoubleToColor(double color)
