@@ -22,13 +22,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
             // value set.
             switch (Platform.CurrentActivity.RequestedOrientation)
             {
-                case Android.Content.PM.ScreenOrientation.SensorPortrait:
+                case Android.Content.PM.ScreenOrientation.Landscape:
                     return DeviceOrientation.Landscape;
                 case Android.Content.PM.ScreenOrientation.Portrait:
                     return DeviceOrientation.Portrait;
                 case Android.Content.PM.ScreenOrientation.ReversePortrait:
                     return DeviceOrientation.ReversePortrait;
-                case Android.Content.PM.ScreenOrientation.Locked:
+                case Android.Content.PM.ScreenOrientation.ReverseLandscape:
                     return DeviceOrientation.ReverseLandscape;
                 // Any requested orientation not listed above, including Unspecified, maps to
                 // Unknown.
