@@ -98,7 +98,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
             {
                 // Hiding the view ends any drag in progress so the control does not stay in a
                 // dragging state.
-                if (button.CanMove)
+                if (button != null && button.CanMove)
                     button.DragFinished();
             }
         }
@@ -176,6 +176,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
                     break;
                 case MotionEventActions.Cancel:
                     touchedDown = false;
+                    if (dragStarted)
+                    {
+                        button.DragFinished();
+                        dragStarted = false;
+                        SetButtonStatus();
+                    }
                     break;
             }
 
