@@ -532,9 +532,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
         {
             try
             {
-                // Focus is only requested when the status equals Processing exactly; any other
-                // value makes this a no-op.
-                if (ScannerStatus == ScannerStatus.Processing)
+                // Focus is only requested when the status equals Processing or Starting exactly;
+                // any other value makes this a no-op.
+                if (ScannerStatus == ScannerStatus.Processing || ScannerStatus == ScannerStatus.Starting)
                 {
                     // Both coordinates must be negative to use the plain autofocus; a single
                     // negative value is still passed on as a point.
@@ -684,7 +684,22 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
         /// <param name="disposing">Whether managed resources are disposed</param>
         protected override void Dispose(bool disposing)
         {
-            // Nothing here stops the surface or detaches the element events.
+            // The surface is stopped and the element events are detached before the base dispose.
+            if (disposing)
+            {
+                ShutdownScanner();
+
+                if (Element != null)
+                {
+                    Element.ToggleFlashlightRequest -= ToggleTorch;
+                    Element.SetSymbologiesRequest -= SetSymbologies;
+                    Element.PauseScannerRequest -= PauseScanner;
+                    Element.ResumeScannerRequest -= ResumeScanner;
+                    Element.ShutDownScannerRequest -= ShutdownScanner;
+                    Element.RestartScannerRequest -= RestartScanner;
+                }
+            }
+
             base.Dispose(disposing);
         }
         #endregion
@@ -703,7 +718,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
             double aspectTolerance = 0.1;
 
             // On Android, the display orientation needs to be considered.
-            double targetRatio = DeviceDisplay.MainDisplayInfo.Height / DeviceDisplay.MainDisplayInfo.Width;
+            double targetRatio = Math.Max(DeviceDisplay.MainDisplayInfo.Height, DeviceDisplay.MainDisplayInfo.Width)
+                / Math.Min(DeviceDisplay.MainDisplayInfo.Height, DeviceDisplay.MainDisplayInfo.Width);
 
             // We are looking for the lowest resolution that matches the display aspect
             // ratio, as the scan area is quite small and we do not need a super-high
@@ -712,7 +728,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
             // (Decoding a big image takes quite some time)
             // Goal is to find a low res image that will decode. Start with low resolution
             // and increase it if decoding fails...
-            double targetResolution = DeviceDisplay.MainDisplayInfo.Height;
+            double targetResolution = Math.Max(DeviceDisplay.MainDisplayInfo.Height, DeviceDisplay.MainDisplayInfo.Width);
 
             double minDiff = double.MaxValue;
 
