@@ -177,8 +177,23 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
                     ScannerStatus = ScannerStatus.Paused;
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                Log.Error(LOG_CATEGORY, $"{"error".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.{nameof(PauseScanner)}: failed - {ex.Message}");
+                if (barcodeManager != null)
+                {
+                    barcodeManager.Connection -= OnBarcodeManagerConnection;
+                    barcodeManager = null;
+                    try
+                    {
+                        emdkManager?.Release(EMDKManager.FEATURE_TYPE.Barcode);
+                    }
+                    catch (Exception releaseEx)
+                    {
+                        Log.Error(LOG_CATEGORY, $"{"error".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.{nameof(PauseScanner)}: {releaseEx.Message}");
+                    }
+                }
+                ScannerStatus = ScannerStatus.Paused;
             }
         }
 
@@ -681,9 +696,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
                 // MicroPDF417 leaves the config unchanged.
                 case eSymbology.MicroPDF417:
                     break;
-                // MicroQR enables the QR decoder regardless of s.Enabled.
+                // MicroQR sets the QR decoder to s.Enabled.
                 case eSymbology.MicroQR:
-                    config.DecoderParams.QrCode.Enabled = true;
+                    config.DecoderParams.QrCode.Enabled = s.Enabled;
                     break;
                 default:
                     break;
@@ -692,12 +707,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
 
         #region Workers
         /// <summary>
-        /// Waits until the device is enabled and has reported at least one status. There is no
+        /// Waits until the device is enabled, has reported at least one status and is not scanning. There is no
         /// timeout, so this task waits for as long as those conditions are unmet.
         /// </summary>
         private async Task WaitForScannerEnabledAndIdleToApplyConfig(ScannerConfig config)
         {
-            while (this._scanner == null || !this._scanner.IsEnabled || this._curScannerStatus == null)
+            while (this._scanner == null || !this._scanner.IsEnabled || this._curScannerStatus == null || this._curScannerStatus.State == StatusData.ScannerStates.Scanning)
             {
                 await Task.Delay(100);
                 Log.Info(LOG_CATEGORY, $"{"info".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.WaitForScannerEnabledAndIdle : Scanner still not Idle...");
@@ -707,9 +722,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
             // The lock keeps soft reads and the Idle handler from interleaving.
             lock (_configLock)
             {
-                _scanner.CancelRead();
-                _scanner.SetConfig(config);
-                _scanner.Read();
+                var scanner = _scanner;
+                if (scanner == null)
+                {
+                    return;
+                }
+                scanner.CancelRead();
+                scanner.SetConfig(config);
+                scanner.Read();
             }
 
             Log.Info(LOG_CATEGORY, $"{"info".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.WaitForScannerEnabledAndIdle : Scanner Idle...");
@@ -721,7 +741,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
 
         /// <summary>
         /// Rebuilds the device when the bound scanner, matched case-insensitively by friendly name,
-        /// reports Connected.
+        /// reports Connected, or when no device is bound and the default scanner reports Connected.
         /// </summary>
         private void OnBarcodeManagerConnection(object sender, BarcodeManager.ScannerConnectionEventArgs e)
         {
@@ -738,7 +758,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
 
                 Log.Info(LOG_CATEGORY, $"{"info".ToUpper()} |{DateTime.Now:o}| {nameof(ZebraScanner)}.{nameof(OnBarcodeManagerConnection)}: {ScannerFriendlyName}:{ScannerStatusValue}");
 
-                if (_scanner != null && string.Equals(_scanner.ScannerInfo.FriendlyName, ScannerFriendlyName, StringComparison.OrdinalIgnoreCase))
+                if ((_scanner == null && aScannerInfo.IsDefaultScanner) || (_scanner != null && string.Equals(_scanner.ScannerInfo.FriendlyName, ScannerFriendlyName, StringComparison.OrdinalIgnoreCase)))
                 {
                     if (ScannerState == BarcodeManager.ConnectionState.Connected)
                     {
