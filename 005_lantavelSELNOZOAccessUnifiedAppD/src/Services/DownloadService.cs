@@ -34,6 +34,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 if (versionToInstall < currentVersion)
                 {
                     Intent intent = Application.Context.PackageManager.GetLaunchIntentForPackage("SELNOZO.Access.mobileclient.downgrader");
+                    if (intent == null)
+                    {
+                        throw new Exception("Cannot find Downgrader App (SELNOZO.Access.mobileclient.downgrader). Please make sure it is installed!");
+                    }
                     intent.SetFlags(ActivityFlags.NewTask | ActivityFlags.SingleTop);
                     intent.PutExtra("downloadurl", downloadUrl);
                     Application.Context.StartActivity(intent);
@@ -154,6 +158,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 {
                     wc.DownloadProgressChanged += (sender, e) => DownloadProgressChanged(sender, e, token);
                     var download = await wc.DownloadDataTaskAsync(downloadUrl);
+                    token.ThrowIfCancellationRequested();
                     Android.Util.Log.Info(Constants.APP_TAG, "download complete, trying to install");
                     File.WriteAllBytes(file.Path, download);
 
@@ -187,6 +192,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             }
             catch (OperationCanceledException)
             {
+                (sender as WebClient)?.CancelAsync();
                 return;
             }
         }
