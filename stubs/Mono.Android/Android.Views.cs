@@ -190,6 +190,10 @@ namespace Android.Views.InputMethods
         {
             return view != null;
         }
+
+        public void ToggleSoftInput(ShowFlags showFlags, HideSoftInputFlags hideFlags)
+        {
+        }
     }
 }
 

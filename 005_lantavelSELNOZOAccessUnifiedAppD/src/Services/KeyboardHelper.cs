@@ -32,9 +32,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 var activity = MainActivity.Instance;
                 var view = activity.CurrentFocus;
-                inputMethodManager.ShowSoftInput(view, ShowFlags.Forced);
-
-                activity.Window.DecorView.ClearFocus();
+                if (view != null)
+                    inputMethodManager.ShowSoftInput(view, ShowFlags.Forced);
+                else
+                    inputMethodManager.ToggleSoftInput(ShowFlags.Forced, HideSoftInputFlags.None);
             }
         }
 
