@@ -72,6 +72,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 Device.BeginInvokeOnMainThread(() =>
                 {
+                    if (Platform.CurrentActivity == null)
+                    {
+                        return;
+                    }
+
                     var dialog = new AlertDialog.Builder(Platform.CurrentActivity);
                     dialog.SetPositiveButton(ok, delegate (object sender, DialogClickEventArgs args)
                     {
