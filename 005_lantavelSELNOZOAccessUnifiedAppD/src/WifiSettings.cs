@@ -111,10 +111,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                     _connectivityManager.UnregisterNetworkCallback(_callback);
                 }
 
-                var specifier = new WifiNetworkSpecifier.Builder()
-                    .SetSsid(_settings.NetworkName)
-                    .SetWpa2Passphrase(_settings.Password)
-                    .Build();
+                var specifierBuilder = new WifiNetworkSpecifier.Builder()
+                    .SetSsid(_settings.NetworkName);
+                if (_settings.EncryptionType != eWIFIAuthType.nonEncrypted)
+                {
+                    specifierBuilder.SetWpa2Passphrase(_settings.Password);
+                }
+                var specifier = specifierBuilder.Build();
                 var request = new NetworkRequest.Builder()
                     .AddTransportType(TransportType.Wifi)
                     .SetNetworkSpecifier(specifier)
@@ -141,7 +144,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                     {
                         // Every encryption type other than none and psk stores the password as a
                         // WEP key, unquoted.
-                        config.WepKeys.Add(_settings.Password);
+                        config.WepKeys[0] = _settings.Password;
                     }
                 }
 
@@ -150,7 +153,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                     wifiManager.SetWifiEnabled(true);
                 }
 
-                contains = wifiManager.ScanResults.Any(n => n.Ssid == config.Ssid);
+                contains = wifiManager.ScanResults.Any(n => n.Ssid == _settings.NetworkName) && wifiManager.ConfiguredNetworks.Any(n => n.Ssid == config.Ssid);
 
                 if (contains)
                 {
@@ -159,9 +162,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
                 else
                 {
                     wifiManager.AddNetwork(config);
+                    Connect(wifiManager, config);
                 }
-
-                Connect(wifiManager, config);
             }
         }
 
@@ -257,9 +259,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
             NetworkInfo networkInfo = null;
             if (_connectivityManager != null)
             {
-                // Reads the device's active network, whatever its transport. No network info
+                // Reads the Wi-Fi network's state. No network info
                 // counts as Disconnected.
-                networkInfo = _connectivityManager.GetNetworkInfo(_connectivityManager.ActiveNetwork);
+                networkInfo = _connectivityManager.GetNetworkInfo(ConnectivityType.Wifi);
             }
 
             if (networkInfo != null)

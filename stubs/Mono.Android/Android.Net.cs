@@ -26,6 +26,7 @@ namespace Android.Net
     }
 
     public enum TransportType { Cellular = 0, Wifi = 1, Bluetooth = 2, Ethernet = 3 }
+    public enum ConnectivityType { Mobile = 0, Wifi = 1 }
 
     public class Network : Java.Lang.Object
     {
@@ -86,6 +87,9 @@ namespace Android.Net
         public Network ActiveNetwork { get; internal set; }
 
         public NetworkInfo GetNetworkInfo(Network network) => network == null ? null : new NetworkInfo(network == ActiveNetwork ? NetworkInfo.State.Connected : NetworkInfo.State.Disconnected);
+
+        /// <summary>The state of the network of that type: connected while the active network has its transport.</summary>
+        public NetworkInfo GetNetworkInfo(ConnectivityType networkType) => new NetworkInfo(ActiveNetwork?.Transport == (networkType == ConnectivityType.Wifi ? TransportType.Wifi : TransportType.Cellular) ? NetworkInfo.State.Connected : NetworkInfo.State.Disconnected);
 
         /// <summary>Asks for a network: a Wi-Fi specifier is joined when its SSID is in range and its passphrase fits.</summary>
         public void RequestNetwork(NetworkRequest request, NetworkCallback networkCallback)
