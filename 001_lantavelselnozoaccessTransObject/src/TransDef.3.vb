@@ -382,10 +382,11 @@ Partial Public Class TransDef
         Return HealthCheck.GreenPassDetails.FromBuffer(_GreenPassDetails)
       End Get
       Set(value As HealthCheck.GreenPassDetails)
-        ' Nothing leaves the previous buffer unchanged. DomainGreenPassDetails in
-        ' TerminalConfigRX handles Nothing differently and zeroes its buffer.
+        ' Nothing clears all 64 bytes, as DomainGreenPassDetails in TerminalConfigRX does.
         If value IsNot Nothing Then
           _GreenPassDetails = value.ToBlob(64)
+        Else
+          _GreenPassDetails = New Byte(63) {}
         End If
       End Set
     End Property
