@@ -578,11 +578,14 @@ Public Class Transaction
 					' The whole _maxPayloadSize buffer is copied, zero tail included, so structure
 					' fields missing from a shorter payload come out as zero.
 					Dim pptr As IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(Me._maxPayloadSize)
-					System.Runtime.InteropServices.Marshal.Copy(Me._curBuffer, 0, pptr, Me._maxPayloadSize)
 					Dim newLoad As New payLoad()
-					newLoad.tType = Me._curPayloadType
-					newLoad.obj = System.Runtime.InteropServices.Marshal.PtrToStructure(pptr, TransDef.getObjectType(Me.Header.direction, newLoad.tType, Me.Header.RXcontainsOriginalTX))
-					System.Runtime.InteropServices.Marshal.FreeHGlobal(pptr)
+					Try
+						System.Runtime.InteropServices.Marshal.Copy(Me._curBuffer, 0, pptr, Me._maxPayloadSize)
+						newLoad.tType = Me._curPayloadType
+						newLoad.obj = System.Runtime.InteropServices.Marshal.PtrToStructure(pptr, TransDef.getObjectType(Me.Header.direction, newLoad.tType, Me.Header.RXcontainsOriginalTX))
+					Finally
+						System.Runtime.InteropServices.Marshal.FreeHGlobal(pptr)
+					End Try
 					Me._payloadList.Add(newLoad)
 					' After each payload the builder waits for the next type word. The stated
 					' payload count does not stop it.
