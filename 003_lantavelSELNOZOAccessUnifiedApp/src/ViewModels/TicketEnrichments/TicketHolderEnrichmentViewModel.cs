@@ -51,7 +51,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         #region Constructor
 
         /// <summary>
-        /// Starts with an info-coloured model; Reset replaces the model and drops that colour.
+        /// Starts with an info-coloured model; Reset replaces the model with another info-coloured one.
         /// </summary>
         public TicketHolderEnrichmentViewModel()
         {
@@ -151,7 +151,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
                 Singleton<Logger>.Instance.Info("TicketHolderEnrichmentViewModel.Reset");
                 // A new model replaces the old one before the state is set, so
                 // EnrichmentStateChanged writes its flags onto the new model.
-                Model = new TicketHolderDto();
+                Model = new TicketHolderDto { ResultBgColor = StylesHelper.GetInfoColor() };
                 EnrichmentState = TicketEnrichmentState.NotSet;
                 EnrichmentResult = EnrichmentResult.NoErrors;
                 OriginalString = "";
