@@ -39,11 +39,13 @@ namespace CSTests
         [Fact]
         public void SharedMedium_ChosenTicketsCommitted_CancelCommitsNothing()
         {
-            string output = _d.Scan("scan 3000000005\ntap Cancel\nscan 3000000003\ntap Jan Roth || PL 4 (Child)\ntap Confirm\nscan 3000000005");
+            string output = _d.Scan("scan 3000000005\nscan 3000000002\ntap Cancel\nscan 3000000003\ntap Jan Roth || PL 4 (Child)\ntap Confirm\nscan 3000000005");
             string choice = After(output, "scan 3000000005");
             Assert.Contains("Select tickets", choice);
             Assert.Contains("[x] Eva Kurz", choice);
             Assert.Contains("[x] Tom Kurz", choice);
+            // no other ticket is checked while the choice is open
+            Assert.DoesNotContain("Omar Haas", After(output, "scan 3000000002"));
             Assert.DoesNotContain("Access to", After(output, "tap Cancel"));
             Assert.Contains("[ ] Jan Roth", After(output, "tap Jan Roth || PL 4 (Child)"));
             string committed = After(output, "tap Confirm");
@@ -86,7 +88,8 @@ namespace CSTests
         {
             string output = _d.Scan("scan 3000000007\ntap Check-out\nscan 3000000007\ntap Check-in\n"
                 + "scan 3000000001\ntap Lena Vogel\ntap ICON_CHANGE\ntap Balcony\ntap Confirm\nscan 3000000001\n"
-                + "tap Lena Vogel\ntap ICON_CHANGE\ntap Foyer\ntap Confirm\nwait 200");
+                + "tap Lena Vogel\ntap ICON_CHANGE\ntap Foyer\ntap Confirm\n"
+                + "tap ICON_CHANGE\ntap Cancel\ntap ICON_CHANGE\ntap Confirm\ntap ICON_CHANGE\ntap Balcony\ntap Cancel\ntap ICON_CHANGE\ntap Confirm\nwait 200");
             Assert.Contains("Access to Hall", After(output, "scan 3000000007"));
             Assert.Contains("Check-out active", After(output, "tap Check-out"));
             Assert.Contains("Exit from Hall", After(output, "scan 3000000007", 2));
@@ -99,6 +102,9 @@ namespace CSTests
             Assert.Contains("Hall\n  Balcony\n", After(output, "tap Confirm"));
             Assert.Contains("Access to Balcony", After(output, "scan 3000000001", 2));
             Assert.Contains("Foyer\n  Hall\n", After(output, "tap Confirm", 2));
+            // cancelling keeps the area change confirmed last, whether or not another was picked
+            Assert.Contains("Foyer\n  Hall\n", After(output, "tap Confirm", 3));
+            Assert.Contains("Foyer\n  Hall\n", After(output, "tap Confirm", 4));
         }
 
         [Fact]

@@ -79,6 +79,10 @@ Public Class TransObjectsTests
             Assert.Equal(12, cbc.Terminal)
             Assert.Equal("http://127.0.0.1:8080/service.asmx", cbc.Url)
             Assert.Equal("s3cret", cbc.DecryptedPassword)
+
+            ' an unsigned code whose user name holds a space keeps its fingerprint
+            Dim spaced As New ConfigBarcode(ConfigBarcode.eVersion.C2, "gate keeper", "s3cret", 12, "http://127.0.0.1:8080/service.asmx", _aesKey, False)
+            Assert.Equal("gate keeper", handler.ExtractBarcodeData(spaced.GetUnsignedJson(True), True, _aesKey).Username)
         End Using
     End Sub
 
