@@ -9,7 +9,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
     /// </summary>
     class DownloadingLabel : FontAwesomeLabel
     {
-        public static readonly BindableProperty IsDownloadingProperty = BindableProperty.Create("IsDownloadingProperty", typeof(bool), typeof(AnimatedLabel), false, BindingMode.OneWay, propertyChanged: IsDownloadingPropertyChanged);
+        public static readonly BindableProperty IsDownloadingProperty = BindableProperty.Create("IsDownloadingProperty", typeof(bool), typeof(DownloadingLabel), false, BindingMode.OneWay, propertyChanged: IsDownloadingPropertyChanged);
 
         private static void IsDownloadingPropertyChanged(BindableObject bindable, object oldValue, object newValue)
         {
