@@ -98,7 +98,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
                 // Skips the commit while "rotate" is already running, so setting true repeatedly
                 // never stacks a second animation.
                 if (!this.AnimationIsRunning("rotate"))
-                    rotation.Commit(this, "rotate", 16, RotateMilisecond, Easing.Linear, (v, c) => Rotation = 0, () => true);
+                    rotation.Commit(this, "rotate", 16, RotateMilisecond, Easing.Linear, (v, c) => Rotation = 0, () => IsRotating);
             });
         }
     }
