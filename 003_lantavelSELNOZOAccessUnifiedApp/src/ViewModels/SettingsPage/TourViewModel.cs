@@ -5,6 +5,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Windows.Input;
 using Xamarin.Forms;
@@ -63,7 +64,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                 var iconEnter = "<img src=\"data:application/png;base64,iVBORw0KGgoAAAANSUhEUgAAAEgAAABICAYAAABV7bNHAAAAAXNSR0IArs4c6QAAAHhlWElmTU0AKgAAAAgABAEaAAUAAAABAAAAPgEbAAUAAAABAAAARgEoAAMAAAABAAIAAIdpAAQAAAABAAAATgAAAAAAAADYAAAAAQAAANgAAAABAAOgAQADAAAAAQABAACgAgAEAAAAAQAAAEigAwAEAAAAAQAAAEgAAAAAHb16PAAAAAlwSFlzAAAhOAAAITgBRZYxYAAAABxpRE9UAAAAAgAAAAAAAAAkAAAAKAAAACQAAAAkAAADZgIGb+UAAAMySURBVHgB7Je/axRBFMejqKXgDwStxUZRbHZ28wMj2dlNohYBU6i1hyhYWFhfYWUhFgr+DRaWKWxEVETBv0DQXqLBuLN3J9HxvSRHlvO93dndl2gxByF7b977vO98d29mdmzMf7wD3gHvgHfAO+Ad8A54B7wD3gHvgHfAO+Ad8A54B7wD3gHvgHfgv3TAJGE3iwPb9k9qcvbS9GEplhhHwiQpMUYHv0ysXhkd3rBzar8UtzWnrUmtBWwCik8yGPUjj9V9m4wfkeK34rQxqVXjQnHRoK1rtZrr8I7tTu8ppP6by6YmSandMuXvddHEwft+Gh2X6tWY08Skxs1GCssM2hhTq0ar+ZGynf9a1yQphdUGBRYMWjNxeF2qZyNOrqMFeKR/uwjGnEZNiKJ+ojQYsFTVG8dNojoEYvtDPR2dg+2272qOpEHD2Q1m1Wkw6m2ZhvUjQRJdHNbsyH+jJ45lOvhSJowa48RRuRjj8otx2+3uzpPwNhgx4Dh4FOjPT54o1m3bNQoCc15yYsrinCiuhsun4r1UnQfOCscCkz7YTmcvVSsaw9MrJwLiyyDkMTfOCambz3EGyfipTKuvHA9u7F2uViRuF2YOgYBvlABcj+BEG2IjbnfjRFA8jHH5ZfHebDgNi/NPigkaM5NOHS2rbzVmkuAe1RhjsFjeKsIpk4rjxWuOWcypcw07102OCTf4YR2Wcy6+FAL8O91YvaBAoyZRORijmc2eIORZa3fB0/KG4sISkNsLkwcwT/SD5wmyIbxZD9KJk1yzoklcDsXFGJfvEt88AqxRbNz1XBi1cuAn9JpqBnfqaRVoaBKXR3HbGoS9QNszig1zecdpaRTHxZk7tfbSYMoFiiZxedQkJAyCw+wMxV4/YUsu1nmiLpONtPqMv3du4q5xii1h0MZapD5R/FwHV1z1VeZlcfiAagKP6pPKYocEii1hELYGjY9IvuRuBk2WqCa9JLzmMP/KFIotZVAvjq6SfK2eVwpzTQCDPlJNzFx01pVRlkexpQzK0uAMxcc5lWmqNQYNlqkmuHjXAjHJFBtjTHqtsE2jgwx/pRaoLBm2S/JN2S4u7iurcx1jJiBjELygUnx8HXHR9wcAAP//VvfkwgAAAylJREFU7Vm/axRBGI2iloI/ELQWG0HBYmbXJHiQnd0YtQiYQq09RcTCwvoKKwuxUMjfYGGZwkZERRT8CwTtJRrUnb07iY7fBCfZDPPtfu7N4iITCDP7zfvee/uytzNHpqYIPzJhP/KEKftX9fu7Ce21EJvXXNc2EgBqaWmP4SuPUrAxoZ0GAeK1MrmZqyzeT2OoRhk+e6zuoq2qC72DNu+f61UaAwElBX/vFMnYSUJ7LcTJDU9sbSMBILPolItf3xOhnQbJBX/qEhkm8WUaw79DDdPoasKgqTdJmjD3au4A/ARxW08FmjJoS5gkzZCHRchNrsCIei5TgiYN2jImKVPkvw7q2raUnaz7neo1ydaIEBccCA4EB4IDwYHgQHAgOBAcCA4EB/4DB/4C77gG5nXmBwEAAAAASUVORK5CYII=\" width=18 height=18 align=\"top\" />";
                 // The web view gets the same default font size as native labels, so HTML pages
                 // match the other pages' text size.
-                string font = Device.GetNamedSize(NamedSize.Default, typeof(Label)).ToString();
+                string font = Device.GetNamedSize(NamedSize.Default, typeof(Label)).ToString(CultureInfo.InvariantCulture);
                 // The three icons fill {0}, {1} and {2} in the translated text. A translation with
                 // any other placeholder index throws FormatException, which ends in the catch
                 // below before Model.ListPages is replaced.
