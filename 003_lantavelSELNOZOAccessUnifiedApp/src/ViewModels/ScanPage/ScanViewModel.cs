@@ -520,7 +520,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
             if (barcodeType == BarcodeType.Personalization || barcodeType == BarcodeType.GreenPass)
             {
-                Singleton<Services.Logger>.Instance.Info($"ScanViewModel.NonTicketHandled: Type: {barcodeType}, Scan Status: {ScanStatus}, Barcode: {bc}");
+                Singleton<Services.Logger>.Instance.Info($"ScanViewModel.NonTicketHandled: Type: {barcodeType}, Scan Status: {ScanStatus}");
 
                 SetScanStatus(ScanState.AdditionalTicketData);
                 ScanResultViewModel.SetVisibility?.Invoke(false);
