@@ -21,16 +21,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             {
                 lock (instanceLock)
                 {
-                    // IsLocked is cleared after the lock is released, so another thread can see it
-                    // briefly disagree with the real lock state.
+                    bool wasLocked = IsLocked;
                     IsLocked = true;
 
                     if (_instance == null)
                     {
                         _instance = new T();
                     }
+                    IsLocked = wasLocked;
                 }
-                IsLocked = false;
                 return _instance;
             }
         }
@@ -70,8 +69,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 
         internal void UnlockInstance()
         {
-            Monitor.Exit(instanceLock);
             IsLocked = false;
+            Monitor.Exit(instanceLock);
         }
 
     }
