@@ -17,6 +17,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 Device.BeginInvokeOnMainThread(() =>
                 {
+                    if (Platform.CurrentActivity == null)
+                    {
+                        return;
+                    }
 
                     var dialog = new AlertDialog.Builder(Platform.CurrentActivity);
                     dialog.SetItems(
