@@ -646,6 +646,18 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Renderers
                 barcodePicker.Scan -= this.BarcodePicker_DidScan;
             }
 
+            // The picker is stopped and the element events are detached before the base dispose.
+            if (disposing && _formsView != null)
+            {
+                OnShutdownScanningRequested();
+                _formsView.RestartScannerRequest -= this.OnStartScanningRequested;
+                _formsView.PauseScannerRequest -= this.OnPauseScanningRequested;
+                _formsView.ResumeScannerRequest -= this.OnResumeScanningRequested;
+                _formsView.ShutDownScannerRequest -= this.OnShutdownScanningRequested;
+                _formsView.ToggleFlashlightRequest -= this.OnToggleFlashlightRequested;
+                _formsView.SetSymbologiesRequest -= this.OnSetSymbologies;
+            }
+
             base.Dispose(disposing);
         }
     }
