@@ -327,7 +327,6 @@ Public Class Transaction
 
 	Private Function SearchB64StreamForError(ByVal httpStream As IO.Stream) As Byte()
 
-		Dim SingleByteListlastMessageLength As Integer = 0
 		Dim SingleByteList As New List(Of Byte())
 		Using s As IO.StreamReader = New IO.StreamReader(httpStream)
 			' The first line is skipped. Only the second line is checked for the error marker.
@@ -374,7 +373,6 @@ Public Class Transaction
 				' An empty block (nothing before the first CR) yields Nothing and is skipped.
 				If b64Bytes IsNot Nothing Then
 					SingleByteList.Add(b64Bytes)
-					SingleByteListlastMessageLength = b64Bytes.Length
 				End If
 			End While
 		End Using

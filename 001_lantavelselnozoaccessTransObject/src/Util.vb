@@ -155,7 +155,6 @@ Public Class Util
 
 #End Region
 #Region "HelperFunctions"
-    Private Shared _curStatus As MEMORYSTATUS = New MEMORYSTATUS()
 
     Public Shared Function HasFlag(ByVal flags As Integer, ByVal question As Integer) As Boolean
         Try

@@ -266,25 +266,18 @@ Partial Public Class LocalDB_SQLite
                             End If
 
                             'Update/Create the EventStatistics-Cache if needed
-                            Try
+                            If Me.EnableEntryStatsCache Then
 
-                                If Me.EnableEntryStatsCache Then
-
-                                    'Takeout once per specific areachange-id
-                                    If cache Is Nothing OrElse lastArea <> sElem.AreaChangeID Then
-                                        ' The cache is fetched once per run of equal
-                                        ' AreaChangeIDs, and whenever none is held yet. An
-                                        ' exception while fetching is rethrown and rolls
-                                        ' back the batch.
-                                        cache = Me.EntryStatsCache(sElem.AreaChangeID)
-                                        lastArea = sElem.AreaChangeID
-                                    End If
-
+                                'Takeout once per specific areachange-id
+                                If cache Is Nothing OrElse lastArea <> sElem.AreaChangeID Then
+                                    ' The cache is fetched once per run of equal
+                                    ' AreaChangeIDs, and whenever none is held yet. An
+                                    ' exception while fetching rolls back the batch.
+                                    cache = Me.EntryStatsCache(sElem.AreaChangeID)
+                                    lastArea = sElem.AreaChangeID
                                 End If
 
-                            Catch ex As Exception
-                                Throw
-                            End Try
+                            End If
                             'Check if there is a need to delete possible advanced rule data 
                             Dim needToDeleteAdvancedRuleInfos As Boolean = False
 

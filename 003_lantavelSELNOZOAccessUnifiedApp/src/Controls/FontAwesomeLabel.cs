@@ -276,14 +276,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             Children.Add(secondaryLabel);
             Children.Add(primaryLabel);
 
-            var animation = new Task(() => Animate());
-
-            var recognizer = new TapGestureRecognizer();
-
-            var command = new Command(async () => { await animation; });
-
-            recognizer.Command = command;
-
             UpdateGestureRecognizer();
 
             // A tap recognizer added later (e.g. in XAML) also fades the icon; the icon gets none of

@@ -471,20 +471,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
       Logger.Instance.Info($"IniDataService.ReadIniBytes for {filename} : launched");
 
       var result = new byte[0];
-      try
+      // A missing file yields an empty array; a read failure is passed on to the caller.
+      if (_iniExists)
       {
-        // A missing file yields an empty array; a read failure is passed on to the caller.
-        if (_iniExists)
-        {
-          result = File.ReadAllBytes(filename);
-        }
+        result = File.ReadAllBytes(filename);
+      }
 
-        return result;
-      }
-      catch (Exception)
-      {
-        throw;
-      }
+      return result;
     }
 
     private void ParseIniFile(byte[] inifile)

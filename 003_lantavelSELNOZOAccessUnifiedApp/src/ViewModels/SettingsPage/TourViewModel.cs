@@ -69,7 +69,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                 // any other placeholder index throws FormatException, which ends in the catch
                 // below before Model.ListPages is replaced.
                 string html = "<html><meta name = 'viewport' content='width=device-width, initial-scale=1.0, maximum-scale=1.0, minimum-scale=1.0, user-scalable=no'><style>*{ font-family: Arial !important; font-size: " + font + "px }</style><body>" + string.Format("tour_6".Translate(), iconSaveSpace, iconTrash, iconEnter) + "</body></html>";
-                string descpF = "<html><meta name = 'viewport' content='width=device-width, initial-scale=1.0, maximum-scale=1.0, minimum-scale=1.0, user-scalable=no'><style>*{ font-family: Arial !important; font-size: " + font + "px }</style><body>" + string.Format("Faq_3_2".Translate(), iconSaveSpace, iconTrash, iconEnter) + "</body></html>";
                 TutorialSwipePageModel pageModel;
                 // Page counter starts at 1 to match the translation keys. A byte is enough for the
                 // ten pages here but would wrap past 255.
