@@ -54,7 +54,7 @@
         ' sent here.
         RX.DomainID = Me.DomainID
         RX.SwitchDirection = If(Me.SwitchDirection, 1, 0)
-        RX.IsDefaultAreaChange = CType(CBool(Me.Id = terminalDefaultAreaChangeID), Integer)
+        RX.IsDefaultAreaChange = CType(Me.Id = terminalDefaultAreaChangeID, Integer)
         RX.TargetAreaID = TargetAreaID
         Return RX
     End Function

@@ -318,8 +318,7 @@ Public MustInherit Class ClientCom_Base
     End Function
 
     Friend Function CheckBasicConnectivity() As Boolean
-        Dim ret As Boolean = True
-        Return ret
+        Return True
     End Function
 
     Private Sub UpdateCapacityCache(TrO As Transaction)

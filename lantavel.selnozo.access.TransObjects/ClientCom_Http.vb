@@ -9,7 +9,6 @@ Imports System.Threading
 Public Class ClientCom_HTTP
     Inherits ClientCom_Base
 
-    Private ReadOnly _parBytes() As Byte = _encoder.GetBytes("serTrans=")
     Private Const _SERVERMETHODNAME As String = "doTransaction122"
     Private Const _BINARYMETHODNAME As String = "BinaryTransaction"
     Private Shared _encoder As New UTF8Encoding

@@ -47,7 +47,7 @@ Public Class ClientDataPersistor
                 write()
             End If
             Using filePtr As New FileStream(FilePath, FileMode.Open)
-                Dim contents As String = New StreamReader(filePtr).ReadToEnd()
+                Call New StreamReader(filePtr).ReadToEnd()
                 filePtr.Position = 0
                 Try
                     _curLogonData = CType(_serializer.Deserialize(filePtr), LogonData)

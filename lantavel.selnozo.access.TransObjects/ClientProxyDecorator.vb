@@ -12,13 +12,13 @@ Public Class ClientProxyDecorator : Inherits ClientProxy
     ''' </summary>
     ''' <remarks>does not use a server-based filter</remarks>
     Public Function getActiveEvents() As List(Of EventItem)
-        Dim asdf As New List(Of EventItem)
+        Dim activeEvents As New List(Of EventItem)
         For Each itm As EventItem In GetEventList(True, 0, False)
             If itm.ActiveFlag Then
-                asdf.Add(itm)
+                activeEvents.Add(itm)
             End If
         Next
-        Return asdf
+        Return activeEvents
     End Function
 #End Region
 
@@ -28,13 +28,13 @@ Public Class ClientProxyDecorator : Inherits ClientProxy
     ''' </summary>
     ''' <remarks>uses server based filters for domainID</remarks>
     Public Overloads Function getUserList(ByVal domainID As Integer, ByVal showLocked As Boolean) As List(Of UserItem)
-        Dim foo As New List(Of UserItem)
+        Dim users As New List(Of UserItem)
         For Each itm As UserItem In getUserList(domainID)
             If showLocked Or Not itm.Blocked Then
-                foo.Add(itm)
+                users.Add(itm)
             End If
         Next
-        Return foo
+        Return users
     End Function
 #End Region
 
@@ -46,13 +46,13 @@ Public Class ClientProxyDecorator : Inherits ClientProxy
     ''' <returns>List of DomainItems</returns>
     ''' <remarks>the given domain is normally the domain, one is a member of</remarks>
     Public Function GetDomainlistExcept(ByVal excludeDomainID As Integer) As List(Of DomainItem)
-        Dim foo As New List(Of DomainItem)
+        Dim domains As New List(Of DomainItem)
         For Each itm As DomainItem In GetDomainList()
             If itm.Id <> excludeDomainID Then
-                foo.Add(itm)
+                domains.Add(itm)
             End If
         Next
-        Return foo
+        Return domains
     End Function
 #End Region
 

@@ -36,7 +36,6 @@ Partial Public Class ClientSession
             End If
         End Get
     End Property
-    Private _StoredURL As String
     Public ReadOnly Property StoredURL() As String
         Get
             If Me.ClientSettings IsNot Nothing _
@@ -104,8 +103,8 @@ Partial Public Class ClientSession
     Public Sub Login(ByVal tryClientUpdate As Boolean) Implements IAccessLogin.Login
         ' This acts only when a debugger is attached. In any other run the call returns without
         ' logging on, and _LoginCallbacks must already be set via SetCallbacksAndDeviceInfo.
-        Dim coverage As Boolean = System.Diagnostics.Debugger.IsAttached
-        If coverage Then
+        Dim debuggerAttached As Boolean = System.Diagnostics.Debugger.IsAttached
+        If debuggerAttached Then
             Logon(tryClientUpdate, Nothing, Nothing, False)
             _LoginCallbacks.LoginStatusChanged("LoggedIn") 'Normally, logon state is triggered after successful database init
         End If
@@ -211,7 +210,7 @@ Partial Public Class ClientSession
     ''' the called constructor is not used.
     ''' </summary>
     Public Sub New(source As ClientSession)
-        Me.New(source.ClientSettings.Language, source._DebugMode, "Translation.txt")
+        Me.New(source.ClientSettings.Language, source._DebugMode, _TRANSLATIONFILENAME)
     End Sub
     ReadOnly Property SessionState As eSessionState
         Get
@@ -294,7 +293,7 @@ Partial Public Class ClientSession
             ' In VB a Nothing string also equals "", so a null path also selects the translation
             ' file next to the executable.
             If translationFilePath = "" Then
-                _translator.init(ClientUpdater.appPath + "\Translation.txt") 'use exe's translation file by default
+                _translator.init(ClientUpdater.appPath + "\" + _TRANSLATIONFILENAME) 'use exe's translation file by default
             Else
                 _translator.init(translationFilePath)
             End If
@@ -2507,7 +2506,7 @@ Partial Public Class ClientSession
     ''' </summary>
     ReadOnly Property AreasSwitchablePerRight() As Boolean
         Get
-            Return (_LogonRX.userRechte And 2) = 2
+            Return (_LogonRX.userRechte And eUserRights.switchDir) = eUserRights.switchDir
         End Get
     End Property
 
@@ -2519,7 +2518,7 @@ Partial Public Class ClientSession
 
     ReadOnly Property syncModeChoosablePerRight() As Boolean
         Get
-            Return (_LogonRX.userRechte And 32) = 32
+            Return (_LogonRX.userRechte And eUserRights.adminSynchronisation) = eUserRights.adminSynchronisation
         End Get
     End Property
 

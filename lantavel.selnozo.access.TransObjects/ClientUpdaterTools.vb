@@ -36,7 +36,7 @@ Public Class ClientUpdaterTools
                     tmpXFileTX.fileName = SerDes.serStr(fileInfo.Name, 100)
                     foundFiles.Add(tmpXFileTX)
                 Catch ex As Exception
-                    'EVAC-1860: Ignore non accessable files for updating (e.g. files locked by another process)
+                    'Ignore non accessable files for updating (e.g. files locked by another process)
                 End Try
             End If
         Next

@@ -80,13 +80,11 @@ Public Class ConfigBarcodeHandler
   End Function
 
   Private Function GetSignatureString(jsonString As String) As String 'Base64string
-    Dim signature As String
     If jsonString.Contains("," + Chr(34) + "SE" + Chr(34) + ":") = False Then Return "" 'not yet signed
     Dim startIdx As Integer = jsonString.IndexOf("," + Chr(34) + "SE" + Chr(34) + ":")
     Dim SignString As String
     SignString = jsonString.Substring(startIdx, jsonString.Length - startIdx - 1)
-    signature = SignString.Replace("," + Chr(34) + "SE" + Chr(34) + ":", "").Replace(Chr(34), "")
-    Return signature
+    Return SignString.Replace("," + Chr(34) + "SE" + Chr(34) + ":", "").Replace(Chr(34), "")
   End Function
 
   Private Function RemoveWhiteSpace(inStr As String) As String

@@ -152,7 +152,6 @@ Friend Class ConnectionChecker
     ''' </summary>
     Friend Function checkConnectionAndRespondLatency_ms() As Integer
 
-        Dim success As Boolean = False
         SyncLock _checkLock
         Try
 
@@ -192,14 +191,14 @@ Friend Class ConnectionChecker
             _connStatsProvider.RegisterResult(latency)
 
             If _checkTrO.containsPayloadType(eTransType.ComTest) Then
-                Dim respTX As TransDef.ComTestRX = _checkTrO.findFirstPayloadType(Of TransDef.ComTestRX)()
+                Dim comTestRX As TransDef.ComTestRX = _checkTrO.findFirstPayloadType(Of TransDef.ComTestRX)()
 
                 ' The server time must pass a plausibility cutoff before it is used, and the
                 ' clock is only set when it differs by more than 10 s.
-                If _CorrectDateTime AndAlso respTX.ServerTimeUTC > New Date(2015, 1, 1) Then
-                    Dim deltaT As TimeSpan = Date.UtcNow - respTX.ServerTimeUTC
+                If _CorrectDateTime AndAlso comTestRX.ServerTimeUTC > New Date(2015, 1, 1) Then
+                    Dim deltaT As TimeSpan = Date.UtcNow - comTestRX.ServerTimeUTC
                     If Math.Abs(deltaT.TotalSeconds) > 10 Then
-                        Dim timeToSet As Date = DateTime.SpecifyKind(respTX.ServerTimeUTC, DateTimeKind.Utc)
+                        Dim timeToSet As Date = DateTime.SpecifyKind(comTestRX.ServerTimeUTC, DateTimeKind.Utc)
                         ' The clock is set at most once every 10 minutes. _LastTimeSetUTC
                         ' starts far in the past, so the first correction happens at once.
                         If _LastTimeSetUTC.AddMinutes(10) < Date.UtcNow Then
@@ -211,7 +210,7 @@ Friend Class ConnectionChecker
 
                 ' Only updated when the response carries a ComTest payload, so otherwise the
                 ' previous value stays.
-                _onlyRelay = (respTX.OnlyRelayReachable <> 0)
+                _onlyRelay = (comTestRX.OnlyRelayReachable <> 0)
             End If
 
             Return latency
@@ -255,7 +254,6 @@ Friend Class ConnectionDecider
     Private _CurConnectionState As ClientSession.eConnectionFlags
     Private _ClientSettings As ClientSettings
     Private _iConnStateChanged As IConnectionStateChanged
-    Private _iCapFE As ICapacityFrontend
     Private _ScanTimeout_ms As Integer = 5000
     Private _changeNotificationPending As Boolean = False
     Private ReadOnly _flagLock As New Object
@@ -789,7 +787,6 @@ Friend Class ConnStatsProvider
         Dim countTotal As Integer = 0
         Dim countLatencyNotAvbl As Integer = 0
         Dim sumLatency As Integer = 0
-        Dim maxLatency As Integer = 0
 
         ' Walks downwards so that expired entries at the end shrink _EntryCtr. Expired entries
         ' further in are skipped here and reused by RegisterResult.

@@ -200,7 +200,6 @@ Public Class EVACException
 #End Region
 
     Private _errorCode As eErrorCode
-    Private _stringsToInsert() As String
 
     ''' <summary>
     ''' Matches only exactly five digits in square brackets; the first match in a message wins.

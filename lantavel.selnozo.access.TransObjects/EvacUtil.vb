@@ -10,7 +10,7 @@ Public Class EvacUtil
     Public Shared Function IsEnabledTo(ByVal userRights As Integer, ByVal question As Integer) As Boolean
         Try
             ' admin setzen r:=right r&adminRight=adminRight Then bereits abgedeckt
-            If (userRights And &H400) = &H400 Then
+            If (userRights And TransDef.eUserRights.admin) = TransDef.eUserRights.admin Then
                 Return True
             End If
             Return (userRights And question) = question
@@ -92,11 +92,11 @@ Public Class EvacUtil
     ''' <param name="col">EventItems</param>
     ''' <returns>All id's contained in a given list</returns>
     Public Shared Function GetIDs(ByVal col As List(Of EventItem)) As Integer()
-        Dim foo(col.Count - 1) As Integer
+        Dim ids(col.Count - 1) As Integer
         For i As Integer = 0 To col.Count - 1
-            foo(i) = col(i).Id
+            ids(i) = col(i).Id
         Next
-        Return foo
+        Return ids
     End Function
 
     ''' <summary>
@@ -105,11 +105,11 @@ Public Class EvacUtil
     ''' <param name="col">AreaChangeItems</param>
     ''' <returns>All id's contained in a given list</returns>
     Public Shared Function GetIDs(ByVal col As List(Of AreaChangeItem)) As Integer()
-        Dim foo(col.Count - 1) As Integer
+        Dim ids(col.Count - 1) As Integer
         For i As Integer = 0 To col.Count - 1
-            foo(i) = col(i).Id
+            ids(i) = col(i).Id
         Next
-        Return foo
+        Return ids
     End Function
 
     ''' <summary>
@@ -118,11 +118,11 @@ Public Class EvacUtil
     ''' <param name="col">AreaItems</param>
     ''' <returns>List of ID's contained in a given AreaItem list</returns>
     Public Shared Function GetIDs(ByVal col As List(Of AreaItem)) As Integer()
-        Dim foo(col.Count - 1) As Integer
+        Dim ids(col.Count - 1) As Integer
         For i As Integer = 0 To col.Count - 1
-            foo(i) = col(i).Id
+            ids(i) = col(i).Id
         Next
-        Return foo
+        Return ids
     End Function
 
     ''' <summary>
@@ -131,11 +131,11 @@ Public Class EvacUtil
     ''' <param name="col">TerminalItems</param>
     ''' <returns>List of ID's contained in a given TerminalItem list</returns>
     Public Shared Function GetIDs(ByVal col As List(Of TerminalItem)) As Integer()
-        Dim foo(col.Count - 1) As Integer
+        Dim ids(col.Count - 1) As Integer
         For i As Integer = 0 To col.Count - 1
-            foo(i) = col(i).Id
+            ids(i) = col(i).Id
         Next
-        Return foo
+        Return ids
     End Function
 #End Region
 

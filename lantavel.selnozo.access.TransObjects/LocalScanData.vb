@@ -263,12 +263,12 @@ Public Class LocalScanData
             End If
         End If
 
-        ' Same shape on raw bits: needed for OK scans when settings bit 1 is set and either status
-        ' bit 1 is clear or settings bit 64 is set.
+        ' Same shape for the green pass: needed for OK scans when GreenPass_Required is set and
+        ' either OnSiteGreenPassed is clear or ConfirmScan is set.
         If Not overrideGreenPass Then
             If (TransDef.scanIsOK(ScanResult)) Then
-                If ((CInt(TicketData.GreenPassSettings) And 1) = 1) Then
-                    If ((CInt(TicketData.GreenPassStatus) And 1) = 0) OrElse ((CInt(TicketData.GreenPassSettings) And 64) = 64) Then
+                If ((TicketData.GreenPassSettings And HealthCheck.eGreenPassSettings.GreenPass_Required) = HealthCheck.eGreenPassSettings.GreenPass_Required) Then
+                    If ((TicketData.GreenPassStatus And HealthCheck.eGreenPassStatus.OnSiteGreenPassed) = 0) OrElse ((TicketData.GreenPassSettings And HealthCheck.eGreenPassSettings.ConfirmScan) = HealthCheck.eGreenPassSettings.ConfirmScan) Then
                         receipt.scanFlags = receipt.scanFlags Or TransDef.eScanFlags.GreenPassNeeded
                     End If
                 End If

@@ -108,7 +108,7 @@ Public Class LocalTicketInfo
     Public ReadOnly Property IsCountingModeTicket As Boolean
         Get
             ' 524288 is 2^19, a single bit of Flags.
-            Return (Flags And 524288) = 524288
+            Return (Flags And TransDef.eTicketFlags.CountingModeTicket) = TransDef.eTicketFlags.CountingModeTicket
         End Get
     End Property
 
@@ -139,7 +139,7 @@ Public Class LocalTicketInfo
     Public ReadOnly Property MultipleEntriesArea1 As Boolean
         Get
             ' 8192 is 2^13. Area2 uses bit 8 instead, so the two area bits are not adjacent.
-            Return (Flags And 8192) = 8192
+            Return (Flags And TransDef.eTicketFlags.RuleAllowsMultipleEntriesToArea1) = TransDef.eTicketFlags.RuleAllowsMultipleEntriesToArea1
         End Get
     End Property
 
@@ -170,59 +170,59 @@ Public Class LocalTicketInfo
 
     Public ReadOnly Property MultipleEntriesArea2 As Boolean
         Get
-            Return (Flags And 8) = 8
+            Return (Flags And TransDef.eTicketFlags.RuleAllowsMultipleEntriesToArea2) = TransDef.eTicketFlags.RuleAllowsMultipleEntriesToArea2
         End Get
     End Property
 
     Public ReadOnly Property Cancelled As Boolean
         Get
-            Return (Flags And 1) = 1
+            Return (Flags And TransDef.eTicketFlags.Cancelled) = TransDef.eTicketFlags.Cancelled
         End Get
     End Property
 
     Public ReadOnly Property SharedMediumFlag As Boolean
         Get
-            Return (Flags And 16) = 16
+            Return (Flags And TransDef.eTicketFlags.SharedMediumFlag) = TransDef.eTicketFlags.SharedMediumFlag
         End Get
     End Property
 
     Public ReadOnly Property MultiEventFlag As Boolean
         Get
-            Return (Flags And 32) = 32
+            Return (Flags And TransDef.eTicketFlags.MultiEventFlag) = TransDef.eTicketFlags.MultiEventFlag
         End Get
     End Property
 
     Public ReadOnly Property TreatAsDiscounted As Boolean
         Get
-            Return (Flags And 64) = 64
+            Return (Flags And TransDef.eTicketFlags.TreatAsDiscounted) = TransDef.eTicketFlags.TreatAsDiscounted
         End Get
     End Property
 
 
     Public ReadOnly Property DemandConfirmation As Boolean
         Get
-            Return (Flags And 128) = 128
+            Return (Flags And TransDef.eTicketFlags.DemandConfirmation) = TransDef.eTicketFlags.DemandConfirmation
         End Get
     End Property
 
 
     Public ReadOnly Property DemandSamePL As Boolean
         Get
-            Return (Flags And 256) = 256
+            Return (Flags And TransDef.eTicketFlags.DemandSamePL) = TransDef.eTicketFlags.DemandSamePL
         End Get
     End Property
 
 
     Public ReadOnly Property IsReseat As Boolean
         Get
-            Return (Flags And 4) = 4
+            Return (Flags And TransDef.eTicketFlags.Reseated) = TransDef.eTicketFlags.Reseated
         End Get
     End Property
 
 
     Public ReadOnly Property IsReprint As Boolean
         Get
-            Return (Flags And 2) = 2
+            Return (Flags And TransDef.eTicketFlags.Reprinted) = TransDef.eTicketFlags.Reprinted
         End Get
     End Property
 

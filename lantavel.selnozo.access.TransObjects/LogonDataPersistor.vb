@@ -58,7 +58,7 @@ Public Class LogonDataPersistor
             End If
             ' eigener Stream (keine Lock lt. Debugger)!
             Using logonFile As New FileStream(FilePath, FileMode.Open)
-                Dim dummy = (New StreamReader(logonFile)).ReadToEnd()
+                Call New StreamReader(logonFile).ReadToEnd()
                 ' ReadToEnd left the stream at its end; the serializer must start at position
                 ' 0.
                 logonFile.Position = 0

@@ -296,11 +296,9 @@ Public Class SerDes
     Public Shared Function deSerStr(ByVal buffer() As Byte) As String
         If buffer Is Nothing OrElse buffer.Length < 3 Then Return ""
         If buffer.Length > 65535 Then Throw New ApplicationException("Cannot deserialize from a buffer bigger than " + CStr(65535UI) + " bytes.")
-        Dim str As String
         Dim actualLen As Integer = System.Convert.ToInt32(BitConverter.ToUInt16(buffer, 0))
         If actualLen > buffer.Length - 2 Then Return ""
-        str = Encoding.UTF8.GetString(buffer, 2, actualLen)
-        Return str
+        Return Encoding.UTF8.GetString(buffer, 2, actualLen)
     End Function
 
 End Class

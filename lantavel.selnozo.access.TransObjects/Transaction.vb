@@ -269,7 +269,7 @@ Public Class Transaction
 			' since us unfortunately had the underlying protcol still using the string transfer mechanism we were forced to convert binary-transfers into string transfers as well
 			deserBuffer = GetBinaryData(httpStream, length)
 		Else
-			' therefore we return here the base64 convertion after 13,019 since the fix for KAUT-183
+			' therefore we return here the base64 convertion after 13,019
 			' this causes problems for explorer and other browser-users that request a .selnozo -resource so we must procract against it
 			deserBuffer = SearchB64StreamForError(httpStream)
 		End If

@@ -45,7 +45,6 @@ Public Class TransactionHeader
 			If (Me._headerdata.Flags And TransDef.eHeaderFlags.isForwardedByRelay_165) = TransDef.eHeaderFlags.isForwardedByRelay_165 Then
 				Return True
 			End If
-			'KAUT-235
 			If (Me._headerdata.Flags And TransDef.eHeaderFlags.isForwardedByRelay_163) = TransDef.eHeaderFlags.isForwardedByRelay_163 Then
 				Return True
 			End If

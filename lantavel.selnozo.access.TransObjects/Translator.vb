@@ -9,13 +9,12 @@ Public Class Translator
     Private Const _BUILDTIMETRANSLATIONSTRING As String = ""
 
     Private _supportedLanguages As New List(Of TransDef.eLanguage)
-    Private _curLanguage As TransDef.eLanguage = TransDef.eLanguage.en
     Private _messageDict As New Dictionary(Of messageLanguageKey, String)
     Private _columnDict As New Dictionary(Of Integer, TransDef.eLanguage)
     Private _markUnknown As Boolean = True
     Private _markTried As Boolean = True
-    Private _messageDict2 As New Dictionary(Of String, Dictionary(Of TransDef.eLanguage, String))
-    Private _messageDict3 As New Dictionary(Of String, String())
+    Private _parsedRows As New Dictionary(Of String, Dictionary(Of TransDef.eLanguage, String))
+    Private _rawRows As New Dictionary(Of String, String())
 
     Private Structure messageLanguageKey
         Public message As String
@@ -96,15 +95,15 @@ Public Class Translator
 
         Try
             Dim inputObj As String = Context & "::" & Message
-            If Not _messageDict2.ContainsKey(inputObj) Then
+            If Not _parsedRows.ContainsKey(inputObj) Then
                 ' Rows are parsed into per-language dictionaries only on first request and then
-                ' cached in _messageDict2.
-                If _messageDict3.ContainsKey(inputObj) Then
-                    _messageDict2.Add(inputObj, ParseLine(_messageDict3(inputObj)))
+                ' cached in _parsedRows.
+                If _rawRows.ContainsKey(inputObj) Then
+                    _parsedRows.Add(inputObj, ParseLine(_rawRows(inputObj)))
                 End If
             End If
-            If _messageDict2.ContainsKey(inputObj) Then
-                With _messageDict2(inputObj)
+            If _parsedRows.ContainsKey(inputObj) Then
+                With _parsedRows(inputObj)
                     If .ContainsKey(language) Then
                         ' Hebrew text comes back with its characters reversed; the marker stays in
                         ' front, unreversed.
@@ -233,8 +232,8 @@ Public Class Translator
     Private Sub ParseAndBuildDictionaryNew(path As String)
         _messageDict.Clear()
         _columnDict.Clear()
-        _messageDict2.Clear()
-        _messageDict3.Clear()
+        _parsedRows.Clear()
+        _rawRows.Clear()
         _supportedLanguages.Clear()
 
         Using source As New System.IO.StreamReader(path)
@@ -251,8 +250,8 @@ Public Class Translator
     Private Sub ParseAndBuildDictionaryNew(content As List(Of String))
         _messageDict.Clear()
         _columnDict.Clear()
-        _messageDict2.Clear()
-        _messageDict3.Clear()
+        _parsedRows.Clear()
+        _rawRows.Clear()
         _supportedLanguages.Clear()
 
         Dim counter As Integer = 0
@@ -319,8 +318,8 @@ Public Class Translator
                                 Dim key As String = strings(0) & "::" & strings(1)
                                 ' For a duplicate context and message the first row wins; later
                                 ' ones are dropped.
-                                If Not _messageDict3.ContainsKey(key) Then
-                                    _messageDict3.Add(key, strings)
+                                If Not _rawRows.ContainsKey(key) Then
+                                    _rawRows.Add(key, strings)
                                 End If
 
                             Catch ex As Exception
