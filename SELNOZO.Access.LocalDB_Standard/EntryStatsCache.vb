@@ -69,18 +69,18 @@ Partial Public Class EntryStatsCache
         For Each eventID As Integer In activeLocalEventIDs
             ' Already initialized events are skipped, so their counts are kept.
             If Not cacheElement.GetEventFullyInitialized(eventID) Then
-                Dim ticketAllCounts As Dictionary(Of Integer, Integer) = _db.GetTicketCountPerEventInAreaChange(cacheElement.AreaChangeID, eventID)
+                Dim ticketsPerArea As Dictionary(Of Integer, Integer) = _db.GetTicketCountPerEventInAreaChange(cacheElement.AreaChangeID, eventID)
 
-                ' Sum of the per-class counts, e.g. {1:120, 2:30} gives 150. Overflows past
+                ' Sum of the per-area counts, e.g. {1:120, 2:30} gives 150. Overflows past
                 ' Int32.MaxValue with OverflowException.
                 Dim ticketCount As Integer = 0
 
-                'Calculate TicketCount from ticketclass counts
-                For Each count As Integer In ticketAllCounts.Values
+                'Calculate TicketCount from the per-area counts
+                For Each count As Integer In ticketsPerArea.Values
                     ticketCount += count
                 Next
 
-                cacheElement.ReInitializeEvent(eventID, ticketCount, ticketAllCounts)
+                cacheElement.ReInitializeEvent(eventID, ticketCount, ticketsPerArea)
             End If
         Next
 

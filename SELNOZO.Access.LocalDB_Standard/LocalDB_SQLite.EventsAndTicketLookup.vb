@@ -541,8 +541,8 @@ Public Class LocalDB_SQLite
     Private Sub Internal_AddAdvancedRuleInfoAndAdditionalData(tl As List(Of LocalTicketInfo))
         If tl Is Nothing OrElse tl.Count = 0 Then Exit Sub
         For Each t As LocalTicketInfo In tl
-            If (t.Flags And 16384) = 16384 Then Internal_AddAdvancedRuleInfo(t)
-            If (t.Flags And 131072) = 131072 Then Internal_AddAdditionalData(t)
+            If (t.Flags And eTicketFlags.Client_ContainsAdvancedRules) = eTicketFlags.Client_ContainsAdvancedRules Then Internal_AddAdvancedRuleInfo(t)
+            If (t.Flags And eTicketFlags.ContainsAdditionalData) = eTicketFlags.ContainsAdditionalData Then Internal_AddAdditionalData(t)
         Next
     End Sub
 

@@ -234,35 +234,36 @@ Partial Public Class LocalDB_SQLite
     End Sub
 
     ''' <summary>
-    ''' Columns 2 and 3 hold lengths. For area 2 the sign selects the source: positive means the
-    ''' blob in column 5 is the data; negative means column 5 holds a 16-byte media Guid whose file
-    ''' is loaded from _mediaPath; zero clears AdditionalData.
+    ''' Columns 2 and 3 hold the lengths of the owner public key (column 4) and the additional
+    ''' data. For the additional data the sign selects the source: positive means the blob in
+    ''' column 5 is the data; negative means column 5 holds a 16-byte media Guid whose file is
+    ''' loaded from _mediaPath; zero clears AdditionalData.
     ''' </summary>
     Private Sub Internal_AddAdditionalData(ByVal ti As LocalTicketInfo)
         If (ti.Flags And TransDef.eTicketFlags.ContainsAdditionalData) <> 0 Then
-            Dim tmpLenArea1 As Integer = 0
-            Dim tmpLenArea2 As Integer = 0
+            Dim ownerPublicKeyLength As Integer = 0
+            Dim additionalDataLength As Integer = 0
             _AdditionalDataByServerTicketID.Transaction = Me.GetCurTrans
             _AdditionalDataByServerTicketID.Parameters("@ServerTicketID").Value = ti.ServerTicketID
-            Using adRulersds As Microsoft.Data.Sqlite.SqliteDataReader = _AdditionalDataByServerTicketID.ExecuteReader
-                If adRulersds.Read = True AndAlso adRulersds.IsDBNull(0) = False Then
-                    tmpLenArea1 = adRulersds.GetInt32(2)
-                    tmpLenArea2 = adRulersds.GetInt32(3)
+            Using adReader As Microsoft.Data.Sqlite.SqliteDataReader = _AdditionalDataByServerTicketID.ExecuteReader
+                If adReader.Read = True AndAlso adReader.IsDBNull(0) = False Then
+                    ownerPublicKeyLength = adReader.GetInt32(2)
+                    additionalDataLength = adReader.GetInt32(3)
                     ' OwnerPublicKey is set only for a positive length. Otherwise the existing
                     ' value stays.
-                    If tmpLenArea1 > 0 Then
-                        Dim tmpByte1(tmpLenArea1 - 1) As Byte
-                        tmpByte1 = adRulersds.GetFieldValue(Of Byte())(4)
+                    If ownerPublicKeyLength > 0 Then
+                        Dim tmpByte1(ownerPublicKeyLength - 1) As Byte
+                        tmpByte1 = adReader.GetFieldValue(Of Byte())(4)
                         ti.OwnerPublicKey = tmpByte1
                     End If
 
-                    If tmpLenArea2 > 0 Then
-                        Dim tmpByte2(tmpLenArea2 - 1) As Byte
-                        tmpByte2 = adRulersds.GetFieldValue(Of Byte())(5)
+                    If additionalDataLength > 0 Then
+                        Dim tmpByte2(additionalDataLength - 1) As Byte
+                        tmpByte2 = adReader.GetFieldValue(Of Byte())(5)
                         ti.AdditionalData = tmpByte2
-                    ElseIf tmpLenArea2 < 0 Then
+                    ElseIf additionalDataLength < 0 Then
                         Dim buff(15) As Byte
-                        buff = adRulersds.GetFieldValue(Of Byte())(5)
+                        buff = adReader.GetFieldValue(Of Byte())(5)
                         ' The Guid constructor needs exactly 16 bytes and throws otherwise.
                         Dim mediaGuid As New Guid(buff)
                         ti.AdditionalData = _MediaHandler.GetBinaryFile(mediaGuid, Me._mediaPath)
@@ -271,7 +272,7 @@ Partial Public Class LocalDB_SQLite
                     End If
                 End If
 
-                adRulersds.Close()
+                adReader.Close()
             End Using
         End If
     End Sub
@@ -374,7 +375,7 @@ Partial Public Class LocalDB_SQLite
                     ' The counter is the in-memory value plus one, so TicketData must hold the
                     ' count as currently stored. A stale ticket would lose entries counted since
                     ' it was read.
-                    _UpdateAdvancedRuleArea1Cmd.Parameters("@EntriesInArea1").Value = CInt(scanData.TicketData.EntriesInArea1 + 1)
+                    _UpdateAdvancedRuleArea1Cmd.Parameters("@EntriesInArea1").Value = scanData.TicketData.EntriesInArea1 + 1
 
                     ' This gets the previous LastEntryArea1UTC, because the update above changes
                     ' only the DB row, not TicketData.
@@ -399,7 +400,7 @@ Partial Public Class LocalDB_SQLite
                     _UpdateAdvancedRuleArea2Cmd.Transaction = Me.GetCurTrans
                     ' Same rules as for area 1: in-memory count plus one, history built from the
                     ' previous entry time, and the first entry kept once set.
-                    _UpdateAdvancedRuleArea2Cmd.Parameters("@EntriesInArea2").Value = CInt(scanData.TicketData.EntriesInArea2 + 1)
+                    _UpdateAdvancedRuleArea2Cmd.Parameters("@EntriesInArea2").Value = scanData.TicketData.EntriesInArea2 + 1
                     _UpdateAdvancedRuleArea2Cmd.Parameters("@EntryHistoryArea2").Value = scanData.TicketData.ScanHistoryArea2.GetRawdataAfterScan(scanData.TicketData.LastEntryArea2UTC)
                     _UpdateAdvancedRuleArea2Cmd.Parameters("@FirstEntryArea2UTC").Value = If(scanData.TicketData.FirstEntryArea2UTC <= _MINPLAUSIBLEDATE, scanDateUTC.Ticks, scanData.TicketData.FirstEntryArea2UTC.Ticks)
                     _UpdateAdvancedRuleArea2Cmd.Parameters("@LocalTicketID").Value = scanData.TicketData.LocalTicketID

@@ -205,8 +205,6 @@ Partial Public Class LocalDB_SQLite
 
                     _CurrentTicketInsertTransaction = _conn.BeginTransaction
                     Try
-                        Dim t3 = GetTickCount()
-
                         For Each tRX In _ADWorkList
                             ' When a priority action such as a scan is waiting, the rows done
                             ' so far are committed, the scan is let through, and a new
@@ -512,27 +510,17 @@ Partial Public Class LocalDB_SQLite
 
         RequestOwnership(eDBContextOwner.Synchronization)
         Try
-            Dim t1 = 0L
-            Dim t2 = 0L
-            Dim tRef = 0L
-            Dim curMax As Long = 0
             ' Only the first event in the list is handled per call.
             Dim localEventID = eventIDList(0)
 
-            t1 = GetTickCount()
             _Deleter_BarcodesCmd.Parameters("@LocalEventID").Value = localEventID
-            ' Each deleter returns a remaining count. If rows remain, the method returns so
-            ' that a later call continues. The stages run in order: barcodes, advanced rules,
-            ' tickets, additional data. Each stage starts only after the previous one reports
-            ' zero remaining.
-            Dim a_remainingTicketCount = CInt(_Deleter_BarcodesCmd.ExecuteScalar)
-            t2 = GetTickCount()
-            tRef = t2 - t1
-            If (tRef) > curMax Then
-                curMax = tRef
-            End If
+            ' Each deleter returns the number of rows its batch deleted. If any were deleted,
+            ' the method returns so that a later call continues. The stages run in order:
+            ' barcodes, advanced rules, tickets, additional data. Each stage starts only after
+            ' the previous one reports zero deleted rows.
+            Dim deletedBarcodeRows = CInt(_Deleter_BarcodesCmd.ExecuteScalar)
 
-            If (a_remainingTicketCount > 0) Then
+            If (deletedBarcodeRows > 0) Then
                 Return
             End If
             ' Waiting between stages lets pending scans run during a long purge. Shutdown ends
@@ -542,16 +530,10 @@ Partial Public Class LocalDB_SQLite
                 Return
             End If
 
-            t1 = GetTickCount()
             _Deleter_AdvancedRulesCmd.Parameters("@LocalEventID").Value = localEventID
-            Dim b_remainingTicketCount = CInt(_Deleter_AdvancedRulesCmd.ExecuteScalar)
-            t2 = GetTickCount()
-            tRef = t2 - t1
-            If (tRef) > curMax Then
-                curMax = tRef
-            End If
+            Dim deletedRuleRows = CInt(_Deleter_AdvancedRulesCmd.ExecuteScalar)
 
-            If (b_remainingTicketCount > 0) Then
+            If (deletedRuleRows > 0) Then
                 Return
             End If
             WaitIfScanIsRunning(eDBContextOwner.Synchronization, "DeleteTickets 3")
@@ -559,16 +541,10 @@ Partial Public Class LocalDB_SQLite
                 Return
             End If
 
-            t1 = GetTickCount()
             _Deleter_TicketsCmd.Parameters("@LocalEventID").Value = localEventID
-            Dim c_remainingTicketCount = CInt(_Deleter_TicketsCmd.ExecuteScalar)
-            t2 = GetTickCount()
-            tRef = t2 - t1
-            If (tRef) > curMax Then
-                curMax = tRef
-            End If
+            Dim deletedTicketRows = CInt(_Deleter_TicketsCmd.ExecuteScalar)
 
-            If (c_remainingTicketCount > 0) Then
+            If (deletedTicketRows > 0) Then
                 Return
             End If
             WaitIfScanIsRunning(eDBContextOwner.Synchronization, "DeleteTickets 4")
@@ -576,14 +552,8 @@ Partial Public Class LocalDB_SQLite
                 Return
             End If
 
-            t1 = GetTickCount()
             _Deleter_AdditionalDataCmd.Parameters("@LocalEventID").Value = localEventID
-            Dim d_remainingTicketCount = CInt(_Deleter_AdditionalDataCmd.ExecuteScalar)
-            t2 = GetTickCount()
-            tRef = t2 - t1
-            If (tRef) > curMax Then
-                curMax = tRef
-            End If
+            _Deleter_AdditionalDataCmd.ExecuteScalar()
         Finally
             GiveBackOwnership(eDBContextOwner.Synchronization)
         End Try

@@ -115,7 +115,7 @@ Partial Public Class LocalDB_SQLite
                             localEventID = lastLocalEventID
                         Else
                             'get new local id
-                            localEventID = GetEventByServerEventId(CType(sElem.EventID, Int32)).LocalEventID
+                            localEventID = GetEventByServerEventId(sElem.EventID).LocalEventID
                             'Could not evaluate corresponding local eventID -> quit
                             If localEventID = 0 Then
                                 Continue For 'Go on with next
@@ -188,7 +188,7 @@ Partial Public Class LocalDB_SQLite
                             ' unless the incoming date is also 0 ticks.
                             Dim haveFlags As Integer = 0
                             Dim haveAreaID As Integer = 0
-                            Dim haveDBTICKETS_ID As Integer = 0
+                            Dim haveLocalTicketID As Integer = 0
 
                             Dim haveAreaChangeID As Integer = 0
                             Dim haveServerTicketUpdateDateUTCTicks As Long = 0
@@ -198,7 +198,7 @@ Partial Public Class LocalDB_SQLite
                             Dim newTicket As Boolean = True
                             Dim ticketUpdateDateChanged As Boolean = False
 
-                            'Get DBTICKETS_ID for server ID - if any, and old flags
+                            'Get the local ticket ID for server ID - if any, and old flags
                             _TicketVolatileDataByServerTicketID_AreaChangeID.Parameters("@ServerTicketID").Value = sElem.TicketID
                             _TicketVolatileDataByServerTicketID_AreaChangeID.Parameters("@AreaChangeID").Value = sElem.AreaChangeID
 
@@ -215,7 +215,7 @@ Partial Public Class LocalDB_SQLite
 
                                     'Row found - assign result 
                                     If Not rdr.IsDBNull(0) Then
-                                        haveDBTICKETS_ID = rdr.GetInt32(0)
+                                        haveLocalTicketID = rdr.GetInt32(0)
                                     End If
 
                                     If Not rdr.IsDBNull(1) Then
@@ -244,7 +244,7 @@ Partial Public Class LocalDB_SQLite
 
                                     ' A found row with a NULL or non-positive ID is still
                                     ' handled as a new ticket and inserted.
-                                    If haveDBTICKETS_ID > 0 Then
+                                    If haveLocalTicketID > 0 Then
                                         'Ok, no new anymore
                                         newTicket = False
                                     End If
@@ -262,7 +262,7 @@ Partial Public Class LocalDB_SQLite
                                 ' check below, which relies on this flag alone to tell whether
                                 ' the incoming element carries rule data. The flag is only
                                 ' ever added here, never cleared.
-                                sElem.Flags = DirectCast((sElem.Flags Or eTicketFlags.Client_ContainsAdvancedRules), lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags)
+                                sElem.Flags = sElem.Flags Or eTicketFlags.Client_ContainsAdvancedRules
                             End If
 
                             'Update/Create the EventStatistics-Cache if needed
@@ -338,7 +338,7 @@ Partial Public Class LocalDB_SQLite
                                     'Ticket got visible/undeleted through SYNC download
                                     If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then 'ENTRY STATS: selnozo app sync, new ticket 
                                         'AREA2?
-                                        cache.AddNewSyncTicket(CType(localEventID, Int32), sElem.CurAreaID)
+                                        cache.AddNewSyncTicket(localEventID, sElem.CurAreaID)
                                     End If
                                 End If
 
@@ -349,7 +349,7 @@ Partial Public Class LocalDB_SQLite
                                     'Ticket got invisible/deleted/.. through SYNC download 
                                     If ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) AndAlso ((haveFlags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) AndAlso Me.EnableEntryStatsCache Then
                                         'AREA2?
-                                        cache.RemoveSyncTicket(CType(localEventID, Int32), haveAreaID)
+                                        cache.RemoveSyncTicket(localEventID, haveAreaID)
                                     End If
                                 End If
 
@@ -357,7 +357,7 @@ Partial Public Class LocalDB_SQLite
                                 ' move the ticket between areas.
                                 If sElem.CurAreaID <> haveAreaID AndAlso Me.EnableEntryStatsCache Then
                                     ' area change through sync
-                                    cache.TicketAreaUpdatedBySync(CType(localEventID, Int32), sElem.TicketID, haveAreaID, sElem.CurAreaID)
+                                    cache.TicketAreaUpdatedBySync(localEventID, sElem.TicketID, haveAreaID, sElem.CurAreaID)
                                 End If
 
                                 'Just big check for definitoin of whether to delete possible advanced rule info from a ticket
@@ -423,7 +423,7 @@ Partial Public Class LocalDB_SQLite
                                 'Update cache concerning "NEW"-state based on SyncInfos
                                 If Me.EnableEntryStatsCache AndAlso ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.FirstInitializationTicket AndAlso (sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) <> lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Cancelled) Then 'ENTRY STATS: selnozo app sync, new ticket 
                                     'AREA2?
-                                    cache.AddNewSyncTicket(CType(localEventID, Int32), sElem.CurAreaID)
+                                    cache.AddNewSyncTicket(localEventID, sElem.CurAreaID)
                                 End If
 
 
@@ -431,7 +431,7 @@ Partial Public Class LocalDB_SQLite
                                 _TicketInsertCmd.ExecuteNonQuery()
 
                                 'and get ID
-                                haveDBTICKETS_ID = CType(_IdentityCmd_TicketInsertTrans.ExecuteScalar, Integer)
+                                haveLocalTicketID = CType(_IdentityCmd_TicketInsertTrans.ExecuteScalar, Integer)
 
                             End If
 
@@ -443,22 +443,22 @@ Partial Public Class LocalDB_SQLite
                                 ' server update timestamp differs from the stored one. An
                                 ' update with an unchanged timestamp leaves the stored
                                 ' barcodes as they are, even if other fields changed.
-                                Internal_InsUpdtBarcodes(sElem, haveDBTICKETS_ID, newTicket, localEventID)
+                                Internal_InsUpdtBarcodes(sElem, haveLocalTicketID, newTicket, localEventID)
                             End If
 
                             'ADVANCED RULES HANDLING
                             If ((sElem.Flags And lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) = lantavel.selnozo.access.TransObjects.TransDef.eTicketFlags.Client_ContainsAdvancedRules) Then
-                                ' For an existing ticket, haveDBTICKETS_ID is the ID read
+                                ' For an existing ticket, haveLocalTicketID is the ID read
                                 ' above. For a new ticket, it is the identity value read right
                                 ' after the insert.
-                                Internal_InsUpdtAdvancedRuleData(sElem, haveDBTICKETS_ID, localEventID)
+                                Internal_InsUpdtAdvancedRuleData(sElem, haveLocalTicketID, localEventID)
                             Else
                                 'Check if there is a need to delete possible advanced rule data 
                                 If needToDeleteAdvancedRuleInfos Then
                                     ' Reached only for an existing ticket whose stored flags
                                     ' had rule data mounted while the incoming flags do not.
                                     ' New tickets never delete rule data.
-                                    Internal_DeleteAdvancedRuleData(haveDBTICKETS_ID)
+                                    Internal_DeleteAdvancedRuleData(haveLocalTicketID)
                                 End If
                             End If
 

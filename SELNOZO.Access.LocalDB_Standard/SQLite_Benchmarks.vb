@@ -79,7 +79,7 @@ Partial Public Class SQLite_Benchmarks
     Private _InDebugMode As Boolean
 
     Private _session As ClientSession
-    Private _SQLiteConnection As LocalDB_SQLite
+    Private _localDB As LocalDB_SQLite
 
     Private _BarcodeList As New List(Of BC_AreaChangeID)
 
@@ -113,8 +113,8 @@ Partial Public Class SQLite_Benchmarks
             _session.Logon(False, Nothing, Nothing, False)
 
             ' Set before InitDB hands the connection to the session.
-            _SQLiteConnection.UseFileSystemForAdditionalData = True
-            _session.InitDB(syncFrontend, _SQLiteConnection, True)
+            _localDB.UseFileSystemForAdditionalData = True
+            _session.InitDB(syncFrontend, _localDB, True)
             _session.GetEntries()
 
         Catch ex As Exception
@@ -206,8 +206,8 @@ Partial Public Class SQLite_Benchmarks
 
     Public Sub ShutdownAndWait()
         ' Does nothing when no connection was set up.
-        If _SQLiteConnection IsNot Nothing Then
-            _SQLiteConnection.ShutdownAndWait(Nothing)
+        If _localDB IsNot Nothing Then
+            _localDB.ShutdownAndWait(Nothing)
         End If
     End Sub
 

@@ -44,8 +44,7 @@ Partial Public MustInherit Class LocalDB_Base
     Protected _CurOwnership As Integer = eDBContextOwner.Unset
 
     ''' <summary>
-    ''' 1000 serves three uses: the result of a scan that passed every check (eScanResult.OK), the
-    ''' seconds-to-milliseconds factor and the cap on ownership wait rounds.
+    ''' The cap on ownership wait rounds.
     ''' </summary>
     Protected Const _MAXSPINS As Integer = 1000
 

@@ -159,7 +159,7 @@ Partial Public MustInherit Class LocalDB_Base
         trO.ClearPayloadList()
 
         Dim TIRX As New TicketInfoRX
-        Dim permissionsToRemove As New List(Of TicketInfoTicketRX)
+        Dim inactivePermissions As New List(Of TicketInfoTicketRX)
         If (resultScanRX.scanFlags And eScanFlags.sharedMedium) = eScanFlags.sharedMedium Then
             For Each sme In sharedMediumElementsRX
                 Dim sr = sme.GetScanRX
@@ -169,13 +169,13 @@ Partial Public MustInherit Class LocalDB_Base
                 ' others, so active permissions come first in the reply. ResultCount still
                 ' counts all of them.
                 If ticket.ScanWouldResultIn = eScanResult.NOKEventNotActivated Then
-                    permissionsToRemove.Add(ticket)
+                    inactivePermissions.Add(ticket)
                 Else
                     trO.addPayLoad(eTransType.TicketInfoTicket, ticket)
                 End If
             Next
-            For Each ptr As TicketInfoTicketRX In permissionsToRemove
-                trO.addPayLoad(eTransType.TicketInfoTicket, ptr)
+            For Each permission As TicketInfoTicketRX In inactivePermissions
+                trO.addPayLoad(eTransType.TicketInfoTicket, permission)
             Next
         Else
             trO.addPayLoad(eTransType.TicketInfoTicket, GetSinglePermissionTicketInfo(resultScanRX, tickets, relayDomainID, areaDict))
@@ -298,7 +298,7 @@ Partial Public MustInherit Class LocalDB_Base
                     '  So we need to store if needed and respond as the local result would be, but reflect the possibility of 
                     '  a communication failure
                     Dim tt As LocalTicketInfo.TicketTerminal = _curScanData.TicketData.GetTicketTerminal(trO.Header.terminalNr)
-                    _curScanData.CommitmentTimeout_ms = ScanCommitTimeout_s * _MAXSPINS
+                    _curScanData.CommitmentTimeout_ms = ScanCommitTimeout_s * 1000
                     ' Counting-mode tickets may have several pending scans at once. For all
                     ' other tickets, an open pending scan with the same ServerTicketID under
                     ' any key in the map rejects this scan.
@@ -374,10 +374,9 @@ Partial Public MustInherit Class LocalDB_Base
             If ScanDataToCommit.ContainsKey(tt) Then
                 Log("Found Ticket " & tt.ServerTicketID & " in ScanDataToCommit")
                 Dim sd As LocalScanData = ScanDataToCommit(tt)
-                sd.ScanResult = _MAXSPINS
-                ' The confirmed scan is recorded with _MAXSPINS, the result of a fully passed
-                ' scan, together with the personalization and green pass data gathered during
-                ' confirmation.
+                sd.ScanResult = eScanResult.OK
+                ' The confirmed scan is recorded as OK, together with the personalization and
+                ' green pass data gathered during confirmation.
                 RegisterScan(sd, 0, instanceName, personalizationBC, personalizationResult, greenPassResult, greenPassData)
                 ScanDataToCommit.Remove(tt)
             Else
@@ -757,11 +756,10 @@ Partial Public MustInherit Class LocalDB_Base
             If scanData.ScanAction = eScanAction.CommitmentNecessary Then
                 'Non-committing scans can never be Pending or OK. We just test if they would work
                 scanData.ScanResult = eScanResult.OKPleaseCommit
-                scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
+                scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * 1000
             Else
-                ' _MAXSPINS is the result this method assigns to a scan that passed every
-                ' local check.
-                scanData.ScanResult = _MAXSPINS
+                ' The scan passed every local check.
+                scanData.ScanResult = eScanResult.OK
             End If
         End If
 
@@ -769,7 +767,7 @@ Partial Public MustInherit Class LocalDB_Base
         ' only after CommitLocalScan.
         If TransDef.scanIsOK(scanData.ScanResult) AndAlso scanData.TicketData.DemandConfirmation Then
             scanData.ScanResult = eScanResult.OKPleaseCommit
-            scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
+            scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * 1000
         End If
         ' Personalization requirement handling
         '
@@ -785,7 +783,7 @@ Partial Public MustInherit Class LocalDB_Base
                 If (scanData.TicketData.PersonalizationStatus And ePersonalizationStatus.PrePersonalized) = 0 OrElse
                     (scanData.TicketData.PersonalizationSettings And ePersonalizationSettings.OnSitePersonalizationMandatoryWhenPrePersonalized) = ePersonalizationSettings.OnSitePersonalizationMandatoryWhenPrePersonalized Then
                     scanData.ScanResult = eScanResult.OKPleaseCommit
-                    scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
+                    scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * 1000
                 End If
 
             End If
@@ -800,7 +798,7 @@ Partial Public MustInherit Class LocalDB_Base
             If (scanData.TicketData.GreenPassStatus And eGreenPassStatus.OnSiteGreenPassed) = 0 OrElse
                 (scanData.TicketData.GreenPassSettings And eGreenPassSettings.ConfirmScan) = eGreenPassSettings.ConfirmScan Then
                 scanData.ScanResult = eScanResult.OKPleaseCommit
-                scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * _MAXSPINS
+                scanData.CommitmentTimeout_ms = _ScanCommitTimeout_s * 1000
             End If
         End If
     End Sub
@@ -866,9 +864,9 @@ Partial Public MustInherit Class LocalDB_Base
         ' result stores none of them.
         For Each element As SharedMediumElementTX In elementsTX
 
-            ' Only elements reported as _MAXSPINS or OKPleaseCommit may be committed; anything
+            ' Only elements reported as OK or OKPleaseCommit may be committed; anything
             ' else means the transmitted and local ticket models differ.
-            If element.SharedMediumElementRX.result <> _MAXSPINS AndAlso element.SharedMediumElementRX.result <> eScanResult.OKPleaseCommit Then
+            If element.SharedMediumElementRX.result <> eScanResult.OK AndAlso element.SharedMediumElementRX.result <> eScanResult.OKPleaseCommit Then
                 Throw New EVACException(EVACException.eErrorCode.SharedMediumScan_cannot_commit_NOK_scans)
             End If
             Dim elementScanTX = element.SharedMediumElementRX.GetScanTX()
@@ -889,7 +887,7 @@ Partial Public MustInherit Class LocalDB_Base
                 sb.Append(CType(element.SharedMediumElementRX.scanFlags, Integer).ToString & " transmitted, " & CType(localScanRX.scanFlags, Integer).ToString & " locally" & vbCrLf)
                 Throw New EVACException(EVACException.eErrorCode.SharedMediumScan_Result_differs, sb.ToString)
             End If
-            element.SharedMediumElementRX.result = _MAXSPINS
+            element.SharedMediumElementRX.result = eScanResult.OK
             scanList.Add(scanData)
         Next
         insertScanList(scanList, instanceName)
@@ -973,7 +971,7 @@ Partial Public MustInherit Class LocalDB_Base
     End Class
 
     ''' <summary>
-    ''' Guard entries are created only for _MAXSPINS uploads with both IDs set and a scan date
+    ''' Guard entries are created only for OK uploads with both IDs set and a scan date
     ''' within the last minute. Ticket data is read before the lock is taken, so the DB read
     ''' does not hold CacheGuardDict.
     ''' </summary>
@@ -982,7 +980,7 @@ Partial Public MustInherit Class LocalDB_Base
         Dim storeList As New List(Of ToStore)
         For Each scan As TransDef.ClientSyncULScanTX In tx
             If scan.ScanDateUTC.AddMinutes(1) > DateTime.UtcNow Then
-                If scan.ServerTicketID > 0 AndAlso scan.AreaChangeID > 0 AndAlso scan.result = _MAXSPINS Then
+                If scan.ServerTicketID > 0 AndAlso scan.AreaChangeID > 0 AndAlso scan.result = eScanResult.OK Then
                     Dim lti = GetTicketInfoByServerTicketIDAndAreaChangeID(0, scan.ServerTicketID, scan.AreaChangeID)
                     Dim k As New GuardKey
                     k.ServerTicketID = scan.ServerTicketID
@@ -1128,12 +1126,6 @@ Partial Public MustInherit Class LocalDB_Base
                 To10msAccuracy(srx.LastEntryArea1UTC) > To10msAccuracy(lti.LastEntryArea1UTC) OrElse
                 To10msAccuracy(srx.LastEntryArea2UTC) > To10msAccuracy(lti.LastEntryArea2UTC) OrElse
                 srx.Flags <> (lti.Flags And Not eTicketFlags.UploadedFromClient) Then
-            Dim t As String = ""
-            If srx.EntriesInArea1 > lti.EntriesInArea1 Then t &= "EntriesInarea1: " & srx.EntriesInArea1 & ", " & lti.EntriesInArea1 & " "
-            If srx.EntriesInArea2 > lti.EntriesInArea2 Then t &= "EntriesInarea2: " & srx.EntriesInArea2 & ", " & lti.EntriesInArea2 & " "
-            If To10msAccuracy(srx.LastEntryArea1UTC) > To10msAccuracy(lti.LastEntryArea1UTC) Then t &= "LastEntryArea1UTC: " & To10msAccuracy(srx.LastEntryArea1UTC) & ", " & To10msAccuracy(lti.LastEntryArea1UTC) & " "
-            If To10msAccuracy(srx.LastEntryArea2UTC) > To10msAccuracy(lti.LastEntryArea2UTC) Then t &= "LastEntryArea2UTC: " & To10msAccuracy(srx.LastEntryArea2UTC) & ", " & To10msAccuracy(lti.LastEntryArea2UTC) & " "
-            If srx.Flags <> (lti.Flags And Not eTicketFlags.UploadedFromClient) Then t &= "Flags: " & srx.Flags & ", " & (lti.Flags And Not eTicketFlags.UploadedFromClient) & " "
             Return True
         End If
         ' Look for Area Specific changes (Second Check)
@@ -1472,12 +1464,12 @@ Partial Public MustInherit Class LocalDB_Base
             Dim le2 As TransDef.ClientSyncDLEventRX = list2(i)
             ' Dates before 2000 are set to Nothing on both sides, so unset dates compare equal
             ' whatever early placeholder they held.
-            If le1.ActiveFromUTC < New DateTime(2000, 1, 1) Then le1.ActiveFromUTC = Nothing
-            If le1.ActiveUntilUTC < New DateTime(2000, 1, 1) Then le1.ActiveUntilUTC = Nothing
-            If le1.EventDateUTC < New DateTime(2000, 1, 1) Then le1.EventDateUTC = Nothing
-            If le2.ActiveFromUTC < New DateTime(2000, 1, 1) Then le2.ActiveFromUTC = Nothing
-            If le2.ActiveUntilUTC < New DateTime(2000, 1, 1) Then le2.ActiveUntilUTC = Nothing
-            If le2.EventDateUTC < New DateTime(2000, 1, 1) Then le2.EventDateUTC = Nothing
+            If le1.ActiveFromUTC < DEFAULTNULLDATE Then le1.ActiveFromUTC = Nothing
+            If le1.ActiveUntilUTC < DEFAULTNULLDATE Then le1.ActiveUntilUTC = Nothing
+            If le1.EventDateUTC < DEFAULTNULLDATE Then le1.EventDateUTC = Nothing
+            If le2.ActiveFromUTC < DEFAULTNULLDATE Then le2.ActiveFromUTC = Nothing
+            If le2.ActiveUntilUTC < DEFAULTNULLDATE Then le2.ActiveUntilUTC = Nothing
+            If le2.EventDateUTC < DEFAULTNULLDATE Then le2.EventDateUTC = Nothing
             list1(i) = le1
             list2(i) = le2
             If list1(i).ServerEventID <> list2(i).ServerEventID Then Return False
@@ -1666,9 +1658,7 @@ Partial Public MustInherit Class LocalDB_Base
     Protected Sub WaitIfScanIsRunning(owner As eDBContextOwner, debugInfo As String)
         If _PriorityDBActionOngoing Then
             TransferOwnershipToScanning(owner)
-            Dim spins As Integer = 0
             While _PriorityDBActionOngoing And Not (_shutDown)
-                spins += 1
                 Threading.Thread.Sleep(100)
             End While
             RequestOwnership(owner)

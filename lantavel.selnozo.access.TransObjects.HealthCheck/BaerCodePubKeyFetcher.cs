@@ -93,7 +93,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
 
                 // c[0] decides the restriction: 1 is vaccination, 2 is Unknown_Or_Implicit, and
                 // other values leave the default.
-                int curveOid = c[0].AsInt32();
+                int credType = c[0].AsInt32();
                 var symkey = c[1].AsBytes(); //AES-256-GCM
                 var ECDSA_x = c[2].AsBytes();
                 var ECDSA_y = c[3].AsBytes();
@@ -102,11 +102,11 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck
                 newKey.SymKey = symkey;
                 newKey.ECDSA_X = ECDSA_x;
                 newKey.ECDSA_Y = ECDSA_y;
-                if (curveOid == 1)
+                if (credType == 1)
                 {
                     newKey.TypeOfProofRestriction = eGreenPassTypeOfProof.Vaccination;
                 }
-                if (curveOid == 2)
+                if (credType == 2)
                 {
                     newKey.TypeOfProofRestriction = eGreenPassTypeOfProof.Unknown_Or_Implicit;
                 }

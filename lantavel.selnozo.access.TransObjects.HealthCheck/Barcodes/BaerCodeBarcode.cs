@@ -81,7 +81,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
             ret.Signature = Convert.ToBase64String(signature);
 
             // extract kid from signer unprotected header
-            item = dictSignerUnProtHeader[(byte)4];
+            item = dictSignerUnProtHeader[(byte)eHeaderParam.KID];
             byte[] kid = item.AsBytes();
             ret.PublicKeyID = Convert.ToBase64String(kid);
 
@@ -144,7 +144,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
             ret.DateOfBirth = Util.DateTimeFromUnixSeconds(iDOB);
 
             // decode certificates list
-            CborItem[] certList = (CborItem[])decryptedCWT[4].AsArray();
+            CborItem[] certList = decryptedCWT[4].AsArray();
             for (int i = 0; i < certList.Length; i++)
             {
                 CborItem[] curCert = certList[i].AsArray();
@@ -237,14 +237,14 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
 
             byte[] bytesProtHeader = CborEncoder.encodeBytes(encProtHeader);
 
-            byte[] hex_signer = new byte[] { 0x40 };
+            byte[] emptyExternalAad = new byte[] { 0x40 };
 
-            byte[] ret = new byte[hex_header.Length + hex_tag0.Length + tag0.Length + bytesProtHeader.Length + hex_signer.Length];
+            byte[] ret = new byte[hex_header.Length + hex_tag0.Length + tag0.Length + bytesProtHeader.Length + emptyExternalAad.Length];
             Buffer.BlockCopy(hex_header, 0, ret, 0, hex_header.Length);
             Buffer.BlockCopy(hex_tag0, 0, ret, hex_header.Length, hex_tag0.Length);
             Buffer.BlockCopy(tag0, 0, ret, hex_header.Length + hex_tag0.Length, tag0.Length);
             Buffer.BlockCopy(bytesProtHeader, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length, bytesProtHeader.Length);
-            Buffer.BlockCopy(hex_signer, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + bytesProtHeader.Length, hex_signer.Length);
+            Buffer.BlockCopy(emptyExternalAad, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + bytesProtHeader.Length, emptyExternalAad.Length);
             return ret;
         }
         /// <summary>

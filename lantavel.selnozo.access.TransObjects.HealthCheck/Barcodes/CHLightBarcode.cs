@@ -351,12 +351,12 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Barcodes
 
         private string ValidatePrefix(string inStr)
         {
-            string prefixRequired = "LT1:";
+            string prefix = "LT1:";
 
             // The "LT1:" prefix is optional. Input without it is passed to Base45 unchanged.
-            if (inStr.StartsWith(prefixRequired))
+            if (inStr.StartsWith(prefix))
             {
-                return inStr.Substring(prefixRequired.Length);
+                return inStr.Substring(prefix.Length);
             }
 
             return inStr;

@@ -39,18 +39,18 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Cbor
             byte[] encSignAlgo = CborEncoder.encodeBytes(signAlgo);
 
             // Empty byte string for the external additional data.
-            byte[] hex_signer = new byte[] { 0x40 };
+            byte[] emptyExternalAad = new byte[] { 0x40 };
 
             byte[] encBytesPayload = CborEncoder.encodeBytes(encPayload);
 
-            byte[] ret = new byte[hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length + hex_signer.Length + encBytesPayload.Length];
+            byte[] ret = new byte[hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length + emptyExternalAad.Length + encBytesPayload.Length];
             Buffer.BlockCopy(hex_header, 0, ret, 0, hex_header.Length);
             Buffer.BlockCopy(hex_tag0, 0, ret, hex_header.Length, hex_tag0.Length);
             Buffer.BlockCopy(tag0, 0, ret, hex_header.Length + hex_tag0.Length, tag0.Length);
             Buffer.BlockCopy(encProtHeader, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length, encProtHeader.Length);
             Buffer.BlockCopy(encSignAlgo, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length, encSignAlgo.Length);
-            Buffer.BlockCopy(hex_signer, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length, hex_signer.Length);
-            Buffer.BlockCopy(encBytesPayload, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length + hex_signer.Length, encBytesPayload.Length);
+            Buffer.BlockCopy(emptyExternalAad, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length, emptyExternalAad.Length);
+            Buffer.BlockCopy(encBytesPayload, 0, ret, hex_header.Length + hex_tag0.Length + tag0.Length + encProtHeader.Length + encSignAlgo.Length + emptyExternalAad.Length, encBytesPayload.Length);
             return ret;
         }
         /// <summary>
@@ -93,12 +93,11 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Cbor
                 // of two INTEGERs.
                 byte[] derSig = PrepareSignature(sig);
                 var pnistP521 = NistNamedCurves.GetByName("P-521");
-                var otherPpnistP521 = new ECDomainParameters(pnistP521.Curve, pnistP521.G, pnistP521.N, pnistP521.H, pnistP521.GetSeed());
-                var gtest = pnistP521.G;
+                var domainParameters = new ECDomainParameters(pnistP521.Curve, pnistP521.G, pnistP521.N, pnistP521.H, pnistP521.GetSeed());
 
                 // Building the point from raw coordinates depends on x and y being on P-521;
                 // otherwise the call throws and the method returns false.
-                ECPublicKeyParameters ecpk = new ECPublicKeyParameters(pnistP521.Curve.CreatePoint(x, y), otherPpnistP521);
+                ECPublicKeyParameters ecpk = new ECPublicKeyParameters(pnistP521.Curve.CreatePoint(x, y), domainParameters);
 
                 ISigner verifier = SignerUtilities.GetSigner("SHA-512withECDSA");
                 verifier.Init(false, ecpk);
@@ -169,7 +168,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Cbor
                         throw new Exception("SubjectDN does not match");
                 }
                 AsymmetricKeyParameter pkey = cert.GetPublicKey();
-                string algoName = signerNameFromParamters(pkey);
+                string algoName = signerNameFromParameters(pkey);
                 if (algoName != null && algoName.Contains("ECDSA"))
                 {
                     sig = PrepareSignature(sig);
@@ -213,7 +212,7 @@ namespace lantavel.selnozo.access.TransObjects.HealthCheck.Cbor
         /// Picks the hash from the curve's field size: 256 to SHA-256, 384 to SHA-384, 521 to
         /// SHA-512. Non-EC keys or other sizes throw, which callers turn into false.
         /// </summary>
-        private static string signerNameFromParamters(ICipherParameters param)
+        private static string signerNameFromParameters(ICipherParameters param)
         {
             if (param is ECKeyParameters eck)
             {
