@@ -36,7 +36,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
         protected override void OnCreate(Bundle savedInstanceState)
         {
-            Android.Util.Log.Info("UnifiedApp", "MainActivity.OnCreate");
+            Android.Util.Log.Info(Constants.APP_TAG, "MainActivity.OnCreate");
             base.OnCreate(savedInstanceState);
 
             Instance = this;
@@ -64,7 +64,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
         public override void OnRequestPermissionsResult(int requestCode, string[] permissions, [GeneratedEnum] Permission[] grantResults)
         {
-            Android.Util.Log.Info("UnifiedApp", "MainActivity.OnRequestPermissionsResult");
+            Android.Util.Log.Info(Constants.APP_TAG, "MainActivity.OnRequestPermissionsResult");
             // Each permission library keeps its own pending requests, so every result is forwarded
             // to both before the base call.
             PermissionsImplementation.Current.OnRequestPermissionsResult(requestCode, permissions, grantResults);
@@ -75,7 +75,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
         internal void SetDisplayOptions()
         {
-            Android.Util.Log.Info("UnifiedApp", "MainActivity.SetDisplayOptions");
+            Android.Util.Log.Info(Constants.APP_TAG, "MainActivity.SetDisplayOptions");
             // The listener calls back into this method whenever the bars reappear, so full-screen
             // is restored after the user reveals them.
             Window.DecorView.SetOnSystemUiVisibilityChangeListener(new SystemUiVisibilityChangeListener(this));
@@ -83,10 +83,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
             // Only API 29 and lower get flags here; on newer versions the decor view is left
             // unchanged.
-            if ((int)Build.VERSION.SdkInt <= (int)BuildVersionCodes.Q)
+            if (Build.VERSION.SdkInt <= BuildVersionCodes.Q)
             {
                 // API 24 and lower only dim the system bars.
-                if ((int)Build.VERSION.SdkInt <= (int)BuildVersionCodes.N)
+                if (Build.VERSION.SdkInt <= BuildVersionCodes.N)
                 {
                     uiOptions |= (int)SystemUiFlags.LowProfile;
                     Window.DecorView.SystemUiVisibility = (StatusBarVisibility)uiOptions;
@@ -115,7 +115,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
             public void OnSystemUiVisibilityChange([GeneratedEnum] StatusBarVisibility visibility)
             {
-                Android.Util.Log.Info("UnifiedApp", "MainActivity.OnSystemUiVisibilityChange");
+                Android.Util.Log.Info(Constants.APP_TAG, "MainActivity.OnSystemUiVisibilityChange");
                 // Zero means no flags are set, so the bars are visible again.
                 if (visibility == 0)
                 {
@@ -131,7 +131,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
         protected override void OnActivityResult(int requestCode, [GeneratedEnum] Result resultCode, Intent data)
         {
-            Android.Util.Log.Info("UnifiedApp", $"MainActivity.OnActivityResult: RequestCode - {requestCode.ToString()}. ResultCode - {resultCode.ToString()}");
+            Android.Util.Log.Info(Constants.APP_TAG, $"MainActivity.OnActivityResult: RequestCode - {requestCode.ToString()}. ResultCode - {resultCode.ToString()}");
 
             // Request code 1 ends the session and restarts the app from the splash screen.
             if (requestCode == 1)
@@ -158,7 +158,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
 
         public override void OnConfigurationChanged(Configuration newConfig)
         {
-            Android.Util.Log.Info("UnifiedApp", $"MainActivity.OnConfigurationChanged");
+            Android.Util.Log.Info(Constants.APP_TAG, $"MainActivity.OnConfigurationChanged");
             base.OnConfigurationChanged(newConfig);
         }
     }

@@ -104,7 +104,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
             var wifiManager = (WifiManager)Android.App.Application.Context.GetSystemService(Context.WifiService);
             _settings = settings;
             // 29 is Android 10; lower versions use the WifiConfiguration path.
-            if ((int)Build.VERSION.SdkInt >= 29)
+            if (Build.VERSION.SdkInt >= BuildVersionCodes.Q)
             {
                 if (_requested)
                 {
@@ -173,10 +173,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid
         /// </summary>
         private void DoWork(object sender, DoWorkEventArgs e)
         {
-            BackgroundWorker helperBW = sender as BackgroundWorker;
+            BackgroundWorker worker = sender as BackgroundWorker;
             for (int i = 1; i <= _timeout; i++)
             {
-                if (helperBW.CancellationPending == true)
+                if (worker.CancellationPending == true)
                 {
                     e.Cancel = true;
                     break;

@@ -9,8 +9,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
     {
         public string Get()
         {
-            var id = Settings.Secure.GetString(Application.Context.ContentResolver, Settings.Secure.AndroidId);
-            return id;
+            return Settings.Secure.GetString(Application.Context.ContentResolver, Settings.Secure.AndroidId);
         }
     }
 }

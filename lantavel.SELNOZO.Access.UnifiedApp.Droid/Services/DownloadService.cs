@@ -3,6 +3,7 @@ using Android.Content;
 using Android.Net;
 using AndroidX.Core.Content;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+using lantavel.SELNOZO.Access.UnifiedApp.Constants;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using System;
 using System.IO;
@@ -33,18 +34,18 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
                 if (versionToInstall < currentVersion)
                 {
-                    Intent intent = Application.Context.PackageManager.GetLaunchIntentForPackage("SELNOZO.Access.mobileclient.downgrader");
+                    Intent intent = Application.Context.PackageManager.GetLaunchIntentForPackage(ConfigConstants.ANDROIDDOWNGRADER);
                     if (intent == null)
                     {
                         throw new Exception("Cannot find Downgrader App (SELNOZO.Access.mobileclient.downgrader). Please make sure it is installed!");
                     }
                     intent.SetFlags(ActivityFlags.NewTask | ActivityFlags.SingleTop);
-                    intent.PutExtra("downloadurl", downloadUrl);
+                    intent.PutExtra(ConfigConstants.DOWNGRADERPARAM, downloadUrl);
                     Application.Context.StartActivity(intent);
                     return;
                 }
 
-                var versionGreaterThanN = (int)OS.Build.VersionCodes.N <= (int)OS.Build.VERSION.SdkInt;
+                var isAtLeastN = OS.Build.VERSION.SdkInt >= OS.BuildVersionCodes.N;
                 // the downloadlocation below is a private directory to this app, to store your file in
                 // so your app has access to it, but not other apps (or the user)
                 // And we also need a path to the apk how its saved on the device
@@ -66,7 +67,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
                     if (File.Exists(file.Path))
                     {
-                        if (versionGreaterThanN)
+                        if (isAtLeastN)
                         {
                             // if we are using android api 24+ then we need to fetch a FileUri using a the support libraries FileProvider
                             // and we also need to add a specific intent flag to let the installer read our file.
@@ -201,11 +202,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
         {
             try
             {
-                var intent = Application.Context.PackageManager.GetLaunchIntentForPackage("SELNOZO.Access.mobileclient.downgrader");
+                var intent = Application.Context.PackageManager.GetLaunchIntentForPackage(ConfigConstants.ANDROIDDOWNGRADER);
 
                 if (intent == null)
                 {
-                    intent = Application.Context.PackageManager.GetLaunchIntentForPackage("SELNOZO.Access.Mobileclient.downgrader");
+                    intent = Application.Context.PackageManager.GetLaunchIntentForPackage(ConfigConstants.ANDROIDDOWNGRADER1);
                 }
                 if (intent == null)
                 {
@@ -213,7 +214,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 }
 
                 intent.SetFlags(ActivityFlags.NewTask | ActivityFlags.SingleTop);
-                intent.PutExtra("downloadurl", downloadUrl);
+                intent.PutExtra(ConfigConstants.DOWNGRADERPARAM, downloadUrl);
                 Application.Context.StartActivity(intent);
             }
             catch (Exception exc)
@@ -225,10 +226,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
         private Android.Net.Uri GetUri(Java.IO.File file)
         {
-            var versionGreaterThanN = (int)OS.Build.VersionCodes.N <= (int)OS.Build.VERSION.SdkInt;
+            var isAtLeastN = OS.Build.VERSION.SdkInt >= OS.BuildVersionCodes.N;
             var context = Application.Context;
             var authority = "SELNOZO.Access.mobileclient.file.provider";
-            if (!versionGreaterThanN)
+            if (!isAtLeastN)
             {
                 return Android.Net.Uri.FromFile(file);
             }
@@ -237,14 +238,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
 
         private Intent GetIntent(Android.Net.Uri fileUri)
         {
-            var versionGreaterThanN = (int)OS.Build.VersionCodes.N <= (int)OS.Build.VERSION.SdkInt;
+            var isAtLeastN = OS.Build.VERSION.SdkInt >= OS.BuildVersionCodes.N;
             // if we are using android api 24+ then we need to fetch a FileUri using a the support libraries FileProvider
             // and we also need to add a specific intent flag to let the installer read our file.
-            var intent = versionGreaterThanN ? new Intent(Intent.ActionInstallPackage, fileUri) : new Intent(Intent.ActionView);
+            var intent = isAtLeastN ? new Intent(Intent.ActionInstallPackage, fileUri) : new Intent(Intent.ActionView);
 
             intent.SetDataAndType(fileUri, "application/vnd.android.package-archive");
             intent.SetFlags(ActivityFlags.NewTask);
-            if (versionGreaterThanN)
+            if (isAtLeastN)
             {
                 intent.AddFlags(ActivityFlags.GrantReadUriPermission);
             }

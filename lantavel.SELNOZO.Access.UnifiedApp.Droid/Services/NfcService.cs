@@ -157,8 +157,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
                 {
                     return tagInfo;
                 }
-                var tagInfoResult = new NfcTagInfo(tag.GetId(), ndefTag != null);
-                return tagInfoResult;
+                return new NfcTagInfo(tag.GetId(), ndefTag != null);
             }
             catch (Exception exc)
             {

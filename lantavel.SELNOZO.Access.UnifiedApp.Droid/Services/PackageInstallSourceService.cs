@@ -14,7 +14,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             try
             {
                 var packageName = Application.Context.PackageName;
-                if ((int)Build.VERSION.SdkInt < 30)
+                if (Build.VERSION.SdkInt < BuildVersionCodes.R)
                 {
                     return Application.Context.PackageManager.GetInstallerPackageName(packageName);
                 }

@@ -65,8 +65,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(CLIENT_KEY))
                 {
-                    var clientKey = Preferences.Get(CLIENT_KEY, DEFAULT_LONG_VALUE);
-                    return clientKey;
+                    return Preferences.Get(CLIENT_KEY, DEFAULT_LONG_VALUE);
                 }
             }
             catch
@@ -81,8 +80,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(ONBOARDING_ALREADY_SHOWN))
                 {
-                    var isIntroFinished = Preferences.Get(ONBOARDING_ALREADY_SHOWN, false);
-                    return isIntroFinished;
+                    return Preferences.Get(ONBOARDING_ALREADY_SHOWN, false);
                 }
             }
             catch
@@ -98,8 +96,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(SELECTED_AREA_CHANGE))
                 {
-                    var selectedAreaChangeName = Preferences.Get(SELECTED_AREA_CHANGE, null);
-                    return selectedAreaChangeName;
+                    return Preferences.Get(SELECTED_AREA_CHANGE, null);
                 }
             }
             catch
@@ -115,8 +112,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(DOUBLE_SCAN_GATE))
                 {
-                    var doubleScanTimeoutValue = Preferences.Get(DOUBLE_SCAN_GATE, DEFAULT_DOUBLE_SCAN_GATE_TIMEOUT_SECONDS);
-                    return doubleScanTimeoutValue;
+                    return Preferences.Get(DOUBLE_SCAN_GATE, DEFAULT_DOUBLE_SCAN_GATE_TIMEOUT_SECONDS);
                 }
             }
             catch
@@ -132,8 +128,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(RESULT_DISPLAY_DURATION))
                 {
-                    var resultDisplayTimeoutValue = Preferences.Get(RESULT_DISPLAY_DURATION, DEFAULT_RESULT_DISPLAY_DURATION);
-                    return resultDisplayTimeoutValue;
+                    return Preferences.Get(RESULT_DISPLAY_DURATION, DEFAULT_RESULT_DISPLAY_DURATION);
                 }
             }
             catch
@@ -149,8 +144,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Services
             {
                 if (Preferences.ContainsKey(ENERGY_SAVING_ENABLED))
                 {
-                    var energySaveEnabled = Preferences.Get(ENERGY_SAVING_ENABLED, false);
-                    return energySaveEnabled;
+                    return Preferences.Get(ENERGY_SAVING_ENABLED, false);
                 }
             }
             catch

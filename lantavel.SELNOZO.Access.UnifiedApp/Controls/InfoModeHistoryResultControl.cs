@@ -29,15 +29,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
         /// exactly.
         /// </summary>
         private object LoadDataTemplate() {
-            // Despite its name, this is the arrow placed between the source and target areas. Its
-            // icon is fixed rather than bound, so it looks the same on every card.
-            var sourceAreaIcon = new FontAwesomeLabel {
+            // The arrow placed between the source and target areas. Its icon is fixed rather than
+            // bound, so it looks the same on every card.
+            var areaArrowIcon = new FontAwesomeLabel {
                 IconColor = (Color)FindTemplateResource("TextLightColor"),
                 FontFamily = (OnPlatform<string>)FindTemplateResource("FontAwesomeSolid"),
                 AutomationId = "ICON_TO",
                 VerticalOptions = LayoutOptions.Center
             };
-            sourceAreaIcon.SetValue(FontAwesomeLabel.IconProperty, "f101");
+            areaArrowIcon.SetValue(FontAwesomeLabel.IconProperty, "f101");
 
             var resultIcon = new FontAwesomeLabel {
                 AutomationId = "ICON_INFO_MODE_SCAN_HISTORY_ITEM_RESULT",
@@ -117,7 +117,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
                         VerticalOptions = LayoutOptions.StartAndExpand,
                         Children = {
                             sourceAreaLabel,
-                            sourceAreaIcon,
+                            areaArrowIcon,
                             targetAreaLabel
                         }
                     },

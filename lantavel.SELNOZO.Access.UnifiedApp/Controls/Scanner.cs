@@ -455,7 +455,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
 
         private Grid CreateMainGrid()
         {
-            var mainGrid = new Grid
+            return new Grid
             {
                 RowSpacing = 0,
                 RowDefinitions = new RowDefinitionCollection
@@ -466,7 +466,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
                     new RowDefinition { Height = GridLength.Auto }
                 }
             };
-            return mainGrid;
         }
 
         private SoftScanButton CreateSoftScanButton()
@@ -948,7 +947,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
             try
             {
                 Singleton<Logger>.Instance.Info($"{nameof(Scanner)}.{nameof(ManualBarcodeEntry)}: launched with sender {sender}");
-                if (!StringExtension.IsNulEmptyAndWhiteSpace(Barcode))
+                if (!StringExtension.IsNullOrEmpty(Barcode))
                 {
                     IBarcodeModel barcodeModel;
                     bool keyboardAttached=false;

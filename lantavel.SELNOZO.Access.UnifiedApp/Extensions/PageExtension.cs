@@ -15,9 +15,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
 		/// LoadConfigPage
 		/// (Re)Loads the login config page
 		/// </summary>
-		internal static void LoadConfigPage(bool forceLoadManualEntry = false, bool openAsModal = false)
+		internal static void LoadConfigPage(bool forceLoadManualEntry = false, bool pushOntoStack = false)
         {
-            if (openAsModal)
+            if (pushOntoStack)
             {
                 try
                 {
@@ -25,13 +25,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
                     // scanner is present. Otherwise the camera view is used.
                     if (forceLoadManualEntry || Singleton<SettingsService>.Instance.IsHardwareScannerAvailable)
                     {
-                        // Despite the name, PushModal pushes onto the navigation stack and does
-                        // not open a modal page.
-                        new ImagerLoginConfigView().PushModal();
+                        new ImagerLoginConfigView().PushPage();
                     }
                     else
                     {
-                        new CameraLoginConfigView().PushModal();
+                        new CameraLoginConfigView().PushPage();
                     }
                 }
                 catch (System.Exception ex)
@@ -42,7 +40,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
                 return;
             }
 
-            // Without the modal option, the chosen view replaces the whole main page inside a new
+            // Without pushOntoStack, the chosen view replaces the whole main page inside a new
             // NavigationPage, so the previous back stack is dropped.
             if (forceLoadManualEntry || Singleton<SettingsService>.Instance.IsHardwareScannerAvailable)
             {
@@ -90,10 +88,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
         }
 
 		/// <summary>
-		/// PushModal
+		/// PushPage
 		/// </summary>
-		/// <param name="page">page to show modal</param>
-		internal static async void PushModal(this Page page)
+		/// <param name="page">page to push onto the navigation stack</param>
+		internal static async void PushPage(this Page page)
         {
             if (MainThread.IsMainThread)
             {

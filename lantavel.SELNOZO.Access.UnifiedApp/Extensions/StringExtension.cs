@@ -11,7 +11,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
         /// <summary>
         /// returns true if string is null or empty
         /// </summary>
-        internal static bool IsNulEmptyAndWhiteSpace(this string stringToCheck)
+        internal static bool IsNullOrEmpty(this string stringToCheck)
         {
             // Only null or "" make this true, because both checks must pass. Whitespace such as "
             // " gives false.
@@ -95,8 +95,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
 			try
 			{
 				// Keeps the first and last characters, so "secret" becomes "s***t".
-				string maskedValue = $"{password[0]}***{password[password.Length - 1]}";
-				return maskedValue;
+				return $"{password[0]}***{password[password.Length - 1]}";
 			}
 			catch
 			{

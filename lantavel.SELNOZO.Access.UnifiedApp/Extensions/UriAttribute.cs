@@ -12,7 +12,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Extensions
         {
             // Accepts only absolute URIs. A null value converts to "", which fails and gives the
             // error.
-            if (!Uri.TryCreate(Convert.ToString(value), UriKind.Absolute, out Uri Result))
+            if (!Uri.TryCreate(Convert.ToString(value), UriKind.Absolute, out _))
             {
                 return new ValidationResult(ErrorMessage);
             }

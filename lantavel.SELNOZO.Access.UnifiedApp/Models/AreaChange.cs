@@ -4,8 +4,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Styles;
 
-using sysTransDef = lantavel.selnozo.access.TransObjects.TransDef;
-using sysClTransDef = lantavel.selnozo.access.TransObjects.ClientSession;
+using ClientSession = lantavel.selnozo.access.TransObjects.ClientSession;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 {
@@ -15,14 +14,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
     /// </summary>
     public class AreaChange : BindableBase
     {
-        private sysClTransDef.AreaChange _sessionAreaChange;
+        private ClientSession.AreaChange _sessionAreaChange;
 
         private bool _isSelected;
         private Xamarin.Forms.Color _selectedFontColor;
         private string _selectedFont;
         private string _selectedIcon;
 
-        public sysClTransDef.AreaChange SessionAreaChange
+        public ClientSession.AreaChange SessionAreaChange
         {
             get { return _sessionAreaChange; }
             set { _sessionAreaChange = value; OnPropertyChanged(nameof(SessionAreaChange)); }
@@ -64,12 +63,12 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             SelectedFont = StylesHelper.GetFontAwesomeDefault();
         }
 
-        public AreaChange(sysClTransDef.AreaChange areaChange, bool isReverted)
+        public AreaChange(ClientSession.AreaChange areaChange, bool isReverted)
         {
             // Copies the fields into a new object, so later edits to the passed instance do not
             // reach this one. MayBeReverted is kept only when isReverted is true and is false
             // otherwise.
-            SessionAreaChange = new sysClTransDef.AreaChange()
+            SessionAreaChange = new ClientSession.AreaChange()
             {
                 AreachangeID = areaChange.AreachangeID,
                 DirectedEntryAreaID = areaChange.DirectedEntryAreaID,

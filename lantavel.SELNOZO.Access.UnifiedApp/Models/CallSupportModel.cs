@@ -93,16 +93,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
             var s_tc = "SelectCountryModel";
             var s_etc = "\t}";
             var s_ref = base.ToString().Replace(s_tc, "").Replace(s_etc, "");
-            var result =  $"CallSupportModel" +
-                          s_ref +
-                          $"\t\tCallSupportModel.Title: '{this.Title}'\r\n" +
-                          $"\t\tHeader: '{this.Header}'\r\n" +
-                          $"\t\tIsCallSupportEnabled: '{this._isCallSupportEnabled}'\r\n" +
-                          $"\t\tReadFaqText: '{this.ReadFaqText}'\r\n" +
-                          $"\t\tCallSupportText: '{this.CallSupportText}'\r\n" +
-                          $"\t\tHtmlSource: '{this._htmlSource}'\r\n" +
-                          s_etc;
-            return result;
+            return $"CallSupportModel" +
+                   s_ref +
+                   $"\t\tCallSupportModel.Title: '{this.Title}'\r\n" +
+                   $"\t\tHeader: '{this.Header}'\r\n" +
+                   $"\t\tIsCallSupportEnabled: '{this._isCallSupportEnabled}'\r\n" +
+                   $"\t\tReadFaqText: '{this.ReadFaqText}'\r\n" +
+                   $"\t\tCallSupportText: '{this.CallSupportText}'\r\n" +
+                   $"\t\tHtmlSource: '{this._htmlSource}'\r\n" +
+                   s_etc;
          }
     }
 }

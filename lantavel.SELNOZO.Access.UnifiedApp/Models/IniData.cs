@@ -1,4 +1,5 @@
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+using lantavel.SELNOZO.Access.UnifiedApp.Constants;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using static lantavel.selnozo.access.TransObjects.ClientSession;
@@ -47,7 +48,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models
 
         public int DoubleScanTrapTime_s { get; set; } = 2;
         public int DoubleScanWarningTimeout_s { get; set; } = 10;
-        public int ScanCommitTimeout_s { get; set; } = 20;
+        public int ScanCommitTimeout_s { get; set; } = ConfigConstants.SCANCOMMITTIMEOUT_S;
         public int FlickerDuration_ms { get; set; } = 100;
         public int ConnectionCheckerTimeout_ms { get; set; } = 1000;
 

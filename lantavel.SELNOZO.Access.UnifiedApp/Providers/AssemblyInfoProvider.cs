@@ -45,8 +45,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Providers
             var assembly = Assembly.GetExecutingAssembly();
             var attributeType = typeof(T);
             // Inherit set to false: only attributes declared on this assembly itself are read.
-            var attribute = Attribute.GetCustomAttribute(assembly, attributeType, false);
-            return attribute;
+            return Attribute.GetCustomAttribute(assembly, attributeType, false);
         }
     }
 }

@@ -64,7 +64,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         /// request with the nonce sent along with it: the key is SHA-256 over the app key and the
         /// nonce. Empty input gives "".
         /// </summary>
-        internal static string GetPdd(string encrypted, int encNonce)
+        internal static string DecryptPersonalData(string encrypted, int encNonce)
         {
             if (string.IsNullOrEmpty(encrypted))
             {

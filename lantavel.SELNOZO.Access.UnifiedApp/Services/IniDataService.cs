@@ -47,7 +47,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
 
     private static IniData _data;
     private static XmlSerializer _serializer;
-    private static readonly string _filename = Path.Combine(ConfigConstants.GLOBAL_PATH, "EvacApp.config");
+    private static readonly string _filename = Path.Combine(ConfigConstants.GLOBAL_PATH, ConfigConstants.FILE_CONFIG);
     private static readonly string _backupFileName = _filename + ".bak";
 
     private static bool _iniExists;
@@ -137,7 +137,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
     {
       // Waits at most 500 ms for the file lock and then throws, so a stuck writer makes the first
       // Data access fail instead of hanging.
-      if (Monitor.TryEnter(_fileLock, 500))
+      if (Monitor.TryEnter(_fileLock, ConfigConstants.LOCK_MAX_WAIT))
       {
         try
         {
@@ -192,7 +192,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         var stream = new MemoryStream(2048);
         _serializer.Serialize(stream, _data);
         var content = stream.ToArray();
-        if (Monitor.TryEnter(_fileLock, 500))
+        if (Monitor.TryEnter(_fileLock, ConfigConstants.LOCK_MAX_WAIT))
         {
           try
           {

@@ -5,6 +5,7 @@ using SELNOZO.Access.LocalDB_Standard;
 using lantavel.selnozo.access.TransObjects;
 using static lantavel.selnozo.access.TransObjects.TransDef;
 
+using lantavel.SELNOZO.Access.UnifiedApp.Constants;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 
 using Xamarin.Essentials;
@@ -94,7 +95,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
       // The server-supplied SystemGUID string is round-tripped through Guid, which normalizes its
       // format and throws if it is malformed.
       var localDB = new LocalDB_SQLite(loginRX.domainID, _clientsettings.UserCredentials.TerminalNo, _clientsettings.LocalDBPath, _clientsettings.LogDelegate,
-                                       new Guid(loginRX.SystemGUID).ToString(), _clientsettings.EntryStatusVisibility != 0, _clientsettings.MediaPath, 174080);
+                                       new Guid(loginRX.SystemGUID).ToString(), _clientsettings.EntryStatusVisibility != eEntryStatsVisibility.None, _clientsettings.MediaPath, ConfigConstants.DB_SPEED_OPTIMIZATION_LEVEL);
       _session.InitDB(SyncFrontendService.Instance, localDB, false);
     }
   }

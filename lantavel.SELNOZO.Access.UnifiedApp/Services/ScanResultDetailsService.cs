@@ -20,14 +20,14 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         /// Overload for raw ticket records: every field is deserialized first, and the result is
         /// always in the two-line layout.
         /// </summary>
-        internal static string GetSeatData(TicketInfoTicketRX sr)
+        internal static string GetSeatData(TicketInfoTicketRX ticketInfo)
         {
             Singleton<Logger>.Instance.Info("ScanResultDetailsService.GetSeatData");
-            var seatInfo = SerDes.deSerStr(sr.TSSeatInfo);
-            var area = SerDes.deSerStr(sr.TSAreaText);
-            var entryText = SerDes.deSerStr(sr.TSEntryText);
-            var row = SerDes.deSerStr(sr.TSRow);
-            var seat = SerDes.deSerStr(sr.TSSeat);
+            var seatInfo = SerDes.deSerStr(ticketInfo.TSSeatInfo);
+            var area = SerDes.deSerStr(ticketInfo.TSAreaText);
+            var entryText = SerDes.deSerStr(ticketInfo.TSEntryText);
+            var row = SerDes.deSerStr(ticketInfo.TSRow);
+            var seat = SerDes.deSerStr(ticketInfo.TSSeat);
 
             return GetSeatDataInTwoLine(seatInfo, area, entryText, row, seat);
         }
@@ -203,8 +203,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         }
 
         /// <summary>
-        /// EncryptionVersion selects the decoding: 0 is plain text, 1 uses GetPdd with the nonce,
-        /// and 3 decrypts one combined string. Any other version, or any exception, yields "".
+        /// EncryptionVersion selects the decoding: 0 is plain text, 1 uses DecryptPersonalData with
+        /// the nonce, and 3 decrypts one combined string. Any other version, or any exception,
+        /// yields "".
         /// </summary>
         private static string GetFullName(CustomerData cd, int encNonce)
         {
@@ -220,8 +221,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                 }
                 else if (cd.EncryptionVersion == 1)
                 {
-                    fullName += CryptoService.GetPdd(cd.FirstName, encNonce);
-                    var lastName = CryptoService.GetPdd(cd.LastName, encNonce);
+                    fullName += CryptoService.DecryptPersonalData(cd.FirstName, encNonce);
+                    var lastName = CryptoService.DecryptPersonalData(cd.LastName, encNonce);
                     fullName += fullName == "" ? lastName : " " + lastName;
                 }
                 else if (cd.EncryptionVersion == 3)

@@ -1,4 +1,5 @@
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+using lantavel.SELNOZO.Access.UnifiedApp.Constants;
 using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.selnozo.access.TransObjects;
 using System;
@@ -50,7 +51,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
                     System.Net.ServicePointManager.UseNagleAlgorithm = false;
                     
                     Singleton<Logger>.Instance.Info("SessionService.PrepareSession : Reading Dictionary");
-                    var dict = _translator.LoadTranslationFile("Translation.txt");
+                    var dict = _translator.LoadTranslationFile(ConfigConstants.TRANSLATIONFILE);
                     Singleton<Logger>.Instance.Info("SessionService.PrepareSession : Ini file read");
                     // Debugger.IsAttached is passed so the session can tell debug runs apart. The
                     // language is read from the settings already loaded at this point.

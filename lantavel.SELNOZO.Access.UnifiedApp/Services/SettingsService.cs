@@ -32,7 +32,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         {
             get
             {
-                return Convert.ToBoolean(Singleton<SettingsService>.Instance.Config.areaSwitchable) &&
+                return Singleton<SettingsService>.Instance.Config.areaSwitchable &&
                        Singleton<SessionService>.Instance.Session.AreasSwitchablePerRight;
             }
         }
@@ -50,15 +50,15 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             {
                 // Bit 2 of EntryStatsVisibility shows the totals and bit 1 shows the percentage.
                 // Statistics are visible if either bit is set.
-                var isTotalsVisible = ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & 2);
-                var isPercentVisible = ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & 1);
+                var isTotalsVisible = ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & (int)TransDef.eEntryStatsVisibility.Totals);
+                var isPercentVisible = ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & (int)TransDef.eEntryStatsVisibility.PercentageOnly);
                 return !isPercentVisible.Equals(0) || !isTotalsVisible.Equals(0);
             }
         }
 
-        internal static bool IsPercentageStatVisible => ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & 1) > 0;
+        internal static bool IsPercentageStatVisible => ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & (int)TransDef.eEntryStatsVisibility.PercentageOnly) > 0;
 
-        internal static bool IsTotalsStatVisible => ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & 2) > 0;
+        internal static bool IsTotalsStatVisible => ((int)Singleton<SettingsService>.Instance.Config.EntryStatsVisibility & (int)TransDef.eEntryStatsVisibility.Totals) > 0;
 
         internal static TransDef.eLanguage Language => Singleton<SettingsService>.Instance.Config.Language;
 
@@ -214,7 +214,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             {
                 // A stored display time of zero means unset, so the result fade-out time is used
                 // instead.
-                return Config.ScanResultsDisplayTime_s == 0 ? (int) Config.ResultFadeout_s : Config.ScanResultsDisplayTime_s;
+                return Config.ScanResultsDisplayTime_s == 0 ? Config.ResultFadeout_s : Config.ScanResultsDisplayTime_s;
             }
             set
             {
@@ -458,17 +458,17 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
             {
                 ClientKind = TransDef.eClientKind.AccessApp,
                 Language = Config.Language,
-                LocalDBPath = Path.Combine(ConfigConstants.GLOBAL_PATH, "LocalDB.sqlite"),
+                LocalDBPath = Path.Combine(ConfigConstants.GLOBAL_PATH, ConfigConstants.LOCAL_DB),
                 ServerUri = GetUri(),
                 SynchronizationMode = Config.syncMode,
-                Timeout_ms = 240000,
+                Timeout_ms = ConfigConstants.CLIENTTIMEOUT_MS,
                 SyncInterval_s = Config.SyncInterval_s,
                 ScanMode = Config.ScanMode,
                 ConnectionCheckTimeout_ms = Config.ConnectionCheckerTimeout_ms,
                 ClientKey = GetOrWriteClientKey(),
                 EntryStatusVisibility = Config.EntryStatsVisibility,
-                MediaPath = Path.Combine(ConfigConstants.GLOBAL_PATH, "Media"),
-                PersistorFilePath = Path.Combine(ConfigConstants.GLOBAL_PATH, "LogonData.config"),
+                MediaPath = Path.Combine(ConfigConstants.GLOBAL_PATH, ConfigConstants.MEDIA_PATH),
+                PersistorFilePath = Path.Combine(ConfigConstants.GLOBAL_PATH, ConfigConstants.FILE_LOGIN_CONFIG),
                 ScanCommitTimeout_s = Config.ScanCommitTimeout_s,
                 ClientVersion = intClientVersion,
                 ClientOSType = GetEClientOSType(),
@@ -679,7 +679,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
 
             // Bit 32 of the terminal flags turns on the NFC reader. When it is clear, a running
             // reader is stopped and dropped.
-            if (((int)TerminalConfigFlags & 32) <= 0)
+            if (((int)TerminalConfigFlags & (int)eTerminalConfigFlags.EnableNFCReader) <= 0)
             {
                 SessionService.NfcService?.StopListening();
                 SessionService.NfcService = null;
@@ -726,7 +726,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
         {
             try
             {
-                var appVersion = AppInfo.Version;
                 var major = StringExtension.AddZeroPrefixToVersion(AppInfo.Version.Major, 2);
                 var minor = StringExtension.AddZeroPrefixToVersion(AppInfo.Version.Minor, 2);
                 var build = StringExtension.AddZeroPrefixToVersion(AppInfo.Version.Build, 2);

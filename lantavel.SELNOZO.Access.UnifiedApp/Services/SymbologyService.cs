@@ -74,9 +74,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Services
 
             // Every session setting is taken as enabled; only the type and length limits are
             // carried over.
-            foreach (var synology in Singleton<SessionService>.Instance.Session.SymbologySettings)
+            foreach (var symbology in Singleton<SessionService>.Instance.Session.SymbologySettings)
             {
-                symbologies.Add(new SymbologyInfo((int)synology.Symbology, synology.minLength, synology.maxLength, true));
+                symbologies.Add(new SymbologyInfo((int)symbology.Symbology, symbology.minLength, symbology.maxLength, true));
             }
 
             // No fallback here: with no session settings the result is an empty array.

@@ -166,13 +166,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Styles
             var retVal = string.Empty;
             // Every entry is checked without breaking out early, so when two entries match, the
             // last one wins.
-            foreach (var sinOn in onPlatform.Platforms)
+            foreach (var platformEntry in onPlatform.Platforms)
             {
                 // Only the first platform name listed in each entry is compared with
                 // Device.RuntimePlatform.
-                if (sinOn.Platform[0] == Device.RuntimePlatform)
+                if (platformEntry.Platform[0] == Device.RuntimePlatform)
                 {
-                    retVal = sinOn.Value as string;
+                    retVal = platformEntry.Value as string;
                 }
             }
 

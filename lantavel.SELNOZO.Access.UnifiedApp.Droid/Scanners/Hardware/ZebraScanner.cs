@@ -792,7 +792,6 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Droid.Scanners.Hardware
             try
             {
                 _curScannerStatus = e.P0;
-                StatusData statusData = e.P0;
                 StatusData.ScannerStates state = e.P0.State;
 
                 switch (state)

@@ -75,12 +75,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
 
         private void OnLogon()
         {
-            var valres = Model.GetValidationResult();
+            var validationResults = Model.GetValidationResult();
 
-            if (!valres.Any())
+            if (!validationResults.Any())
             {
-                var cancelBtn = "Cancel".Translate();
-
                 var yes = "Yes".Translate();
                 var no = "No".Translate();
 
@@ -91,7 +89,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
             {
                 var messages = Environment.NewLine;
 
-                valres.ForEach(x => { messages += $"{x.ErrorMessage.Translate()}{Environment.NewLine}{Environment.NewLine}"; });
+                validationResults.ForEach(x => { messages += $"{x.ErrorMessage.Translate()}{Environment.NewLine}{Environment.NewLine}"; });
 
                 MessageBoxService.DisplayMessageResult(
                     OnErrorDismissed,

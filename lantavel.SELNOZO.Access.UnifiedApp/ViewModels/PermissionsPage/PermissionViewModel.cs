@@ -9,6 +9,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models.Base;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using lantavel.SELNOZO.Access.UnifiedApp.Abstractions;
+using lantavel.SELNOZO.Access.UnifiedApp.Constants;
 using lantavel.SELNOZO.Access.UnifiedApp.Controls;
 using lantavel.SELNOZO.Access.UnifiedApp.Extensions;
 using lantavel.SELNOZO.Access.UnifiedApp.Views.LoadingPage;
@@ -49,7 +50,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.PermissionsPage
                 Singleton<Logger>.Instance.Info("PermissionViewModel.BuildDictList : launched");
                 // Each line is tab-separated; a "Context" row lists language codes per column and
                 // "Permissions" rows hold key then texts in the same column order.
-                foreach (string textLine in DependencyService.Get<ITranslationFileService>(DependencyFetchTarget.NewInstance).LoadTranslationFile("Translation.txt"))
+                foreach (string textLine in DependencyService.Get<ITranslationFileService>(DependencyFetchTarget.NewInstance).LoadTranslationFile(ConfigConstants.TRANSLATIONFILE))
                 {
                     if (string.IsNullOrEmpty(textLine))
                     {

@@ -392,9 +392,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 var title = "Info".Translate();
                 var message = ((EVACException)ex).errorCode.Translate();
                 var supportMessage = "PasswordChangeNeeded".Translate();
-                var loginMessage = ((EVACException)ex).errorCode.Translate();
                 var errorCode = (int)((EVACException)ex).errorCode;
-                if (errorCode == 14044)
+                if (errorCode == (int)EVACException.eErrorCode.Terminal_In_Use_Please_Relogon)
                 {
                     // The session is shut down before the dialog opens. Confirming the dialog
                     // replaces the main page with a loading view.
@@ -403,7 +402,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                             Application.Current.MainPage = new LoadingView(true)
                         , title, message, null); //user should not press CANCEL anyway
                 }
-                else if (errorCode == 12004)
+                else if (errorCode == (int)EVACException.eErrorCode.Please_change_password)
                 {
                     Singleton<SessionService>.Instance.Session.Shutdown(null, null);
                     // Confirming the dialog opens the error page built from this exception. The

@@ -304,9 +304,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
                 var page = new InfoModeResultsView();
                 var localTicketInfo = Singleton<SessionService>.Instance.Session.GetTicketInfoAndNonce(barcode);
 
-                // Push the modal
+                // Push the info mode results page onto the navigation stack
                 if (Application.Current.MainPage.Navigation.NavigationStack[Application.Current.MainPage.Navigation.NavigationStack.Count - 1].GetType() != page.GetType())
-                    page.PushModal();
+                    page.PushPage();
 
                 // Send TicketInfoID to the ViewModel
                 InfoModeResultViewModel.SetData?.Invoke(barcode, localTicketInfo);

@@ -140,11 +140,11 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                         var page = content as ContentPage;
 
                         var navigation = Application.Current.MainPage.Navigation;
-                        var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
+                        var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
 
                         // Skips the push when the top page already has the same type, so a double
                         // tap does not stack two copies.
-                        if (stackType.GetType() != page.GetType())
+                        if (topPage.GetType() != page.GetType())
                         {
                             await navigation.PushAsync(page, false);
                         }
@@ -172,8 +172,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
             var newPage = new FaqView();
             var navigation = Application.Current.MainPage.Navigation;
             // The last entry of NavigationStack is the page currently on top.
-            var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
-            if (stackType.GetType() != newPage.GetType())
+            var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
+            if (topPage.GetType() != newPage.GetType())
             {
                 await navigation.PushAsync(newPage, false);
             }
@@ -183,8 +183,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
         {
             var newPage = new TourView();
             var navigation = Application.Current.MainPage.Navigation;
-            var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
-            if (stackType.GetType() != newPage.GetType())
+            var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
+            if (topPage.GetType() != newPage.GetType())
             {
                 await navigation.PushAsync(newPage, false);
             }
@@ -217,8 +217,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
         {
             var newPage = new ChooseCountryView();
             var navigation = Application.Current.MainPage.Navigation;
-            var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1]; 
-            if (stackType.GetType() != newPage.GetType())
+            var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1]; 
+            if (topPage.GetType() != newPage.GetType())
             {
                 await navigation.PushAsync(newPage);
             }

@@ -105,9 +105,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                         var page = content as ContentPage;
 
                         var navigation = Application.Current.MainPage.Navigation;
-                        var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
+                        var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
 
-                        if (stackType.GetType() != page.GetType())
+                        if (topPage.GetType() != page.GetType())
                         {
                             await navigation.PushAsync(page);
                         }

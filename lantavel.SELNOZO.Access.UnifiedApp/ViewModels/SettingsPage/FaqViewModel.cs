@@ -129,9 +129,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
 
                     var page = content as ContentPage;
 
-                    var stackType = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
+                    var topPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1];
 
-                    if (stackType.GetType() != page.GetType())
+                    if (topPage.GetType() != page.GetType())
                     {
                         await navigation.PushAsync(page, false);
                     }
@@ -140,8 +140,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                 }
 
                 var newPage = new FaqItemView(parameter, answer);
-                var stackType2 = navigation.NavigationStack[navigation.NavigationStack.Count - 1]; 
-                if (stackType2.GetType() != newPage.GetType())
+                var currentTopPage = navigation.NavigationStack[navigation.NavigationStack.Count - 1]; 
+                if (currentTopPage.GetType() != newPage.GetType())
                 {
                     await navigation.PushAsync(newPage);
                 }

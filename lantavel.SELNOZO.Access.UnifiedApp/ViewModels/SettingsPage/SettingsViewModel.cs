@@ -240,7 +240,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
 
         private static void GotToConfigPage()
         {
-            PageExtension.LoadConfigPage(forceLoadManualEntry: false, openAsModal: false);
+            PageExtension.LoadConfigPage(forceLoadManualEntry: false, pushOntoStack: false);
         }
 
         //chbx_settings_power_saving_mode_tapped

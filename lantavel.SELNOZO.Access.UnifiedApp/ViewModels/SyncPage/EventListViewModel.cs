@@ -63,7 +63,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SyncPage
                 {
                     // Event times are stored in UTC and shown in device local time.
                     DateTime t = eventData.EventDateUTC.ToLocalTime();
-                    string monthname2 =
+                    string monthName =
                         CultureInfo.CurrentCulture.DateTimeFormat.GetAbbreviatedMonthName(t.Month);
                     // Hours and minutes are zero-padded, so 9:05 shows as "09:05".
                     string hourString =
@@ -78,7 +78,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SyncPage
                         EventTitle = eventData.EventTitle,
                         EventDayLocal = t.Day.ToString(),
                         EventMonthYearLocal =
-                            string.Format("{0} {1}", monthname2, (object) t.Year),
+                            string.Format("{0} {1}", monthName, t.Year),
                         EventTimeLocal = hourString + ":" + minuteString,
                         EventStatusColor =
                             eventData.EventIsActive ? Color.Green : Color.Red

@@ -10,7 +10,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models.TicketEnrichments;
 using lantavel.SELNOZO.Access.UnifiedApp.Styles;
 using lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage;
 using Xamarin.Forms;
-using TransEvents = lantavel.selnozo.access.TransObjects.ClientSession;
+using ClientSession = lantavel.selnozo.access.TransObjects.ClientSession;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 {
@@ -203,7 +203,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// has already decided the state, so the caller then skips the ticket settings. Without
         /// instant validation, it asks for the ticket.
         /// </summary>
-        protected virtual bool DomainSettingsApplied(TransEvents.ScanResult scanResult, BarcodeType barcodeType)
+        protected virtual bool DomainSettingsApplied(ClientSession.ScanResult scanResult, BarcodeType barcodeType)
         {
             try
             {
@@ -282,7 +282,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// is required and missing, checks it if it is present, and otherwise resets. A null ticket
         /// result leaves everything unchanged.
         /// </summary>
-        protected void ApplyTicketSettings(TransEvents.ScanResult scanResult)
+        protected void ApplyTicketSettings(ClientSession.ScanResult scanResult)
         {
             try
             {
@@ -397,7 +397,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// The order matters here. The type filter comes first, then parsing, then domain or
         /// instant validation when there is no ticket, and finally the ticket settings.
         /// </summary>
-        public virtual void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
+        public virtual void ParseBarcode(ClientSession.ScanResult scanResult, string barcode, BarcodeType barcodeType)
         {
             try
             {

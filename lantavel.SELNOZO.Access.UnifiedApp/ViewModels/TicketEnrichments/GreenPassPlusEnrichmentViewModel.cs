@@ -5,7 +5,7 @@ using lantavel.SELNOZO.Access.UnifiedApp.Models;
 using lantavel.SELNOZO.Access.UnifiedApp.Models.Enums;
 using lantavel.SELNOZO.Access.UnifiedApp.Services;
 using Xamarin.Forms;
-using TransEvents = lantavel.selnozo.access.TransObjects.ClientSession;
+using ClientSession = lantavel.selnozo.access.TransObjects.ClientSession;
 
 namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 {
@@ -24,7 +24,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
         /// Unlike the base class, this never uses the domain or instant validation path. It always
         /// goes on to the ticket settings, which do nothing when there is no ticket result.
         /// </summary>
-        public override void ParseBarcode(TransEvents.ScanResult scanResult, string barcode, BarcodeType barcodeType)
+        public override void ParseBarcode(ClientSession.ScanResult scanResult, string barcode, BarcodeType barcodeType)
         {
             try
             {

@@ -52,13 +52,13 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.TicketEnrichments
 			if (barcodeType == BarcodeType.Ticket || barcodeType == EnrichmentType)
 				return false;
 			// Both lookups use the list of required enrichments held by TicketEnrichmentViewModel.
-			var req = TicketEnrichmentViewModel.RequredEnrichments.Contains(EnrichmentType);
-			var req2 = TicketEnrichmentViewModel.RequredEnrichments.Contains(barcodeType);
+			var isOwnTypeRequired = TicketEnrichmentViewModel.RequredEnrichments.Contains(EnrichmentType);
+			var isScannedTypeRequired = TicketEnrichmentViewModel.RequredEnrichments.Contains(barcodeType);
 
 			// The warning is shown only when this enrichment is required and the scanned type is
 			// not. A foreign barcode that is itself a required enrichment belongs to another
 			// enrichment, so no warning is shown here.
-			if (req && !req2)
+			if (isOwnTypeRequired && !isScannedTypeRequired)
 			{
 				ShowEnrichmentWrong();
 				return true;

@@ -119,7 +119,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Views.Base
 
 		public object ReturnCommandParameter
 		{
-			get { return (object)GetValue(ReturnCommandParameterProperty); }
+			get { return GetValue(ReturnCommandParameterProperty); }
 			set { SetValue(ReturnCommandParameterProperty, value); }
 		}
 
