@@ -45,8 +45,8 @@ Partial Public MustInherit Class LocalDB_Base
         ' Cleared first so that a thread looping in WaitIfScanIsRunning stops waiting for a
         ' priority action that will not finish.
         _PriorityDBActionOngoing = False
-        ' Once Shutdown is set, waiting ownership requests return False and the
-        ' WaitIfScanIsRunning loop ends.
+        ' Once Shutdown is set, the other contexts' waiting ownership requests return False and
+        ' the WaitIfScanIsRunning loop ends. The System request below still waits for the owner.
         Me.Shutdown = True
         Try
             RequestOwnershipForShutdown(shutDownInProgressCallback)
@@ -299,23 +299,27 @@ Partial Public MustInherit Class LocalDB_Base
                     '  a communication failure
                     Dim tt As LocalTicketInfo.TicketTerminal = _curScanData.TicketData.GetTicketTerminal(trO.Header.terminalNr)
                     _curScanData.CommitmentTimeout_ms = ScanCommitTimeout_s * 1000
-                    ' Counting-mode tickets may have several pending scans at once. For all
-                    ' other tickets, an open pending scan with the same ServerTicketID under
-                    ' any key in the map rejects this scan.
-                    If _curScanData.TicketData.IsCountingModeTicket = False AndAlso ScanAlreadyPending(tt) Then
-                        Throw New EVACException(EVACException.eErrorCode.Scan_inbetween_please_repeat)
-                    End If
-                    If insertScanRecord Then
-                        ' A deep copy is stored because _curScanData is renewed on every scan
-                        ' of this instance, and the pending entry must keep this scan's state
-                        ' until CommitLocalScan or CancelLocalScan. A second pending scan with
-                        ' the same ticket-terminal key replaces the first.
-                        ScanDataToCommit(tt) = _curScanData.DeepCopy
-                        ' Set after the copy is taken, so the stored pending entry does not
-                        ' carry this ServerScanID.
-                        _curScanData.ServerScanID = _curScanData.TicketData.ServerTicketID
-                        Log("Added Ticket " & _curScanData.TicketData.ServerTicketID & " to ScanDataToCommit")
-                    End If
+                    ' The check and the add happen under the map's lock, which every reader of the
+                    ' map takes, so two scans cannot both pass or write it at once.
+                    SyncLock ScanDataToCommit
+                        ' Counting-mode tickets may have several pending scans at once. For all
+                        ' other tickets, an open pending scan with the same ServerTicketID under
+                        ' any key in the map rejects this scan.
+                        If _curScanData.TicketData.IsCountingModeTicket = False AndAlso ScanAlreadyPending(tt) Then
+                            Throw New EVACException(EVACException.eErrorCode.Scan_inbetween_please_repeat)
+                        End If
+                        If insertScanRecord Then
+                            ' A deep copy is stored because _curScanData is renewed on every scan
+                            ' of this instance, and the pending entry must keep this scan's state
+                            ' until CommitLocalScan or CancelLocalScan. A second pending scan with
+                            ' the same ticket-terminal key replaces the first.
+                            ScanDataToCommit(tt) = _curScanData.DeepCopy
+                            ' Set after the copy is taken, so the stored pending entry does not
+                            ' carry this ServerScanID.
+                            _curScanData.ServerScanID = _curScanData.TicketData.ServerTicketID
+                            Log("Added Ticket " & _curScanData.TicketData.ServerTicketID & " to ScanDataToCommit")
+                        End If
+                    End SyncLock
                 Else
                     If _curScanData.ScanResult = eScanResult.NOKBarcodeNotFound Then
                         ' A signature-verified barcode that matched no ticket data is reported
@@ -1707,7 +1711,7 @@ Partial Public MustInherit Class LocalDB_Base
         ' 0. Every successful request must be paired with a GiveBackOwnership in a Finally
         ' block. Otherwise later requests keep spinning until they reach _MAXSPINS.
         While Interlocked.CompareExchange(_CurOwnership, context, 0) <> 0
-            If _shutDown Then
+            If _shutDown AndAlso context <> eDBContextOwner.System Then
                 Return False
             End If
             If context = eDBContextOwner.Scanning Then

@@ -192,8 +192,8 @@
     End Property
 
     ''' <summary>
-    ''' DS_PK and DS_AK are cloned with ToArray so the copy does not share key bytes. Both must be
-    ''' non-null, because ToArray throws on Nothing. TSItem_ClientOnly is assigned as is.
+    ''' DS_PK and DS_AK are cloned with ToArray so the copy does not share key bytes; a key never
+    ''' set stays Nothing. TSItem_ClientOnly is assigned as is.
     ''' </summary>
     Function DeepCopy() As DomainTSLinkItem
         Return New DomainTSLinkItem With {
@@ -216,8 +216,8 @@
             .Id = Id,
             .Nr = Nr,
             .UpdateDateUTC = UpdateDateUTC,
-            .DS_PK = DS_PK.ToArray(),
-            .DS_AK = DS_AK.ToArray(),
+            .DS_PK = DS_PK?.ToArray(),
+            .DS_AK = DS_AK?.ToArray(),
             .EvacWFKey = EvacWFKey,
             .EvacWFPIN = EvacWFPIN
         }

@@ -21,22 +21,24 @@ Public Class PersonalizationHelper
     Shared _LastPEM As String = ""
     Shared _RSALock As New Object()
     Private Shared Function GetRSA(publicKeyPEM As String) As System.Security.Cryptography.RSACryptoServiceProvider
+        Dim cachedProvider As System.Security.Cryptography.RSACryptoServiceProvider
         SyncLock _RSALock
             ' A changed PEM drops the cached provider so that the block below imports the new key.
             If _LastPEM <> publicKeyPEM Then
                 _RSAProvider = Nothing
             End If
+            cachedProvider = _RSAProvider
         End SyncLock
-        ' Fast path without the lock once a provider for the current PEM exists.
-        If _RSAProvider IsNot Nothing Then Return _RSAProvider
+        ' Fast path without a second lock once a provider for this PEM exists.
+        If cachedProvider IsNot Nothing Then Return cachedProvider
         SyncLock _RSALock
-            ' Checked again inside the lock because another thread may have imported the key
-            ' meanwhile.
-            If _RSAProvider IsNot Nothing Then Return _RSAProvider
+            ' Checked again inside the lock because another thread may have imported a key
+            ' meanwhile, this one or another.
+            If _RSAProvider IsNot Nothing AndAlso _LastPEM = publicKeyPEM Then Return _RSAProvider
             _RSAProvider = Crypt2018.PEMConverter.ImportPKCS8PublicPEM(publicKeyPEM)
             _LastPEM = publicKeyPEM
+            Return _RSAProvider
         End SyncLock
-        Return _RSAProvider
     End Function
 
     ''' <summary>
@@ -151,7 +153,7 @@ Public Class PersonalizationHelper
             If Not jsonString.StartsWith("{") OrElse Not jsonString.EndsWith("}") Then
                 Return False
             End If
-            ' A non-empty "vid" string field is the only criterion for a personalisation barcode.
+            ' A non-empty "vid" field is the only criterion for a personalisation barcode.
             Dim vID As String = GetJSONField(jsonString, "vid")
             If Not String.IsNullOrEmpty(vID) Then
                 Return True
@@ -311,6 +313,12 @@ Public Class PersonalizationHelper
             ' Example: in "m":"x", valuePos is 2 and the value's opening quote is at 4.
             Dim valuePos As Integer = startPos + fieldName.Length + 1
             Dim startQPos As Integer = fullString.IndexOf("""", valuePos + 1)
+            ' A value without quotes (a number or null) ends at the next comma or closing brace.
+            Dim stopVPos As Integer = fullString.IndexOfAny({","c, "}"c}, valuePos + 1)
+            If stopVPos <> -1 AndAlso (startQPos = -1 OrElse stopVPos < startQPos) Then
+                Dim plainValue As String = fullString.Substring(valuePos + 2, stopVPos - valuePos - 2).Trim
+                Return If(plainValue = "null", "", plainValue)
+            End If
             If startQPos = -1 Then
                 Return ""
             End If

@@ -390,11 +390,12 @@ Partial Public Class TransDef
 
                 Dim scans = CInt(intervalDiff)
                 Dim count As Integer
-                ' Sums RawData from index intervalDiff up to IntervalLength inclusive. With
-                ' IntervalLength 10 and a last entry 4 units ago, the count is RawData(4) through
-                ' RawData(10). IntervalLength must stay at or below 99, because RawData holds 100
-                ' buckets.
-                For t = scans To Me.IntervalLength
+                ' RawData(0) is the last entry's interval, so the window up to now holds RawData(0)
+                ' through RawData(IntervalLength - intervalDiff), as GetRawdataAfterScan shifts them.
+                ' With IntervalLength 10 and a last entry 4 units ago, the count is RawData(0)
+                ' through RawData(6). IntervalLength must stay at or below 99, because RawData
+                ' holds 100 buckets.
+                For t = 0 To Me.IntervalLength - scans
                     count += Me.RawData(t)
                 Next
                 Return count

@@ -63,6 +63,10 @@ namespace CSTests
             Assert.Contains("(network: connected to Wifi GateNet)", output);
             Assert.Single(System.Text.RegularExpressions.Regex.Matches(output, "Save the login data\\?"));
             Assert.Contains("2 events synchronized", After(output, "tap Yes"));
+
+            // A plain Wi-Fi code scanned again on the same page tries the logon again.
+            output = _d.Run(FirstStart + "scan WIFI:S:GateNet;T:nopass;P:;;\ntap OK\nscan WIFI:S:GateNet;T:nopass;P:;;\ntap OK", "--fresh --wifi GateNet", "wifi2");
+            Assert.Contains("Please enter the user name", After(output, "scan WIFI:S:GateNet;T:nopass;P:;;", 2));
         }
 
         [Fact]

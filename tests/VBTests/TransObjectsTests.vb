@@ -131,6 +131,24 @@ Public Class TransObjectsTests
     End Sub
 
     <Fact>
+    Public Sub ScanHistory_ScansOfTheLastEntryStillInTheWindow_CountAgainstTheLimit()
+        Dim raw(99) As Byte
+        raw(0) = 2
+        Dim history As New TransDef.ClientSyncDLTicketRX_164.ScansPerInterval(5, 2, raw, TransDef.eScanIntervalUnit.h)
+
+        Assert.True(history.ScanWouldExceedMaxScansPerInterval(DateTime.UtcNow.AddHours(-3)))
+    End Sub
+
+    <Fact>
+    Public Sub PersonalizationBarcode_NumberAndNullValues_AreReadAsTheirOwnFields()
+        Dim pd As PersonalData = PersonalizationHelper.ParsePersonalizationBarcode("{""vid"":""V-17"",""z"":8000,""m"":null,""n"":""Jo"",""sn"":""Weber""}")
+
+        Assert.Equal("8000", pd.ZIP)
+        Assert.Equal("", pd.EMail)
+        Assert.Equal("Jo", pd.FirstName)
+    End Sub
+
+    <Fact>
     Public Sub PhoneSignature_IsCheckedAsSha1RsaWithThePemKey()
         Using rsa As RSA = RSA.Create(2048)
             Dim pem As String = rsa.ExportSubjectPublicKeyInfoPem()

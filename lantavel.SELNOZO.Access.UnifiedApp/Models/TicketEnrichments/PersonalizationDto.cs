@@ -114,8 +114,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Models.TicketEnrichments
         public bool IsPhoneSignatureNecessary { get { return _isPhoneSignatureNecessary; } set { _isPhoneSignatureNecessary = value; OnPropertyChanged("IsPhoneSignatureNecessary"); } }
 
         /// <summary>
-        /// An empty error value is replaced by the translated "missing" text for that field, so
-        /// setting an empty string still shows an error. Example: "" becomes "First name Missing".
+        /// A null error value is replaced by the translated "missing" text for that field, and an
+        /// empty string clears the error. Example: null becomes "First name Missing".
         /// </summary>
         public string FirstNameError { get { return _firstNameError; } set { _firstNameError = value.EmptyOrValue(FirstNameMissing); OnPropertyChanged("FirstNameError"); } }
         public string LastNameError { get { return _lastNameError; } set { _lastNameError = value.EmptyOrValue(LastNameMissing); OnPropertyChanged("LastNameError"); } }

@@ -234,6 +234,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
                             config.DecryptedWifiPassword,
                             (eWIFIAuthType)Enum.Parse(typeof(eWIFIAuthType), config.WIFIAuthType.ToString())
                         );
+                        // The handler leaves after each attempt's logon, so it is subscribed again.
+                        _wifiSettings.OnStateChanged -= WiFiConnectionStateChanged;
+                        _wifiSettings.OnStateChanged += WiFiConnectionStateChanged;
                         _wifiSettings.SetAndConnectWifi(wifiNetworkSettings);
                     }
                     else
@@ -392,6 +395,9 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
             {
                 var wifiNetworkSettings = new WiFiNetworkSettingsModel(networkName, password,
                     (eWIFIAuthType)Enum.Parse(typeof(eWIFIAuthType), networkType));
+                // The handler leaves after each attempt's logon, so it is subscribed again.
+                _wifiSettings.OnStateChanged -= WiFiConnectionStateChanged;
+                _wifiSettings.OnStateChanged += WiFiConnectionStateChanged;
                 _wifiSettings.SetAndConnectWifi(wifiNetworkSettings);
             }
             else
@@ -415,7 +421,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.LoginConfigPage
                                     WiFiNetworkState.TimedOut)) > 0)
                 Model.WiFiImage = "wifioff.png";
             // The handler unsubscribes before calling OnLogon, so a later state event cannot start
-            // a second logon for the same attempt.
+            // a second logon for the same attempt; the next Wi-Fi code subscribes it again.
             if (wifiState.SecondsRemaining == 0 || wifiState.State == WiFiNetworkState.Connected)
             {
                 Model.WifiProgress = "";

@@ -54,9 +54,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
 
         void UpdateButtonStates()
         {
-            // Compares against CanSwitchArea alone but assigns the value with counting mode
-            // applied.
-            if (Model.IsCheckOutEnabled != SettingsService.CanSwitchArea)
+            // Check-out is enabled when switching areas is allowed and counting mode is off.
+            if (Model.IsCheckOutEnabled != (SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible))
             {
                 Model.IsCheckOutEnabled = SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible;
             }
