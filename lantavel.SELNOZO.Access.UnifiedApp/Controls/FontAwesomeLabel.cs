@@ -199,7 +199,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.Controls
         /// Returns the input unchanged when it is not hex. A hex value outside the valid code point
         /// range, or in the surrogate range, makes ConvertFromUtf32 throw.
         /// </summary>
-        private static string UnicodeToCharacter(string inStr)
+        internal static string UnicodeToCharacter(string inStr)
         {
             if (int.TryParse(inStr, NumberStyles.HexNumber, CultureInfo.InvariantCulture, out var codePoint))
                 return char.ConvertFromUtf32(codePoint);

@@ -55,9 +55,10 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
         void UpdateButtonStates()
         {
             // Check-out is enabled when switching areas is allowed and counting mode is off.
-            if (Model.IsCheckOutEnabled != (SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible))
+            bool isCheckOutEnabled = SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible;
+            if (Model.IsCheckOutEnabled != isCheckOutEnabled)
             {
-                Model.IsCheckOutEnabled = SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible;
+                Model.IsCheckOutEnabled = isCheckOutEnabled;
             }
             if (Model.IsInfoEnabled != SettingsService.IsInfoModeEnabled)
             {
@@ -71,7 +72,7 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.ScanPage
             }            
             // Check-out is restored only when switching areas is allowed and counting mode is off;
             // otherwise check-in is forced.
-            if (SettingsService.IsCheckOutActive && SettingsService.CanSwitchArea && !SettingsService.IsCountingModeEligible)
+            if (SettingsService.IsCheckOutActive && isCheckOutEnabled)
             {
                 OnCheckOutTapped();
             }

@@ -281,8 +281,8 @@ namespace lantavel.SELNOZO.Access.UnifiedApp.ViewModels.SettingsPage
                 }
                 // The font family name must be given in each platform's own form: a file path with
                 // family on UWP and Android, and a registered name elsewhere.
-                // A hex token is the glyph's code point, as the icon codes elsewhere; any other token is shown as is.
-                return new Span() { Text = int.TryParse(symbol, NumberStyles.HexNumber, CultureInfo.InvariantCulture, out var codePoint) ? char.ConvertFromUtf32(codePoint) : symbol, FontFamily = platform };
+                // A hex token is the glyph's code point, as for the icon labels; any other token is shown as is.
+                return new Span() { Text = Controls.FontAwesomeLabel.UnicodeToCharacter(symbol), FontFamily = platform };
             }
             catch (Exception e)
             {
